@@ -1,0 +1,197 @@
+Imports System
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Threading
+Imports System.Text
+Imports Newtonsoft.Json
+Imports log4net
+
+''' <summary>
+''' One instance per accepted TcpClient. The constructor registers it in AllConnectedClientList
+''' and starts the first async read, so the read loop runs as soon as it is built.
+''' </summary>
+Public Class tcpClientServer
+    'This Object gets created when a Client Connects to us.
+    '1 Object per socket. We are a Server to clients so multiple clients can connect but this will get instantiated only for an actual connection. 
+    'So it can handle multiple streams of receive and send data.
+    Private _client As TcpClient    'Our Instance to the client 
+    Dim data As Byte()
+    Public Event dataReceived(ByVal data As Byte(), ByVal length As Integer)    'Event Raised when we receive data
+    Public Event Disconnected(ByVal sender As tcpClientServer)     'Event Raised when the Client Disconnects
+    Public port As Integer 'Server port , local to service.
+    Public id As String = Guid.NewGuid().ToString()
+    Private _clientIP As String
+    ''' <summary>
+    ''' The constructors and CloseClient take this mutex around every change to
+    ''' AllConnectedClientList, because instances on different threads add and remove
+    ''' themselves.
+    ''' </summary>
+    Shared AllClientsMutex As New Mutex
+    Public Shared AllConnectedClientList As New List(Of tcpClientServer)
+    Public log As ILog
+    Public Sub New(ByVal client As TcpClient, ByVal port As Integer, log As ILog)   'Constructor 
+        Me.log = log
+        Me._client = client
+        Me._client.SendTimeout = TCPConnection.DefaultSendTimeoutMs
+        Me._client.ReceiveTimeout = TCPConnection.DefaultReceiveTimeoutMs
+        Me._clientIP = client.Client.RemoteEndPoint.ToString()
+        Me.port = port
+
+        'Add to list
+        AllClientsMutex.WaitOne()
+        Try
+            AllConnectedClientList.Add(Me)
+        Finally
+            AllClientsMutex.ReleaseMutex()
+        End Try
+
+        ' Sized to ReceiveBufferSize because every BeginRead asks for that many bytes into
+        ' this same array.
+        ReDim data(Me._client.ReceiveBufferSize - 1)
+        Me._client.GetStream().BeginRead(Me.data, 0, _client.ReceiveBufferSize, AddressOf ReceiveMessage, Nothing)
+    End Sub
+    ''' <summary>
+    ''' This overload sets no log, so every log line is skipped for this client. Any failure
+    ''' during setup is swallowed and leaves the object unregistered or half started.
+    ''' </summary>
+    Public Sub New(ByVal client As TcpClient, ByVal port As Integer)   'Constructor 
+        Try
+            Me._client = client
+            Me._client.SendTimeout = TCPConnection.DefaultSendTimeoutMs
+            Me._client.ReceiveTimeout = TCPConnection.DefaultReceiveTimeoutMs
+            Me._clientIP = client.Client.RemoteEndPoint.ToString()
+            Me.port = port
+
+            'Add to list
+            AllClientsMutex.WaitOne()
+            Try
+                AllConnectedClientList.Add(Me)
+            Finally
+                AllClientsMutex.ReleaseMutex()
+            End Try
+
+            ReDim data(Me._client.ReceiveBufferSize - 1)
+            Me._client.GetStream().BeginRead(Me.data, 0, _client.ReceiveBufferSize, AddressOf ReceiveMessage, Nothing)
+        Catch ex As Exception
+        End Try
+
+    End Sub
+    Private Sub CloseClient()
+        ' _client is set to Nothing, so a second call does nothing and Disconnected is raised
+        ' at most once.
+        If Not _client Is Nothing Then
+            _client.Close()
+            _client = Nothing
+            _clientIP = Nothing
+            'Remove from list
+            AllClientsMutex.WaitOne()
+            Try
+                AllConnectedClientList.Remove(Me)
+            Finally
+                AllClientsMutex.ReleaseMutex()
+            End Try
+            RaiseEvent Disconnected(Me)
+        End If
+    End Sub
+
+    'This function is the CallBack function. Its what gets called when we have a bite (packet sent to us from the client)
+    Public Sub ReceiveMessage(ByVal ar As System.IAsyncResult)
+        Try
+            If Not _client.Connected Then
+                Exit Sub
+            End If
+
+            Dim read As Integer
+            SyncLock _client.GetStream
+                read = _client.GetStream.EndRead(ar)
+            End SyncLock
+
+            ' EndRead returns 0 when the remote side has closed the connection.
+            If read < 1 Then
+                CloseClient()
+                Exit Sub
+            End If
+
+
+            ' Exceptions from logging or event handlers are swallowed here so one bad message
+            ' does not end the read loop.
+            Try
+
+                ' The bytes are copied out because data is reused by the next BeginRead, so
+                ' handlers keep their own array of exactly read bytes.
+                Dim new_data(read - 1) As Byte
+                Array.Copy(data, new_data, read)
+
+                'The below lines do nothing. its for debugging , got fucked with when the server went down.
+                Dim localIp As String = CType(_client.Client.LocalEndPoint, IPEndPoint).Address.ToString
+                Dim ipadd As IPAddress = IPAddress.Parse(localIp)
+                If (log IsNot Nothing) Then
+                    log.Info("[TCP RX]:" + _client.Client.RemoteEndPoint.ToString() + " - " + System.Text.Encoding.UTF8.GetString(Helpers.ConvertNonAscii(new_data), 0, read))
+                End If
+                RaiseEvent dataReceived(new_data, read)
+            Catch ex As Exception
+            End Try
+
+            ' The next read is started only after this message is handled. Only one read is
+            ' ever pending, so handlers see messages in arrival order.
+            SyncLock _client.GetStream
+                If _client.Connected Then
+                    _client.GetStream.BeginRead(data, 0, _client.ReceiveBufferSize, AddressOf ReceiveMessage, Nothing)
+                End If
+            End SyncLock
+        Catch ex As Exception
+            'client disconnected. 
+            CloseClient()
+        End Try
+    End Sub
+
+    Public Sub SendMessage(ByVal message As String)
+        'Code to send data. 
+        Try
+            Dim writer As Byte()
+            SyncLock _client.GetStream
+                Dim nstream As NetworkStream = _client.GetStream
+                ' ASCII encoding turns any non-ASCII character into '?'.
+                writer = ASCIIEncoding.ASCII.GetBytes(message)
+                If _client.Connected Then
+                    If log IsNot Nothing Then
+                        log.Info("[TCP TX] - " + _client.Client.RemoteEndPoint.ToString() + " - " + System.Text.Encoding.UTF8.GetString(Helpers.ConvertNonAscii(writer), 0, writer.Length))
+                    End If
+                    nstream.Write(writer, 0, writer.Length)
+                    nstream.Flush()
+                End If
+            End SyncLock
+        Catch ex As Exception
+            If log IsNot Nothing Then
+                log.Error("[TCP TX ERROR] - " + _clientIP + " - " + ex.Message)
+            End If
+            CloseClient()
+        End Try
+    End Sub
+
+    Public Sub purgeConnectedClients()
+        For i As Integer = 0 To AllConnectedClientList.Count - 1
+            Dim Client As tcpClientServer = AllConnectedClientList(i)
+            Try
+                Client._client.Close()
+            Catch ex As Exception
+                Continue For
+            End Try
+        Next
+    End Sub
+
+    Public Sub disconnectConnectedClient(ip As String, port As String)
+        ' Walks backwards so RemoveAt does not shift entries that have not been visited yet.
+        For i As Integer = AllConnectedClientList.Count - 1 To 0 Step -1
+            Dim Client As tcpClientServer = AllConnectedClientList(i)
+            Client._client.Close()
+            AllConnectedClientList.RemoveAt(i)
+        Next
+    End Sub
+
+    Sub stop_server()
+        Me._client.Close()
+    End Sub
+
+    Public Shared wait_aSec As String = ""
+End Class

@@ -1,0 +1,252 @@
+Option Compare Text
+
+Imports System.Net.Sockets
+Imports System.Text
+Imports Newtonsoft.Json
+Imports Newtonsoft.Json.Linq
+Imports WebserverResources
+
+
+Public Class websocketControl2
+    Inherits System.Object
+
+    Public Shared AllConnectedClients As Hashtable = New Hashtable
+    Public Shared AllConnectedClientList As List(Of websocketControl2) = New List(Of websocketControl2)
+    Private _client As TcpClient
+    Private data As Byte()
+    Public Shared wait_aSec As String = ""
+
+
+    Public Shared Event whocon(whoConnected As String)
+    Public Shared Event whodiscon(whoDisconnected As String)
+    Public messageReceived As String
+    Public whoDisconnected As String
+    Public whoConnected As String
+    Public whologgedin As Boolean
+    Public whologgedin_dst As Boolean
+    Public whologgedin_src As Boolean
+    Public is_crlf As Boolean
+
+    Private _subtoBuild As Boolean = False
+    Private _subtoExit As Boolean = False
+
+    Public DelayUnits As DelayUnit
+    Public Property subtoBuild() As Boolean
+        Get
+            Return _subtoBuild
+        End Get
+        Set(ByVal value As Boolean)
+            _subtoBuild = value
+
+        End Set
+    End Property
+    Public Property subtoExit() As Boolean
+        Get
+            Return _subtoExit
+        End Get
+        Set(ByVal value As Boolean)
+            _subtoExit = value
+        End Set
+    End Property
+    Private _clientIP As String
+    Public Sub New(ByVal client As TcpClient, ByRef Delayunits As DelayUnit)
+        _client = client
+        _clientIP = client.Client.RemoteEndPoint.ToString()
+        DelayUnits = Delayunits
+        websocketControl2.AllConnectedClients.Add(_clientIP, Me)
+        websocketControl2.AllConnectedClientList.Add(Me)
+        whoConnected = _clientIP
+        Me.whologgedin = False
+        RaiseEvent whocon(whoConnected)
+        data = New Byte(_client.ReceiveBufferSize - 1) {}
+        _client.GetStream().BeginRead(data, 0, _client.ReceiveBufferSize, AddressOf ReceiveMessage, Nothing)
+    End Sub
+    Public Sub ReceiveMessage(ByVal ar As IAsyncResult)
+        Try
+            If _client.Connected Then
+                Dim i As Integer
+                SyncLock _client.GetStream()
+                    i = _client.GetStream().EndRead(ar)
+                End SyncLock
+                If i < 1 Then
+                    _client.Close()
+                    AllConnectedClients.Remove(_clientIP)
+                    whoDisconnected = _clientIP
+                    For ii = 0 To websocketControl2.AllConnectedClientList.Count - 1
+                        If websocketControl2.AllConnectedClientList.Item(ii)._clientIP = _clientIP Then
+                            websocketControl2.AllConnectedClientList.RemoveAt(ii)
+                            Exit For
+                        End If
+                    Next
+                    _clientIP = Nothing
+                    RaiseEvent whodiscon(whoDisconnected)
+                    Return
+                End If
+                Dim received As String = Encoding.UTF8.GetString(data).Substring(0, i)
+                If received.Contains("HTTP/1.1") Then
+                    Dim parsedstring As String = received.Replace("ey:", "`").Split("`")(1).Replace(vbCr, "").Split(vbLf)(0).Trim()
+
+                    Dim strResponseKey As String = websocket.AcceptKey(parsedstring)
+                    Dim crLf As String = Chr(13) + Chr(10)
+                    Dim response As String = "HTTP/1.1 101 Switching Protocols" + crLf + "Upgrade: websocket" + crLf + "Connection: Upgrade" + crLf + "Sec-WebSocket-Accept: " + strResponseKey + crLf + crLf
+                    _client.GetStream().Write(Text.Encoding.UTF8.GetBytes(response), 0, response.Length)
+                Else
+                    Dim m As String = websocket.GetDecodedData(data, i)
+                    HandleWebSocketReceive(m)
+                End If
+
+                SyncLock _client.GetStream()
+                    If _client.Connected Then
+                        _client.GetStream().BeginRead(data, 0, _client.ReceiveBufferSize, AddressOf ReceiveMessage, Nothing)
+                    End If
+                End SyncLock
+            End If
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    Public Sub HandleWebSocketReceive(command As String)
+        Try
+            Dim dataJson As Newtonsoft.Json.Linq.JObject = Newtonsoft.Json.Linq.JObject.Parse(command)
+            Dim delayunit As String = dataJson.GetValue("delayunit").ToString()
+        Catch ex As Exception
+        End Try
+
+
+    End Sub
+
+    Public Sub SendMessage(message As String)
+        Try
+            Dim data() As Byte
+            SyncLock _client.GetStream()
+                With _client.GetStream()
+                    data = System.Text.Encoding.ASCII.GetBytes(message)
+                    If _client.Connected Then
+                        .Write(data, 0, data.Length)
+                        .Flush()
+                    End If
+                End With
+            End SyncLock
+
+        Catch ex As Exception
+        End Try
+
+
+    End Sub
+    Public Sub purgeConnected4010Client()
+        For i As Integer = 0 To websocketControl2.AllConnectedClientList.Count - 1
+            Dim x As websocketControl2 = websocketControl2.AllConnectedClientList.Item(i)
+            Try
+                With x
+                    ._client.Close()
+                    AllConnectedClients.Remove(._clientIP)
+                    whoDisconnected = _clientIP
+                    RaiseEvent whodiscon(whoDisconnected)
+
+                End With
+            Catch ex As Exception
+
+            End Try
+
+        Next
+
+    End Sub
+
+    Public Sub disconnectConnected4010Client(ByVal ip As String, ByVal port As String)
+        For i As Integer = 0 To websocketControl2.AllConnectedClientList.Count - 1
+            Dim x As websocketControl2 = websocketControl2.AllConnectedClientList.Item(i)
+            If x.whoConnected = ip & ":" & port Then
+                x._client.Close()
+                AllConnectedClients.Remove(ip & ":" & port)
+                AllConnectedClientList.RemoveAt(i)
+                whoDisconnected = _clientIP
+                RaiseEvent whodiscon(whoDisconnected)
+                Exit For
+            End If
+        Next
+
+    End Sub
+
+
+    Public Shared Sub broadcastbinary(msg() As Byte, Optional ByVal subclass As String = "")
+        For i As Integer = 0 To websocketControl2.AllConnectedClientList.Count - 1
+            Dim obj As websocketControl2
+            Try
+                obj = websocketControl2.AllConnectedClientList.Item(i)
+                If subclass <> "" And obj.GetType.GetProperty(subclass) IsNot Nothing Then
+                    If obj.GetType.GetProperty(subclass).GetValue(obj) Then
+                        With obj._client
+                            With .GetStream()
+                                .Write(msg, 0, msg.Length)
+                                .Flush()
+                            End With
+                        End With
+                    End If
+                Else
+
+                    With obj._client
+                        If .Connected Then
+                            With .GetStream()
+                                .Write(msg, 0, msg.Length)
+                                .Flush()
+                            End With
+                        End If
+                    End With
+
+                End If
+
+            Catch ex As Exception
+            End Try
+
+        Next
+
+    End Sub
+
+    Public Shared Sub broadcastmessage(msg As String, Optional ByVal subclass As String = "")
+        For i As Integer = 0 To websocketControl2.AllConnectedClientList.Count - 1
+            Dim obj As websocketControl2
+            Try
+                obj = websocketControl2.AllConnectedClientList.Item(i)
+                If subclass <> "" And obj.GetType.GetProperty(subclass) IsNot Nothing Then
+                    If obj.GetType.GetProperty(subclass).GetValue(obj) Then
+                        With obj._client
+                            Dim data() As Byte
+                            With .GetStream()
+                                data = System.Text.Encoding.ASCII.GetBytes(msg)
+                                .Write(data, 0, data.Length)
+                                .Flush()
+                            End With
+                        End With
+                    End If
+                Else
+
+                    With obj._client
+                        If .Connected Then
+                            Dim data() As Byte
+                            data = websocketdecode.GetFrameFromString(msg, websocketdecode.EOpcodeType.TextFrame)
+                            With .GetStream()
+                                .Write(data, 0, data.Length)
+                                .Flush()
+                            End With
+
+                        End If
+                    End With
+
+
+                End If
+
+            Catch ex As Exception
+
+            End Try
+
+        Next
+
+    End Sub
+
+    Public Sub stop_server()
+
+        _client.Close()
+
+        AllConnectedClients.Remove(_clientIP)
+    End Sub
+End Class
