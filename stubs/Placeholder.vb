@@ -1,0 +1,2 @@
+Namespace ccsAsio
+End Namespace
