@@ -54,15 +54,15 @@ Partial Public Class Http
     port, True)
         Else
             httpsv = New WebSocketSharp.Server.HttpServer(port)
-            useSSL = False
+            Me.useSsl = False
         End If
-        httpsv.RootPath = System.AppDomain.CurrentDomain.BaseDirectory & "\www"
+        httpsv.DocumentRootPath = System.AppDomain.CurrentDomain.BaseDirectory & "\www"
         AddHandler httpsv.OnGet, AddressOf ProcessGet
         AddHandler httpsv.OnPost, AddressOf ProcessPost
         ' Restricts the certificate to TLS 1.2.
         If Http.serverCertificate IsNot Nothing Then
             httpsv.SslConfiguration.ServerCertificate = Http.serverCertificate
-            httpsv.SslConfiguration.EnabledSslProtocols = Security.Authentication.SslProtocols.Tls12
+            httpsv.SslConfiguration.EnabledSslProtocols = System.Security.Authentication.SslProtocols.Tls12
         End If
 
         ' Each websocket session at the root path gets its own bdssocket, but all of them share

@@ -40,7 +40,13 @@ Public Class DelayBuffer
     Public Property ReadFully As Boolean
     Public Property BufferLength As Integer
 
+    ''' <summary>Running average (and max/min) of the buffered bytes over the last divisor writes.</summary>
     Private Sub CalculateAverage(nextValue As Integer)
+        values.Enqueue(nextValue)
+        If values.Count > divisor Then values.Dequeue()
+        average = values.Average()
+        max = Math.Max(max, nextValue)
+        min = Math.Min(min, nextValue)
     End Sub
 
     Public Property BufferDuration() As TimeSpan
@@ -101,6 +107,7 @@ Public Class DelayBuffer
         If written < count AndAlso Not DiscardOnBufferOverflow Then
             Throw New InvalidOperationException("Buffer full")
         End If
+        CalculateAverage(circularBuffer.Count)
 
     End Sub
 

@@ -269,7 +269,7 @@ Partial Public Class DelayUnit
             Dim state
             If Not _waveOut Is Nothing Then
                 Select Case WaveOutMode
-                    Case WaveOutputMode.Event_based
+                    Case WaveOutputMode.WAVEOUT
                         state = TryCast(_waveOut, WaveOutEvent).PlaybackState
                     Case WaveOutputMode.WASAPI
                         state = TryCast(_waveOut, NAudio.Wave.WasapiOut).PlaybackState
@@ -398,7 +398,7 @@ Partial Public Class DelayUnit
                 GetEmberMessage(AxiaStatus.Status.postcensor, False)
                 logger.Info("DelayUnit_" & playerid & " Post Censor Button OFF" & " - |size:" & DelaySize & "|time:" & DelayTime)
             End If
-            poststreamingprovider.Censor = value
+            If Not poststreamingprovider Is Nothing Then poststreamingprovider.Censor = value
         End Set
     End Property
     Public Property Censor As Boolean
@@ -453,6 +453,8 @@ Partial Public Class DelayUnit
                 GetWSMessage(WSStatusPorts, AxiaStatus.Status.cough, True)
                 GetEmberMessage(AxiaStatus.Status.cough, True)
                 logger.Info("DelayUnit_" & playerid & " Cough ON" & " - |size:" & DelaySize & "|time:" & DelayTime)
+                _stopinputRecording = True
+                If Not PingPongDelayBuffer Is Nothing Then PingPongDelayBuffer.StopInputRecording = True
             Else
                 GetAxiaMessage(StatusPorts, AxiaStatus.Status.cough, False)
                 GetWSMessage(WSStatusPorts, AxiaStatus.Status.cough, False)
@@ -468,7 +470,8 @@ Partial Public Class DelayUnit
     End Property
     Public Property PostCough As Boolean
         Get
-            Return poststreamingprovider.PostCough
+            If Not poststreamingprovider Is Nothing Then Return poststreamingprovider.PostCough
+            Return False
         End Get
         Set(value As Boolean)
             If value = True Then
@@ -483,7 +486,7 @@ Partial Public Class DelayUnit
                 logger.Info("DelayUnit_" & playerid & " Post Cough OFF" & " - |size:" & DelaySize & "|time:" & DelayTime)
             End If
 
-            poststreamingprovider.PostCough = value
+            If Not poststreamingprovider Is Nothing Then poststreamingprovider.PostCough = value
         End Set
     End Property
     Public Property WaveOutMode As WaveOutputMode
@@ -503,13 +506,13 @@ Partial Public Class DelayUnit
         Set(value As String)
             If WaveOutMode = WaveOutputMode.WASAPI Then
                 _ExtwaveinDeviceIndex = GetWasapiInDeviceIndex(value)
-            ElseIf WaveOutMode = WaveOutputMode.Event_based Then
+            ElseIf WaveOutMode = WaveOutputMode.WAVEOUT Then
                 _ExtwaveinDeviceIndex = GetWaveInDeviceIndex(value)
 
             ElseIf WaveOutMode = WaveOutputMode.ASIO Then
                 ' The ASIO lookup matches by name. When it finds a device, it sets both the index
                 ' and asioextinputoffset. When nothing matches, both keep their previous values.
-                Dim dev As WaveOutOptions = asioinputs.Find(Function(s) s.Name = value)
+                Dim dev As WaveOutOptions = asioinputs.Find(Function(s) s.FriendlyName = value OrElse s.ID = value)
                 If Not dev Is Nothing Then
                     _ExtwaveinDeviceIndex = CInt(dev.ID)
                     asioextinputoffset = CInt(dev.ID)

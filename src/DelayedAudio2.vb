@@ -50,6 +50,8 @@ Public Class DelayBuffer2
                 addmore = CInt(Me.waveFormat.AverageBytesPerSecond / 1000 * addmore)
                 Me.circularBuffer.AdvanceRead(addmore)
                 Me._msoffset = value
+            Else
+                Me._msoffset = value
             End If
         End Set
     End Property
@@ -107,14 +109,14 @@ Public Class DelayBuffer2
         Dim bytesRead As Integer = 0
 
         Dim source As Byte() = New Byte(count - 1) {}
-        Me.sourceProvider.Read(source, offset, count)
-        Me.AddSamples(source, offset, count)
+        Dim sourceRead As Integer = Me.sourceProvider.Read(source, 0, count)
+        Me.AddSamples(source, 0, sourceRead)
 
         If circularBuffer IsNot Nothing Then
-            If Me.BufferedDuration.TotalMilliseconds >= Me._msoffset Then ' if greater than ms delay then return audio as is
+            If (Me.BufferedBytes - sourceRead) / Me.waveFormat.AverageBytesPerSecond * 1000 >= Me._msoffset Then ' if greater than ms delay then return audio as is
                 bytesRead = circularBuffer.Read(buffer, offset, count)
             Else ' if less return empty buffer
-                Array.Copy(New Byte(count - 1) {}, buffer, count)
+                Array.Clear(buffer, offset, count)
                 bytesRead = count
             End If
         End If

@@ -113,7 +113,7 @@ Partial Public Class Http
                 Dim x = GetWavFileDuration(_files(i))
                 fillfiles.Add(New JObject(
                               New JProperty("ID", i),
-                              New JProperty("Name", _files(i).Replace(System.AppDomain.CurrentDomain.BaseDirectory & "\fillfiles\", "")),
+                              New JProperty("Name", Path.GetFileName(_files(i))),
                               New JProperty("Length", x.length.TotalSeconds.ToString),
                               New JProperty("SampleRate", x.samplerate))
                              )
@@ -225,7 +225,7 @@ Partial Public Class Http
                 du.Add(New JObject(
                        New JProperty("waveinselected", DelayUnit(i2)._waveinDeviceString),
                        New JProperty("waveoutselected", DelayUnit(i2)._waveoutDeviceString),
-                       New JProperty("waveinexternal", DelayUnit(i2)._ExtwaveinDeviceString()),
+                       New JProperty("waveinexternal", DelayUnit(i2)._ExtwaveinDeviceString),
                        New JProperty("buildmode", DelayUnit(i2).BuildMode.BuildMode.ToString),
                        New JProperty("filldelayfill", DelayUnit(i2).BuildMode.FillDelayFillAudio),
                        New JProperty("insertmode", DelayUnit(i2).BuildMode.BuildInsertMode.ToString),
@@ -235,11 +235,11 @@ Partial Public Class Http
                        New JProperty("delaysize", DelayUnit(i2).DelaySize),
                        New JProperty("dumpsize", DelayUnit(i2).DumpSize),
                        New JProperty("usecensoroffset", DelayUnit(i2).UsePostCensorOffset),
-                       New JProperty("userolloutdevice", DelayUnit(i2).rolloutwaveout()),
+                       New JProperty("userolloutdevice", DelayUnit(i2).rolloutwaveout),
                        New JProperty("censoramplitude", DelayUnit(i2)._censorAmplitude),
                        New JProperty("postcensoroffsettimems", DelayUnit(i2).postcensordelayoffset),
-                       New JProperty("censorwaveoutdevice", DelayUnit(i2)._censorwaveoutDeviceString()),
-                       New JProperty("rolloutwaveoutdevice", DelayUnit(i2)._rolloutwaveoutDeviceString()),
+                       New JProperty("censorwaveoutdevice", DelayUnit(i2)._censorwaveoutDeviceString),
+                       New JProperty("rolloutwaveoutdevice", DelayUnit(i2)._rolloutwaveoutDeviceString),
                        New JProperty("precensoroffsettimems", DelayUnit(i2)._precensorOffSet),
                        New JProperty("buildafterdump", DelayUnit(i2)._buildAfterDump),
                        New JProperty("buildrate", DelayUnit(i2).BuildRate),

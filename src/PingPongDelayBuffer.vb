@@ -69,7 +69,7 @@ Public Class PingPongDelayBuffer
     Public _censor As Boolean = False
     Public unitname As Integer
     Public _lowlatencymode As Boolean = False
-    Public _delaystate As DelayState.State = DelayState.State.IDLE
+    Public _delaystate As Global.ProfanityDelayService.DelayState.State = Global.ProfanityDelayService.DelayState.State.IDLE
 
 
     Public Property DelayState() As DelayState.State
@@ -554,7 +554,7 @@ Public Class PingPongDelayBuffer
 
                 End If
 
-                If Not Me.DelayState = DelayState.State.IDLE Then
+                If Not Me.DelayState = Global.ProfanityDelayService.DelayState.State.IDLE Then
                     rollout.AddSamples(buffer, offset, count, _desiredbuffer)
                 End If
 
@@ -574,7 +574,7 @@ Public Class PingPongDelayBuffer
                     pong.AddSamples(buffer, offset, count, _desiredbuffer)
 
                 End If
-                If Not Me.DelayState = DelayState.State.IDLE Then
+                If Not Me.DelayState = Global.ProfanityDelayService.DelayState.State.IDLE Then
                     rollout.AddSamples(buffer, offset, count, _desiredbuffer)
                 End If
 
@@ -660,7 +660,7 @@ Public Class PingPongDelayBuffer
 
             ' The count returned while censoring is the tone's, not the mixer's.
             red = sinewaveprovider.Read(buffer, offset, count)
-            pingpongmixer.Read(pingpongmixerbuffer, offset, count)
+            pingpongmixer.Read(pingpongmixerbuffer, 0, count)
         Else
             red = pingpongmixer.Read(buffer, offset, count)
         End If
@@ -828,7 +828,7 @@ Public Class PingPongDelayBuffer
             ProfanityDelay.logger.Debug("DelayUnit_" & unitname & " - Dump - AdvancedWrite dumping segment - " & _timems * (WaveFormat.AverageBytesPerSecond / 1000))
             ' Moves the write position rather than copying, so the newest _timems of audio is
             ' dropped.
-            delay.AdvanceWrite(_timems * (WaveFormat.AverageBytesPerSecond / 1000))
+            delay.AdvanceWrite(CInt(count) - CInt(count) Mod WaveFormat.BlockAlign)
             Return True
         End If
 

@@ -356,6 +356,7 @@ Partial Public Class ProfanityDelay
 
             ElseIf DoubleBuffer(i).Contains("GPI") Then
                 'update all delay units
+                ProcessGPIMessage(DoubleBuffer(i))
                 UpdateGlobalGPI(DoubleBuffer(i))
 
             ElseIf DoubleBuffer(i).Contains("GPO") Then

@@ -28,6 +28,9 @@ Partial Public Class ProfanityDelay
             doc.Load(My.Application.Info.DirectoryPath & "\Settings.xml")
 
             If Not doc.SelectSingleNode("/configuration/globalSettings/webPort") Is Nothing Then
+                doc.SelectSingleNode("/configuration/globalSettings/webPort").InnerText = WebPort
+            End If
+            If Not doc.SelectSingleNode("/configuration/globalSettings/websocketPort") Is Nothing Then
                 doc.SelectSingleNode("/configuration/globalSettings/websocketPort").InnerText = WebSocketPort
             End If
             If Not doc.SelectSingleNode("/configuration/globalSettings/tcpControl") Is Nothing Then
@@ -75,9 +78,9 @@ Partial Public Class ProfanityDelay
                 doc.SelectSingleNode("/configuration/globalSettings").AppendChild(CreateSetting("webTheme", "0", doc))
             End If
 
-            If Not doc.SelectSingleNode("/configuration/globalSettings/mailSendAudio") Is Nothing Then
-                ' mailSendAudio is only updated, never created.
-                doc.SelectSingleNode("/configuration/globalSettings/mailSendAudio").InnerText = mailsendaudio
+            If Not doc.SelectSingleNode("/configuration/globalSettings/mailAudioSend") Is Nothing Then
+                ' mailAudioSend is only updated, never created.
+                doc.SelectSingleNode("/configuration/globalSettings/mailAudioSend").InnerText = mailsendaudio
             End If
 
             If Not doc.SelectSingleNode("/configuration/globalSettings/keepsLogsForDays") Is Nothing Then
@@ -272,7 +275,7 @@ Partial Public Class ProfanityDelay
 
                 'Settings
                 SettingsNode.AppendChild(CreateSetting("PlayerID", DelayUnits(XX).playerid, doc))
-                SettingsNode.AppendChild(CreateSetting("asioDeviceName", DelayUnits(XX).asioDriverName, doc))
+                DelayUnitnode.AppendChild(CreateSetting("asioDriverName", DelayUnits(XX).asioDriverName, doc))
                 ' Sizes and offsets are stored as milliseconds, as the element names state.
                 SettingsNode.AppendChild(CreateSetting("DelaySizeMS", DelayUnits(XX).DelaySize, doc))
                 SettingsNode.AppendChild(CreateSetting("DumpSizeMS", DelayUnits(XX).DumpSize, doc))
@@ -356,8 +359,8 @@ Partial Public Class ProfanityDelay
 
                 ' TCP data control ports are written as bare repeated "port" children, one per
                 ' server entry.
-                For xx1 As Integer = 0 To DelayUnits(XX)._tcpServerDataList.Count - 1
-                    TcpDataControlPort.AppendChild(CreateSetting("port", DelayUnits(XX)._tcpServerDataList(xx1).port, doc))
+                For xx1 As Integer = 0 To DelayUnits(XX)._tcpDataServerPort.Count - 1
+                    TcpDataControlPort.AppendChild(CreateSetting("port", DelayUnits(XX)._tcpDataServerPort(xx1), doc))
                 Next
 
                 'add axia nodes controlports

@@ -172,6 +172,7 @@ Partial Public Class ProfanityDelay
                 unit.StopDelayUnit()
                 DelayUnits.Remove(unit)
                 LoadPlayerSettings(NodeList, xmldoc, 0)
+                If _asioout IsNot Nothing Then _asioout.LoadDelayUnits()
                 Return True
             End If
         End If
@@ -337,6 +338,8 @@ Partial Public Class ProfanityDelay
                     EPLicence.isValid = True
                 End If
             End If
+        Else
+            logger.Info("Licence check - no valid licence loaded")
         End If
     End Sub
 
@@ -354,7 +357,8 @@ Partial Public Class ProfanityDelay
             Next
 
             If addies.Count > 0 Then
-                Dim email As New EmailMessage(mailsettings.Server.server, mailsettings.Server.port, addies, mailsettings.Server.mailfrom, msgbody, subject)
+                Dim email As New EmailMessage(mailsettings.Server.server, mailsettings.Server.port, addies, mailsettings.Server.mailfrom, msgbody, subject) With {
+                    .auth = mailsettings.Server.auth, .username = mailsettings.Server.user, .password = mailsettings.Server.pass}
                 ' Sending runs on its own thread so a slow SMTP server does not hold up the
                 ' caller. mailSend only ever refers to the most recent send.
                 mailSend = New Thread(AddressOf SendEmailThread)
@@ -372,6 +376,7 @@ Partial Public Class ProfanityDelay
             ' msg arrives as Object, so these members are resolved late at run time. The third
             ' argument asks MailKit to connect over SSL.
             client.Connect(msg.server, msg.port, True)
+            If msg.auth Then client.Authenticate(msg.username, msg.password)
             client.Send(msg.msg)
             client.Disconnect(True)
         Catch ex As Exception
@@ -559,6 +564,11 @@ Partial Public Class ProfanityDelay
         If Not xmldoc.SelectSingleNode("/configuration/globalSettings/syslogEnabled") Is Nothing Then
             syslogEnabled = xmldoc.SelectSingleNode("/configuration/globalSettings/syslogEnabled").InnerText
         End If
+        If syslogEnabled Then
+            enableUDPAppender(syslogServer, syslogPort)
+        Else
+            disableUDPAppender()
+        End If
         If Not xmldoc.SelectSingleNode("/configuration/globalSettings/webTheme") Is Nothing Then
             webTheme = xmldoc.SelectSingleNode("/configuration/globalSettings/webTheme").InnerText
         End If
@@ -606,7 +616,7 @@ Partial Public Class ProfanityDelay
 
             ' Units load by their position in the file, so the licensed count limits how many of
             ' the leading DelayUnit nodes are loaded. A count of 0 loads none.
-            For i = 0 To PlayerCount
+            For i = 0 To PlayerCount - 1
                 If delayunitlist(i) IsNot Nothing Then
                     LoadPlayerSettings(delayunitlist, xmldoc, i)
 

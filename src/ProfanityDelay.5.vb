@@ -327,19 +327,6 @@ Partial Public Class ProfanityDelay
 
     End Sub
 
-    Private Sub _asioout_NewAsioData()
-        If waveMode = DelayUnit.WaveOutputMode.ASIO Then
-            Dim data As Single() = _asioout.data
-
-        End If
-    End Sub
-    Private Sub _asioout_RequestSamples()
-        If waveMode = DelayUnit.WaveOutputMode.ASIO Then
-            Dim data As Single() = _asioout.data
-
-        End If
-    End Sub
-
     ''' <summary>
     ''' Runs action once, after the delay has passed. A delay of 0 runs it almost immediately, -1
     ''' waits forever, and any other negative value throws ArgumentOutOfRangeException. Exceptions

@@ -407,15 +407,15 @@ End Class
         Private _connectCounter As Integer = 0
         Public connectMax As Integer = 10
         ''' <summary>
-        ''' The setter adds the assigned value to the running total. With connectMax at 10, eleven
-        ''' assignments of 1 turn useAxia off and reset the total to 0.
+        ''' Counts failed links since the last connect. Past connectMax, useAxia is turned off and the
+        ''' count restarts at 0.
         ''' </summary>
         Public Property connectCounter As Integer
             Get
                 Return _connectCounter
             End Get
             Set(value As Integer)
-                _connectCounter += value
+                _connectCounter = value
                 If _connectCounter > connectMax Then
                     useAxia = False
                     _connectCounter = 0

@@ -138,8 +138,8 @@ Partial Public Class ProfanityDelay
         ' Each global setting is optional. When a node is absent, the field keeps its default
         ' (False, 0, Nothing or the first enum member). Text that will not convert throws out of
         ' OnStart.
-        If Not doc.SelectSingleNode("/configuration/globalSettings/mailSendAudio") Is Nothing Then
-            mailsendaudio = doc.SelectSingleNode("/configuration/globalSettings/mailSendAudio").InnerText
+        If Not doc.SelectSingleNode("/configuration/globalSettings/mailAudioSend") Is Nothing Then
+            mailsendaudio = doc.SelectSingleNode("/configuration/globalSettings/mailAudioSend").InnerText
         End If
 
         If Not doc.SelectSingleNode("/configuration/globalSettings/waveMode") Is Nothing Then
@@ -227,6 +227,7 @@ Partial Public Class ProfanityDelay
     Public Sub disableUDPAppender()
         If Not udpAppender Is Nothing Then
             Logger4net.RemoveAppender2(logger, udpAppender)
+            udpAppender.Close()
         End If
     End Sub
 

@@ -18,7 +18,7 @@ Public Class SineWaveProvider32
         Dim sampleRate As Integer = WaveFormat.SampleRate
         For n As Integer = 0 To sampleCount - 1
             buffer(n + offset) = CSng((Amplitude * Math.Sin((2 * Math.PI * sample * Frequency) / sampleRate)))
-            sample += 1
+            If (n + 1) Mod WaveFormat.Channels = 0 Then sample += 1
             ' Wrapping once a second keeps the sine argument small. The restart is seamless only
             ' when Frequency is a whole number of Hz.
             If sample >= sampleRate Then

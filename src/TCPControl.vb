@@ -232,7 +232,7 @@ Public Class tcpControl
                         sock = client._client
                         Dim clientList = Nothing
                         Dim playerid As String = msg.Replace("STATUS DELAY_", "")
-                        playerid = Left(playerid, 1)
+                        playerid = Split(playerid, ".")(0)
                         Select Case subclass
                             Case "subtoDelayTime"
                                 clientList = client.subtoDelayTimeList
@@ -465,7 +465,7 @@ Public Class tcpControl
                     Case "CENSORPOST" : du.CensorPost = Helpers.GetSetState(args(x), "CENSORPOST") : found = True
                     Case "COUGH" : du.Cough = Helpers.GetSetState(args(x), "COUGH") : found = True
                     Case "POSTCOUGH" : du.PostCough = Helpers.GetSetState(args(x), "POSTCOUGH") : found = True
-                    Case "DUMPMODE" : du.DumpMode = [Enum].Parse(GetType(DumpModeType.DELAYDUMPMODE), Helpers.GetSetState(args(x), "DUMPMODE"))
+                    Case "DUMPMODE" : du.DumpMode.DumpMode = [Enum].Parse(GetType(DumpModeType.DELAYDUMPMODE), Helpers.GetSetState(args(x), "DUMPMODE")) : found = True
                     Case "OPENDEVICES" : du.OpenAudioDevices() : found = True
                     Case "WAVEINDEVICE" : du.WaveInDevice = Helpers.GetSetState(args(x), "WAVEINDEVICE") : found = True
                     Case "WAVEOUTDEVICE" : du.WaveOutDevice = Helpers.GetSetState(args(x), "WAVEOUTDEVICE") : found = True

@@ -52,7 +52,7 @@ Public Class bdssocket
                 totalusedsamples = DelayUnits(x).TimeToBuild
                 totalawaiererased = DelayUnits(x).TimeToExit
 
-                Dim data() As Byte = New Byte() {&H3C, &H26, 0, 1, DelayUnits(x).playerid, If(DelayUnits(x).outLeftDB < 0, DelayUnits(x).outLeftDB * -1 + 128, DelayUnits(x).outLeftDB), If(DelayUnits(x).outRightDB < 0, DelayUnits(x).outRightDB * -1 + 128, DelayUnits(x).outRightDB), If(DelayUnits(x).inLeftDB < 0, DelayUnits(x).inLeftDB * -1 + 128, DelayUnits(x).inLeftDB), If(DelayUnits(x).inRightDB < 0, DelayUnits(x).inRightDB * -1 + 128, DelayUnits(x).inRightDB), DelayUnits(x).InternalDelayOffsetMS, DelayUnits(x).DelaySize >> 8, DelayUnits(x).DelaySize And 255, totalremainingsamples >> 8, totalremainingsamples And 255, CInt(DelayUnits(x).DelayStatus), If(DelayUnits(x).DelaySafe, CByte(1), CByte(0)), If(DelayUnits(x).Cough Or DelayUnits(x).PostCough, CByte(1), CByte(0)), If(DelayUnits(x).Censor, CByte(1), CByte(0)), CInt(DelayUnits(x).GetPingPongDelayBuffer), DelayUnits(x).GetPingBufferedDurationSamples >> 8, DelayUnits(x).GetPingBufferedDurationSamples And 255, DelayUnits(x).GetPongBufferedDurationSamples >> 8, DelayUnits(x).GetPongBufferedDurationSamples And 255, If(DelayUnits(x).dumptrigger, CByte(1), CByte(0)), totalusedsamples >> 8, totalusedsamples And 255, totalawaiererased >> 8, totalawaiererased And 255, If(DelayUnits(x).PingPongDelayBuffer.pinginput.outLeftDB < 0, DelayUnits(x).PingPongDelayBuffer.pinginput.outLeftDB * -1 + 128, DelayUnits(x).PingPongDelayBuffer.pinginput.outLeftDB), If(DelayUnits(x).PingPongDelayBuffer.pinginput.outLeftDB < 0, DelayUnits(x).PingPongDelayBuffer.pinginput.outLeftDB * -1 + 128, DelayUnits(x).PingPongDelayBuffer.pinginput.outLeftDB), If(DelayUnits(x).PingPongDelayBuffer.ponginput.outLeftDB < 0, DelayUnits(x).PingPongDelayBuffer.ponginput.outLeftDB * -1 + 128, DelayUnits(x).PingPongDelayBuffer.ponginput.outLeftDB), If(DelayUnits(x).PingPongDelayBuffer.ponginput.outLeftDB < 0, DelayUnits(x).PingPongDelayBuffer.ponginput.outLeftDB * -1 + 128, DelayUnits(x).PingPongDelayBuffer.ponginput.outLeftDB), If(DelayUnits(x).PingPongDelayBuffer.rolloutinput.outLeftDB < 0, DelayUnits(x).PingPongDelayBuffer.rolloutinput.outLeftDB * -1 + 128, DelayUnits(x).PingPongDelayBuffer.rolloutinput.outLeftDB), If(DelayUnits(x).PingPongDelayBuffer.rolloutinput.outLeftDB < 0, DelayUnits(x).PingPongDelayBuffer.rolloutinput.outLeftDB * -1 + 128, DelayUnits(x).PingPongDelayBuffer.rolloutinput.outLeftDB), If(DelayUnits(x).postCensorOutLeftDB < 0, DelayUnits(x).postCensorOutLeftDB * -1 + 128, DelayUnits(x).postCensorOutLeftDB), If(DelayUnits(x).postCensorOutRightDB < 0, DelayUnits(x).postCensorOutRightDB * -1 + 128, DelayUnits(x).postCensorOutRightDB), &H26, &H3E}
+                Dim data() As Byte = New Byte() {&H3C, &H26, 0, 1, DelayUnits(x).playerid, If(DelayUnits(x).outLeftDB < 0, DelayUnits(x).outLeftDB * -1 + 128, DelayUnits(x).outLeftDB), If(DelayUnits(x).outRightDB < 0, DelayUnits(x).outRightDB * -1 + 128, DelayUnits(x).outRightDB), If(DelayUnits(x).inLeftDB < 0, DelayUnits(x).inLeftDB * -1 + 128, DelayUnits(x).inLeftDB), If(DelayUnits(x).inRightDB < 0, DelayUnits(x).inRightDB * -1 + 128, DelayUnits(x).inRightDB), DelayUnits(x).InternalDelayOffsetMS, DelayUnits(x).DelaySize >> 8, DelayUnits(x).DelaySize And 255, totalremainingsamples >> 8, totalremainingsamples And 255, CInt(DelayUnits(x).DelayStatus), If(DelayUnits(x).DelaySafe, CByte(1), CByte(0)), If(DelayUnits(x).Cough Or DelayUnits(x).PostCough, CByte(1), CByte(0)), If(DelayUnits(x).Censor, CByte(1), CByte(0)), CInt(DelayUnits(x).GetPingPongDelayBuffer), DelayUnits(x).GetPingBufferedDurationSamples >> 8, DelayUnits(x).GetPingBufferedDurationSamples And 255, DelayUnits(x).GetPongBufferedDurationSamples >> 8, DelayUnits(x).GetPongBufferedDurationSamples And 255, If(DelayUnits(x).dumptrigger, CByte(1), CByte(0)), totalusedsamples >> 8, totalusedsamples And 255, totalawaiererased >> 8, totalawaiererased And 255, If(DelayUnits(x).PingPongDelayBuffer.pinginput.outLeftDB < 0, DelayUnits(x).PingPongDelayBuffer.pinginput.outLeftDB * -1 + 128, DelayUnits(x).PingPongDelayBuffer.pinginput.outLeftDB), If(DelayUnits(x).PingPongDelayBuffer.pinginput.outRightDB < 0, DelayUnits(x).PingPongDelayBuffer.pinginput.outRightDB * -1 + 128, DelayUnits(x).PingPongDelayBuffer.pinginput.outRightDB), If(DelayUnits(x).PingPongDelayBuffer.ponginput.outLeftDB < 0, DelayUnits(x).PingPongDelayBuffer.ponginput.outLeftDB * -1 + 128, DelayUnits(x).PingPongDelayBuffer.ponginput.outLeftDB), If(DelayUnits(x).PingPongDelayBuffer.ponginput.outRightDB < 0, DelayUnits(x).PingPongDelayBuffer.ponginput.outRightDB * -1 + 128, DelayUnits(x).PingPongDelayBuffer.ponginput.outRightDB), If(DelayUnits(x).PingPongDelayBuffer.rolloutinput.outLeftDB < 0, DelayUnits(x).PingPongDelayBuffer.rolloutinput.outLeftDB * -1 + 128, DelayUnits(x).PingPongDelayBuffer.rolloutinput.outLeftDB), If(DelayUnits(x).PingPongDelayBuffer.rolloutinput.outRightDB < 0, DelayUnits(x).PingPongDelayBuffer.rolloutinput.outRightDB * -1 + 128, DelayUnits(x).PingPongDelayBuffer.rolloutinput.outRightDB), If(DelayUnits(x).postCensorOutLeftDB < 0, DelayUnits(x).postCensorOutLeftDB * -1 + 128, DelayUnits(x).postCensorOutLeftDB), If(DelayUnits(x).postCensorOutRightDB < 0, DelayUnits(x).postCensorOutRightDB * -1 + 128, DelayUnits(x).postCensorOutRightDB), &H26, &H3E}
                 data(2) = CInt(data.Length)
                 databuffer.Add(data)
             Next
@@ -118,6 +118,16 @@ Public Class bdssocket
                         If Not delayunit Is Nothing Then
                             delayunit.PostCough = False
                         End If
+                    Case "postcensoron"
+                        Dim delayunit = DelayUnits.Find(Function(x As DelayUnit) x.DelayUnitGuid.ToString = delayunitguid)
+                        If Not delayunit Is Nothing Then
+                            delayunit.CensorPost = True
+                        End If
+                    Case "postcensoroff"
+                        Dim delayunit = DelayUnits.Find(Function(x As DelayUnit) x.DelayUnitGuid.ToString = delayunitguid)
+                        If Not delayunit Is Nothing Then
+                            delayunit.CensorPost = False
+                        End If
                     Case "axiamsgon"
                         SendAxiaMessage = True
                     Case "axiamsgoff"
@@ -144,6 +154,7 @@ Public Class bdssocket
     End Sub
 
     Protected Overrides Sub OnClose(e As CloseEventArgs)
+        metertimer.Stop()
     End Sub
 
     Protected Overrides Sub OnError(e As ErrorEventArgs)
@@ -152,7 +163,8 @@ Public Class bdssocket
     Private Sub SendMeterDataCallback()
         If SendMeterMessage Then
             metertimer.Stop()
-            Me.Context.WebSocket.Send(GetMeterData)
+            Dim data As Byte() = GetMeterData()
+            If data IsNot Nothing Then Me.Context.WebSocket.Send(data)
             metertimer.Start()
         End If
     End Sub

@@ -24,6 +24,7 @@ Public Class ccAsioOut
     Public stopWatch As New Stopwatch()
     Public globalcounter As Integer = 0
     Public log As ILog
+    Private stoppedHandler As EventHandler(Of StoppedEventArgs)
 
     Public Sub New(ByRef delayunits As List(Of DelayUnit), ByRef AsioClear As Queue(Of AsioClearObject), log As ILog, Optional asioDriver As String = "")
 
@@ -53,7 +54,7 @@ Public Class ccAsioOut
             log.Info(asiodrivers(i))
         Next
 
-        _asioout.Dispose()
+        If _asioout IsNot Nothing Then _asioout.Dispose()
         _asioout = Nothing
         If driverfound = True Then
             log.Info("Loading Asio Driver " & asioDriver)
@@ -74,12 +75,13 @@ Public Class ccAsioOut
         AsioCallbackStats.SampleRate = _defaultsamplerate
         AddHandler _asioout.AudioAvailable, AddressOf AsioDataAvailable
         ' A stop is followed by an immediate Play while any delay units exist.
-        AddHandler _asioout.PlaybackStopped, Sub(sender, e)
-                                                 UpdateAsioPlayBackState(PlaybackState.Stopped)
-                                                 If _delayunits.Count > 0 Then
-                                                     _asioout.Play()
-                                                 End If
-                                             End Sub
+        stoppedHandler = Sub(sender, e)
+                             UpdateAsioPlayBackState(PlaybackState.Stopped)
+                             If _delayunits.Count > 0 Then
+                                 _asioout.Play()
+                             End If
+                         End Sub
+        AddHandler _asioout.PlaybackStopped, stoppedHandler
         AddHandler _asioout.PlaybackStart, Sub(sender, e) UpdateAsioPlayBackState(PlaybackState.Playing)
         AddHandler _asioout.PlaybackPaused, Sub(sender, e) UpdateAsioPlayBackState(PlaybackState.Paused)
         _asioout.Play()
@@ -101,9 +103,7 @@ Public Class ccAsioOut
 
     Public Sub StopAsio()
         RemoveHandler _asioout.AudioAvailable, AddressOf AsioDataAvailable
-        RemoveHandler _asioout.PlaybackStopped, Sub(sender, e)
-
-                                                End Sub
+        RemoveHandler _asioout.PlaybackStopped, stoppedHandler
         RemoveHandler _asioout.PlaybackStart, Sub(sender, e)
 
                                               End Sub

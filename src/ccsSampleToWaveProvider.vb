@@ -22,13 +22,13 @@ Public Class ccsSampleToWaveProvider
     End Sub
 
     Private Function IWaveProvider_Read(buffer() As Byte, offset As Integer, count As Integer) As Integer Implements IWaveProvider.Read
-        Dim iTempBuffer(count - 1) As Byte
-        Dim iSamplesRead As Integer = 0
-        ' count and iSamplesRead are byte counts. A new wave provider wrapper is created on every
-        ' call.
-        iSamplesRead = source.ToWaveProvider.Read(iTempBuffer, 0, count)
-        Array.Copy(iTempBuffer, 0, buffer, offset, iSamplesRead)
-        postcensorbuffer.AddSamples(iTempBuffer, 0, iSamplesRead)
+        ' count and iSamplesRead are byte counts. The source reads into a Single array of its own:
+        ' NAudio's SampleToWaveProvider hands it the byte array seen as Singles, and Array.Clear or
+        ' Array.Copy on that view covers only a quarter of it under Mono.
+        Dim samples(count \ 4 - 1) As Single
+        Dim iSamplesRead As Integer = source.Read(samples, 0, samples.Length) * 4
+        System.Buffer.BlockCopy(samples, 0, buffer, offset, iSamplesRead)
+        If postcensorbuffer IsNot Nothing Then postcensorbuffer.AddSamples(buffer, offset, iSamplesRead)
         Return iSamplesRead
     End Function
 

@@ -28,9 +28,9 @@ Public Class ccMixerInput
         Me.friendlyname = friendlyname
         Me.source = source
         channels = 2
-        ' The meter sits on a 16-bit conversion of the float source, so audio read through this
-        ' input passes through 16-bit resolution before it comes back as float.
-        rtmpMeter = New SampleProviders.SampleChannel(source.ToWaveProvider16())
+        ' The meter sits on the float source itself, so audio read through this input keeps its
+        ' full resolution.
+        rtmpMeter = New SampleProviders.SampleChannel(New ccsSampleToWaveProvider(source, Nothing))
         ' PreVolumeMeter reports per-channel peaks before the SampleChannel volume is applied.
         AddHandler rtmpMeter.PreVolumeMeter, AddressOf PostDelayMeter
     End Sub

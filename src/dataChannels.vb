@@ -306,6 +306,17 @@ Public Class udpDataClientSend
     <Newtonsoft.Json.JsonIgnore>
     Public log As log4net.ILog
 
+    Public Sub New(address As String, port As Integer, init As String, name As String, ctlid As Integer, log As log4net.ILog, enabled As Boolean, id As String)
+        Me.log = log
+        _address = address
+        _port = port
+        initMsgString = init
+        _name = name
+        _ctlid = ctlid
+        Me.enabled = enabled
+        Me.id = id
+        udpClient = New UdpClient()
+    End Sub
 
     ReadOnly Property enabledInt As Integer
         Get
@@ -470,6 +481,18 @@ Public Class tcpDataClientSend
 
     <Newtonsoft.Json.JsonIgnore>
     Public log As log4net.ILog
+
+    Public Sub New(address As String, port As Integer, init As String, name As String, ctlid As Integer, log As log4net.ILog, enabled As Boolean, id As String)
+        Me.log = log
+        txaddress = address
+        txport = port
+        initMsgString = init
+        sendInitMsg = initMsg.Length > 0
+        Me.name = name
+        _ctlid = ctlid
+        Me.enabled = enabled
+        Me.id = id
+    End Sub
 
     ReadOnly Property enabledInt As Integer
         Get

@@ -179,8 +179,8 @@ Public Class webencoder
                 ' removed from encodelist.
                 For index = 0 To encodelist.Count - 1
                     Try
-                        obj = TryCast(encodelist.Item(index), WebSocketSharp.Net.ResponseStream)
-                        obj.WriteMp3Stream(outBuffer, 0, ret)
+                        obj = encodelist.Item(index)
+                        obj.Write(outBuffer, 0, ret)
                     Catch ex As Exception
                         encodelist.Remove(obj)
                     End Try

@@ -5,7 +5,7 @@ Imports WebserverResources
 Imports System.Security.Cryptography.X509Certificates
 
 Public Class websocket2
-    Public server As WebSocketServer
+    Public server As WebSocketSharp.Server.WebSocketServer
     Public sslcert As String = ""
     Public usessl As Boolean = False
     Public sslpass As String = ""
@@ -17,7 +17,7 @@ Public Class websocket2
         Me.port = port
 
         Try
-            Me.server = New WebSocketServer(IPAddress.Any, port, If(cert IsNot Nothing, Me.usessl, False))
+            Me.server = New WebSocketSharp.Server.WebSocketServer(IPAddress.Any, port, If(cert IsNot Nothing, Me.usessl, False))
             If Me.server.IsSecure And cert IsNot Nothing Then
                 Me.server.SslConfiguration.ServerCertificate = cert
             End If
@@ -39,13 +39,22 @@ Public Class websocket2
         Me.server.Stop()
     End Sub
     Public Sub BroadcastMessage(ByVal message As String)
-        Me.server.WebSocketServices("/").Sessions.Broadcast(message)
-        BroadcastDebugMessage(message)
+        BroadcastMessage(Me.server.WebSocketServices("/"), message)
     End Sub
     Public Sub BroadcastDebugMessage(ByVal message As String)
-        For cc = 0 To Me.server.WebSocketServices("/").Sessions.Count - 1
-            If TryCast(Me.server.WebSocketServices("/").Sessions.Sessions(cc), bdssocket).SendDebugMessage = True Then
-                Me.server.WebSocketServices("/").Sessions.Sessions(cc).Context.WebSocket.Send(message)
+        BroadcastDebugMessage(Me.server.WebSocketServices("/"), message)
+    End Sub
+    ''' <summary>
+    ''' The broadcast bodies work on the bdssocket host of any server, so Http uses them for its own
+    ''' websocket at "/". Every session gets the message once, debug sessions included.
+    ''' </summary>
+    Public Shared Sub BroadcastMessage(host As WebSocketServiceHost, ByVal message As String)
+        host.Sessions.Broadcast(message)
+    End Sub
+    Public Shared Sub BroadcastDebugMessage(host As WebSocketServiceHost, ByVal message As String)
+        For Each session As bdssocket In host.Sessions.Sessions
+            If session.SendDebugMessage = True Then
+                session.Context.WebSocket.Send(message)
             End If
         Next
     End Sub
@@ -61,10 +70,13 @@ Public Class websocket2
         Me.server.WebSocketServices("/").Sessions.Broadcast(message)
     End Sub
     Public Sub BroadcastAxiaMessage(ByVal message As String)
+        BroadcastAxiaMessage(Me.server.WebSocketServices("/"), message)
+    End Sub
+    Public Shared Sub BroadcastAxiaMessage(host As WebSocketServiceHost, ByVal message As String)
 
-        For cc = 0 To Me.server.WebSocketServices("/").Sessions.Count - 1
-            If TryCast(Me.server.WebSocketServices("/").Sessions.Sessions(cc), bdssocket).SendAxiaMessage = True Then
-                Me.server.WebSocketServices("/").Sessions.Sessions(cc).Context.WebSocket.Send(message)
+        For Each session As bdssocket In host.Sessions.Sessions
+            If session.SendAxiaMessage = True Then
+                session.Context.WebSocket.Send(message)
             End If
         Next
     End Sub

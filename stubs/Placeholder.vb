@@ -1,2 +1,0 @@
-Namespace ccsAsio
-End Namespace

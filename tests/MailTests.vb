@@ -1,0 +1,273 @@
+Imports System.Net.Security
+Imports System.Security.Cryptography.X509Certificates
+Imports System.Xml
+Imports MimeKit
+Imports ProfanityDelayService
+
+''' <summary>
+''' E-mail alerts through SendMail to an implicit-TLS SMTP sink on loopback, the log purge and the
+''' remote syslog, each on a service started with no licence.
+''' </summary>
+Public Class MailTests
+    Implements IDisposable
+
+    Private Const HashtableText As String = "Hashtable insert failed. Load factor too high. The most common cause is multiple threads writing to the Hashtable simultaneously"
+
+    ' A self-signed CN=localhost certificate (SAN localhost, valid to 2046) for the sink, made with
+    ' openssl; PFX password "test".
+    Private Const TestPfx As String =
+        "MIIJYQIBAzCCCScGCSqGSIb3DQEHAaCCCRgEggkUMIIJEDCCA8cGCSqGSIb3DQEHBqCCA7gwggO0AgEAMIIDrQYJKoZIhvcN" &
+        "AQcBMBwGCiqGSIb3DQEMAQMwDgQIRUvrNv7ch6YCAggAgIIDgGy4hhpVV14zEbqJ7GulkBfRnhy80fMds9ZioFjqog4OE9wd" &
+        "t2QuutvvSdjWVAZjKRGtYRW89JzI/EbzOqf0JeX05wTHm/syOaIsDZ42UE26zqHTxU95BrC3ZEznG9rLpB+zUe3P1l43cDTs" &
+        "LQgXSppX8G8wY4MaT2w7JnR5z9pnucqgyhJnDgFYE2r6wa5KSCC1ONiHu1wGPt9SNzRLUc8sncpUAW9RvWKv6pBj4ea5usW8" &
+        "bfHdU4XWHx8AXR8ma+yIGzNEMsEZUenxTr4h9NIjO28fQfgAKmLP5weBPC3UbCCwgJLvSmiRnDoEabOpXVZhCzSJG1MFnm2n" &
+        "v5qz6o/ZdZkHo0j5TcwyZ7Vzya9X5jh8FX3XuoQrPq1gdhNRJ+vnrsrL7uxGQ0sQsek4TJJQk29ZWqwyxzEUziMkxOyGC+ql" &
+        "LgEu3SZhI1LIZFaET2hfXhgdWL1mq7TjBKfAks8v7j3tYNVtGStOnv1WyIAPkKpkGHzTqMAObdin160z8wxZXciXjsvNlXyk" &
+        "vVrbPThRvgtHbteH0TsxTkJb9NqLNlE/3E7nKmQYVv9o8IJRX39c535VIqq6pj1o59gtTD3gjJ1O9JWUze86G9wLexrmiDxQ" &
+        "eJarLGAQuOoJLWUjWGZAYcfOqJGbTfd5Veng1BWDDd+EItUTKiTg3WZu+W3oNSNk7oezjJaWP9avAejOA6SPzvjJnOSkyU9V" &
+        "8GsjGmt7qHza72yiDodkkYtPnzzIP/BCAnvWF++4XSEWDPQL82kOJdUykeJsqLLe4Wql4DWC0nTSfFNQE0UXdqeuUJc2xnnG" &
+        "lcQZG8MMtpEYEzdKr0QmQuJftfhLgn+RLY/NrF6O1hdT296hAa3WKdXEGHuDroUukIqdyxuFGlKCKquZlNqdWtn0qTbE3V8q" &
+        "yxtgFiWKUzX0ncmtdoO+oAMKsMCGR8SBshct04+ObVxdkbWz9mg15HUVTbCAu4w88mJlsudSY39emps35iaGy7xDEyyRf/yk" &
+        "pfCEx6YLh+o0NBajmy5yKYk9x52CNYgNr9YtO6bMLwLNZvm1Q/GEbBt/M02wqm3kL3QCeZj/K8Zu3u8l1S4aZ1sa5aXIdHwz" &
+        "6OMS+bXev7lUhdFDRxveHphXy2jPx/Ra6FF4nSedwf6hnyGpOQya4UT+4fkgeDDtYm/D6tx4E6jE38hAeXGado6JjRvfMIIF" &
+        "QQYJKoZIhvcNAQcBoIIFMgSCBS4wggUqMIIFJgYLKoZIhvcNAQwKAQKgggTuMIIE6jAcBgoqhkiG9w0BDAEDMA4ECE/XQdLk" &
+        "JQaRAgIIAASCBMgbLmmPQ0NlbTADXCQZyAa+OVvtDJOSdjgSh2QDMg4AprFowdROjt71yejmmD/r5yTeePc+m9W6tK48c9E7" &
+        "bX/lrSyY8XgchQ1VdulKOP8Ey3TPwgkjBZBnsHiVNwXl3vKV45YeylW8PqiVfNd0cd3mrkSNc7aQtXORfftR8F/Qq2DSFUbE" &
+        "PBUpTpadoMiwadf8+NuN+rqTubdYiPIfHLFdZ3f36nTEOjdaOIWx3V1Rxl9KmqpYO5evPakKTzDtDdiFsxu4/Py3/V6H1o2P" &
+        "htxVoZxA7A/pNLFMBUqP8cyDfD0KTNLv/TvmcYAVLcVraF+sG/l2yoHJyl/cbG4qtwkITt1K6ctwRXKhr/12t178fC5nnNDh" &
+        "niAtsCT11dQ+XKPNoI1I8by0XT2+rJFJbHCwiPucQByNf9kx0MJlKv1zxe99Pxw7H9ezE7thtiuA0sKdvuHhSGtQtXKql10f" &
+        "O2+0ud9C0p/50h6ldsJJ5bOx9Lidsb1CwnQebd5QZo4Ph4n5mNGT5v5ARgFVgFUYmY43LvsYwgCuiKPwrcGKb2/7sldx79kD" &
+        "zvvZzhu2/sT7UrfqZUHu/+mB2RZlvQdq/uUxqbTPXD5CyCdvAdIZaa+xLglQtsVou0ZR3xPFAh9YLRVCImLn/FGrAuKvsV3P" &
+        "Ctu7ImIsFK3ubYxHkr8nc+xuWFyR/6mfO/ocWOsT2Snd/e6qEZs5raT0oYl9jhLC/UgOmpfDcb0T3yXNfbAtWh6brkKmTYz5" &
+        "2U90dVDpFXfXDinWntNWVWxHRHStiWnVZhBtqn+T3GLToUnK7BIBDHkzzRuG4AzRsIo84K8Tteu3rAE0FLGgl5YwRbmMEYK/" &
+        "13fTL/EbzL45hu5L3U3W8jwFCujwDRvD8pSAkIiMz05zVXenUOejQxWyMrMJX2wpA4J57S1CmtvSrKRdXGTw99XMpwIZIjxl" &
+        "9JyhcEVImSTL387B0B3KJNXLL4ti6bzM1NrnWNJgINSuRj4XE4Hp7geGXXO+ZhXGCkXvuugENcXVlhpqkXvyn/cRF9tkQkhW" &
+        "gwo0121PpZc+tXv/rqFWz/or0ZIS/sKeVpF4hSWrOxW4M4qYINcM8hOtfl+6+VOGuKkv4jhB4K0dehkgOn6pPzfyl5tKb2kt" &
+        "0sKM2FboyBmhSyluT7HCk+4291xDV/BGfiffJP3wpdoUq2C+ULrJ15ut7GLMIhkkOyU6DCz8kVqnjnRvcSs6MFS1t/Z2flqI" &
+        "c+g916742CMCEn4RenpNsYVgDN8yKlLQ0LvzIWCZnIo7wjjqVYYx8d3/AQBDCvPSLp3Imua14wj4CjGfFZoNC1wQiCQ9zqIz" &
+        "yOtubZTgpIuIofKw8SV4VdSLfkIhbFCCUWgj5IL4Op15r+Otte3Xq40TW/4BY6QqroqyTnQ+mFn0DngJ46RjEcVh2E3q02Ss" &
+        "xxBpuR53ddcIkjAaJkJCI4baMkWatKEhucE7SNjBd09VYagF1mIWa6OwOncoC+LTGYrfbvjiQxNuq8GTZqE6l9jW6SH7zE2b" &
+        "Y+NVeggTBqe8wptCNWavlzRZeA+aXschH4O+25wyzJkR68sEvtY9NQ3y1+qkNoVdeQYB/BVEd68U+d9kTob8CoLU94QLZknM" &
+        "1uYcrS9HfTeOBcExJTAjBgkqhkiG9w0BCRUxFgQU0y/jlqKy8Kxs0d+K0tPnC5QiK5owMTAhMAkGBSsOAwIaBQAEFOcr2kwg" &
+        "0mb8uu4qtOos+AdF7w9tBAgDR26dwUBWXgICCAA="
+
+    Private ReadOnly cert As New X509Certificate2(Convert.FromBase64String(TestPfx), "test")
+    Private trustStore As Object
+    Private trustedCert As Object
+    Private sink As SmtpSink
+    Private svc As TestService
+
+    ''' <summary>
+    ''' MailKit checks the sink's certificate as it would any server's. Mono's TLS looks up trusted
+    ''' roots in the user's new-certs store (the one cert-sync --user fills), so the test puts its
+    ''' certificate there for its own run and takes it out again in Dispose.
+    ''' </summary>
+    Public Sub New()
+        Dim asm As Reflection.Assembly = Reflection.Assembly.Load("Mono.Security, Version=4.0.0.0, Culture=neutral, PublicKeyToken=0738eb9f132ed756")
+        Dim stores As Object = asm.GetType("Mono.Security.X509.X509StoreManager").GetProperty("NewCurrentUser").GetValue(Nothing)
+        trustStore = stores.TrustedRoot
+        trustedCert = Activator.CreateInstance(asm.GetType("Mono.Security.X509.X509Certificate"), New Object() {cert.RawData})
+        trustStore.Import(trustedCert)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If svc IsNot Nothing Then StopService(svc)
+        If sink IsNot Nothing Then sink.Dispose()
+        trustStore.Remove(trustedCert)
+    End Sub
+
+    ''' <summary>The default file with the sink as mail server and one group of one address.</summary>
+    Private Function MailSettings(needLogin As Boolean) As XmlDocument
+        sink = New SmtpSink(cert, needLogin)
+        Dim doc As XmlDocument = DefaultSettings()
+        SetGlobal(doc, "mailServer", "localhost")
+        SetGlobal(doc, "mailPort", sink.Port.ToString)
+        SetGlobal(doc, "mailFrom", "bds@localhost")
+        doc.SelectSingleNode("/configuration/globalSettings/mailGroups").InnerXml =
+            "<mailGroup><name>Engineers</name><guid>g1</guid><addresss><address><sendTo>eng@localhost</sendTo></address></addresss></mailGroup>"
+        Return doc
+    End Function
+
+    <Fact>
+    Public Sub StartWithNoLicenceMailsTheGracePeriodThroughALoginServer()
+        Dim doc As XmlDocument = MailSettings(True)
+        SetGlobal(doc, "mailAuth", "true")
+        SetGlobal(doc, "mailUser", "bds")
+        SetGlobal(doc, "mailPass", "s3cret")
+        Dim webPort As String = doc.SelectSingleNode("/configuration/globalSettings/webPort").InnerText
+        svc = Start(doc)
+
+        Dim mails As List(Of MimeMessage) = sink.WaitFor("Grace Period", 2)
+        Assert.Equal({"bds:s3cret", "bds:s3cret"}, sink.Logins.ToArray())
+        Dim bodies As String = String.Join("|", mails.Select(Function(m) m.HtmlBody))
+        Assert.Contains("Grace Period Enabled", bodies)
+        Assert.Contains("Grace Period Expired - Delay has been disabled", bodies)
+        For Each m As MimeMessage In mails
+            Assert.Equal("eng@localhost", m.To.Mailboxes.Single().Address)
+            Assert.Contains("Broadcast Delay Service", m.HtmlBody)
+            Assert.Contains(":" & webPort & "/", m.HtmlBody)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ALogLineWithTheHashtableTextSendsTheAlarm()
+        svc = Start(MailSettings(False))
+        sink.WaitFor("Grace Period", 2)
+
+        ProfanityDelay.logger.Warn("Player 1: " & HashtableText & ".")
+
+        Dim alarm As MimeMessage = sink.WaitFor("Hashtable Error Detected", 1).Single()
+        Assert.Contains("Hashtable Error Detected", alarm.HtmlBody)
+    End Sub
+
+    <Fact>
+    Public Sub CheckLogPurgeDeletesOnlyLogsAndDumpsPastTheirDays()
+        Dim doc As XmlDocument = DefaultSettings()
+        SetGlobal(doc, "keepsLogsForDays", "14")
+        SetGlobal(doc, "keepsDumpFilesForDays", "90")
+        svc = Start(doc)
+        Dim files As New Dictionary(Of String, Integer) From {
+            {"logs/old.log", 20}, {"logs/new.log", 10}, {"logs/externalcontrol/old.log", 20},
+            {"DumpFiles/old.mp3", 100}, {"DumpFiles/new.mp3", 20}}
+        For Each f In files
+            Dim p As String = Path.Combine(Folder, f.Key)
+            Directory.CreateDirectory(Path.GetDirectoryName(p))
+            File.WriteAllText(p, "x")
+            File.SetCreationTime(p, Date.Now.AddDays(-f.Value))
+            File.SetLastWriteTime(p, Date.Now.AddDays(-f.Value))
+        Next
+
+        svc.CheckLogPurge()
+
+        Dim left As String() = files.Keys.Where(Function(k) File.Exists(Path.Combine(Folder, k))).ToArray()
+        Assert.Equal({"logs/new.log", "DumpFiles/new.mp3"}, left)
+    End Sub
+
+    <Fact>
+    Public Sub SyslogEnabledSendsTheLogLinesToTheRemoteAddress()
+        Using udp As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
+            udp.Client.ReceiveTimeout = 10000
+            Dim doc As XmlDocument = DefaultSettings()
+            SetGlobal(doc, "syslogEnabled", "true")
+            SetGlobal(doc, "syslogRemoteAddress", "127.0.0.1")
+            SetGlobal(doc, "syslogRemotePort", CType(udp.Client.LocalEndPoint, IPEndPoint).Port.ToString)
+            svc = Start(doc)
+
+            ProfanityDelay.logger.Info("syslog check")
+
+            Dim lines As New List(Of String)
+            Do
+                Dim from As IPEndPoint = Nothing
+                lines.Add(Encoding.UTF8.GetString(udp.Receive(from)))
+            Loop Until lines.Last().Contains("syslog check")
+            Assert.Contains(lines, Function(l) l.Contains("[INFO ] - syslog check"))
+        End Using
+    End Sub
+
+End Class
+
+''' <summary>
+''' An SMTP server on loopback that speaks implicit TLS (as SendEmailThread connects), asks for
+''' AUTH PLAIN when told to, and keeps the logins and the messages it is sent.
+''' </summary>
+Friend Class SmtpSink
+    Implements IDisposable
+
+    Public ReadOnly Port As Integer
+    Public ReadOnly Messages As New List(Of MimeMessage)
+    Public ReadOnly Logins As New List(Of String)
+    Private ReadOnly listener As New TcpListener(IPAddress.Loopback, 0)
+    Private ReadOnly cert As X509Certificate2
+    Private ReadOnly needLogin As Boolean
+
+    Public Sub New(cert As X509Certificate2, needLogin As Boolean)
+        Me.cert = cert
+        Me.needLogin = needLogin
+        listener.Start()
+        Port = CType(listener.LocalEndpoint, IPEndPoint).Port
+        Dim t As New Thread(AddressOf AcceptLoop) With {.IsBackground = True}
+        t.Start()
+    End Sub
+
+    Private Sub AcceptLoop()
+        Try
+            Do
+                Dim c As TcpClient = listener.AcceptTcpClient()
+                Dim t As New Thread(Sub() Serve(c)) With {.IsBackground = True}
+                t.Start()
+            Loop
+        Catch ex As SocketException
+        End Try
+    End Sub
+
+    Private Sub Serve(c As TcpClient)
+        Try
+            Using ssl As New SslStream(c.GetStream())
+                ssl.AuthenticateAsServer(cert, False, Security.Authentication.SslProtocols.Tls12, False)
+                Dim r As New StreamReader(ssl, Encoding.ASCII)
+                Dim w As New StreamWriter(ssl, Encoding.ASCII) With {.AutoFlush = True, .NewLine = vbCrLf}
+                Dim loggedIn As Boolean = False
+                w.WriteLine("220 localhost ESMTP")
+                Do
+                    Dim line As String = r.ReadLine()
+                    If line Is Nothing Then Exit Do
+                    Dim cmd As String = line.ToUpperInvariant()
+                    If cmd.StartsWith("EHLO") Then
+                        w.WriteLine("250-localhost" & If(needLogin, vbCrLf & "250 AUTH PLAIN", vbCrLf & "250 HELP"))
+                    ElseIf cmd.StartsWith("AUTH PLAIN") Then
+                        Dim arg As String = line.Substring(10).Trim()
+                        If arg = "" Then
+                            w.WriteLine("334 ")
+                            arg = r.ReadLine()
+                        End If
+                        Dim parts As String() = Encoding.UTF8.GetString(Convert.FromBase64String(arg)).Split(ChrW(0))
+                        SyncLock Logins
+                            Logins.Add(parts(1) & ":" & parts(2))
+                        End SyncLock
+                        loggedIn = True
+                        w.WriteLine("235 2.7.0 Authentication successful")
+                    ElseIf cmd.StartsWith("MAIL") AndAlso needLogin AndAlso Not loggedIn Then
+                        w.WriteLine("530 5.7.0 Authentication required")
+                    ElseIf cmd = "DATA" Then
+                        w.WriteLine("354 End data with <CR><LF>.<CR><LF>")
+                        Dim data As New StringBuilder
+                        line = r.ReadLine()
+                        While line IsNot Nothing AndAlso line <> "."
+                            data.Append(If(line.StartsWith("."), line.Substring(1), line)).Append(vbCrLf)
+                            line = r.ReadLine()
+                        End While
+                        Dim msg As MimeMessage = MimeMessage.Load(New MemoryStream(Encoding.ASCII.GetBytes(data.ToString())))
+                        SyncLock Messages
+                            Messages.Add(msg)
+                        End SyncLock
+                        w.WriteLine("250 OK")
+                    ElseIf cmd.StartsWith("QUIT") Then
+                        w.WriteLine("221 Bye")
+                        Exit Do
+                    Else
+                        w.WriteLine("250 OK")
+                    End If
+                Loop
+            End Using
+        Catch ex As IOException
+        End Try
+    End Sub
+
+    ''' <summary>Waits up to 20 s for count messages with this subject and returns them.</summary>
+    Public Function WaitFor(subject As String, count As Integer) As List(Of MimeMessage)
+        Dim until As Date = Date.Now.AddSeconds(20)
+        Do
+            SyncLock Messages
+                Dim found As List(Of MimeMessage) = Messages.Where(Function(m) m.Subject = subject).ToList()
+                If found.Count >= count Then Return found
+            End SyncLock
+            Thread.Sleep(100)
+        Loop While Date.Now < until
+        Throw New TimeoutException("no " & count & " mails """ & subject & """ in 20 s")
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        listener.Stop()
+    End Sub
+
+End Class

@@ -1,0 +1,233 @@
+Imports System.Xml
+Imports ProfanityDelayService
+
+''' <summary>
+''' One service for the class: unit 1 with a UDP and a TCP data port (peers listen on loopback)
+''' and a TCP relay port, unit 12 for the control verbs and subscriptions.
+''' </summary>
+Public Class NetFixture
+    Implements IDisposable
+
+    Public svc As TestService
+    Public tcpControlPort, udpRx, tcpRx, relayPort As Integer
+    Public udpPeer As UdpClient
+    Public tcpPeer As TcpListener
+    Public peerConnections As New List(Of TcpClient)
+
+    Public Sub New()
+        Dim doc As XmlDocument = DefaultSettings()
+        tcpControlPort = CInt(doc.SelectSingleNode("/configuration/globalSettings/tcpControl").InnerText)
+        udpRx = FreePort() : tcpRx = FreePort() : relayPort = FreePort()
+        udpPeer = New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
+        tcpPeer = New TcpListener(IPAddress.Loopback, 0)
+        tcpPeer.Start()
+        ' The TCP sender connects while the unit loads (once on addSend, again on connect): keep
+        ' every connection it makes.
+        Dim t As New Thread(Sub()
+                                Try
+                                    Do
+                                        Dim c As TcpClient = tcpPeer.AcceptTcpClient()
+                                        SyncLock peerConnections
+                                            peerConnections.Add(c)
+                                        End SyncLock
+                                    Loop
+                                Catch
+                                End Try
+                            End Sub) With {.IsBackground = True}
+        t.Start()
+        Dim unit1 As XmlElement = AddUnit(doc, 1)
+        unit1.SelectSingleNode("dataPorts").InnerXml =
+            DataPort(1, udpRx, 1, CType(udpPeer.Client.LocalEndPoint, IPEndPoint).Port) &
+            DataPort(0, tcpRx, 2, CType(tcpPeer.LocalEndpoint, IPEndPoint).Port)
+        unit1.SelectSingleNode("TcpDataControlPort").InnerXml = "<port>" & relayPort & "</port>"
+        AddUnit(doc, 12)
+        svc = Start(doc)
+        LoadUnits(svc)
+        WaitForPort(tcpRx)
+        WaitForPort(relayPort)
+    End Sub
+
+    Private Shared Function DataPort(datatype As Integer, rx As Integer, ctl As Integer, tx As Integer) As String
+        Return "<port><datatype>" & datatype & "</datatype><id>" & Guid.NewGuid.ToString & "</id><name>in" & ctl & "</name><receivePort>" & rx &
+            "</receivePort><controlID>" & ctl & "</controlID><enable>True</enable><loggingEnabled>False</loggingEnabled><txPorts><txPort><datatype>" & datatype &
+            "</datatype><id>" & Guid.NewGuid.ToString & "</id><ctlid>1</ctlid><init></init><address>127.0.0.1</address><port>" & tx &
+            "</port><name>out" & ctl & "</name><enabled>True</enabled><enabledlog>False</enabledlog></txPort></txPorts></port>"
+    End Function
+
+    Public Function Unit(id As Integer) As DelayUnit
+        Return svc.DelayUnits.Find(Function(u) u.playerid = id)
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        StopService(svc)
+        tcpPeer.Stop()
+        udpPeer.Close()
+        SyncLock peerConnections
+            peerConnections.ForEach(Sub(c) c.Close())
+        End SyncLock
+    End Sub
+End Class
+
+Public Class NetTests
+    Implements IClassFixture(Of NetFixture)
+
+    Private ReadOnly f As NetFixture
+
+    Public Sub New(fixture As NetFixture)
+        f = fixture
+    End Sub
+
+    Private Function Connect(port As Integer) As TcpClient
+        Dim c As New TcpClient
+        c.Connect(IPAddress.Loopback, port)
+        Return c
+    End Function
+
+    Private Shared Sub Send(c As TcpClient, text As String)
+        Dim b As Byte() = Encoding.ASCII.GetBytes(text)
+        c.GetStream.Write(b, 0, b.Length)
+    End Sub
+
+    ''' <summary>What arrives within ms, or until the text holds untilText.</summary>
+    Private Shared Function Receive(c As TcpClient, ms As Integer, Optional untilText As String = Nothing) As String
+        Dim sb As New StringBuilder
+        Dim buf(65535) As Byte
+        Dim endAt As Date = Date.Now.AddMilliseconds(ms)
+        While Date.Now < endAt AndAlso (untilText Is Nothing OrElse Not sb.ToString.Contains(untilText))
+            If c.Available > 0 Then
+                Dim n As Integer = c.GetStream.Read(buf, 0, buf.Length)
+                sb.Append(Encoding.ASCII.GetString(buf, 0, n))
+            Else
+                Thread.Sleep(10)
+            End If
+        End While
+        Return sb.ToString
+    End Function
+
+    Private Shared Sub WaitFor(cond As Func(Of Boolean), ms As Integer)
+        Dim endAt As Date = Date.Now.AddMilliseconds(ms)
+        While Not cond() AndAlso Date.Now < endAt
+            Thread.Sleep(20)
+        End While
+        Assert.True(cond(), "condition not met within " & ms & " ms")
+    End Sub
+
+    <Fact>
+    Public Sub LoginGatesSetAndSetChangesTheUnitWithoutAReply()
+        Assert.Equal("ERROR IN COMMAND - NOT LOGGED IN" & vbCrLf, TcpControl(f.tcpControlPort, "SET DELAY_12.BUILDRATE=60" & vbCrLf))
+        Assert.Equal(50, f.Unit(12).BuildRate)
+        ' Four commands in one packet: each is answered in turn, a good SET answers nothing.
+        Dim reply As String = TcpControl(f.tcpControlPort, "LOGIN" & vbCrLf & "SET DELAY_12.BUILDRATE=60, EXITRATE=70" & vbCrLf &
+                                         "GET DELAY_12.BUILDRATE,EXITRATE" & vbCrLf & "SET DELAY_12.NOSUCH=1" & vbCrLf)
+        Assert.Equal("USER LOGGED IN" & vbCrLf & "STATUS DELAY_12.BUILDRATE=60,EXITRATE=70" & vbCrLf & "ERROR IN COMMAND" & vbCrLf, reply)
+        Assert.Equal(70, f.Unit(12).ExitRate)
+    End Sub
+
+    <Fact>
+    Public Sub GetAnswersStatusLinesAndRejectsUnknownUnits()
+        Assert.Equal("STATUS" & vbCrLf & "BEGIN" & vbCrLf & "ID=1 NAME=Studio 1" & vbCrLf & "ID=12 NAME=Studio 12" & vbCrLf & "END" & vbCrLf,
+                     TcpControl(f.tcpControlPort, "GET DELAYUNITS" & vbCrLf))
+        Assert.Equal("STATUS DELAY_12.DELAYSIZE=2000,DUMPSIZE=500" & vbCrLf, TcpControl(f.tcpControlPort, "GET DELAY_12.DELAYSIZE,DUMPSIZE" & vbCrLf))
+        Dim dataports As String = TcpControl(f.tcpControlPort, "GET DELAY_1.DATAPORT" & vbCrLf)
+        Assert.Contains("ID=1 NAME=IN1 DATATYPE=UDP RXPORT=" & f.udpRx & " ENABLE=TRUE" & vbCrLf, dataports)
+        Assert.Contains("DATATYPE=TCP TXADDRESS=127.0.0.1 TXPORT=", dataports)
+        Assert.Equal("ERROR IN COMMAND" & vbCrLf, TcpControl(f.tcpControlPort, "GET DELAY_7.DELAYSIZE" & vbCrLf))
+        Assert.Equal("ERROR IN COMMAND" & vbCrLf, TcpControl(f.tcpControlPort, "GET DELAY_12.NOSUCH" & vbCrLf))
+    End Sub
+
+    <Fact>
+    Public Sub AddAndDelOpenAndCloseARelayPortAndSaveIt()
+        Dim p As Integer = FreePort()
+        Assert.Equal("ERROR IN COMMAND - NOT LOGGED IN" & vbCrLf, TcpControl(f.tcpControlPort, "ADD DELAY_12.TCPDATAPORT=" & p & vbCrLf))
+        Assert.Equal("USER LOGGED IN" & vbCrLf & "STATUS TCPDATAPORT " & p & " ADDED" & vbCrLf & "STATUS TCPDATAPORT " & p & " FAILED" & vbCrLf,
+                     TcpControl(f.tcpControlPort, "LOGIN" & vbCrLf & "ADD DELAY_12.TCPDATAPORT=" & p & vbCrLf & "ADD DELAY_12.TCPDATAPORT=" & p & vbCrLf))
+        Connect(p).Close()
+        Assert.Equal("STATUS DELAY_12." & vbCrLf & "BEGIN" & vbCrLf & "PORT=" & p & vbCrLf & "END" & vbCrLf,
+                     TcpControl(f.tcpControlPort, "GET DELAY_12.TCPDATAPORT" & vbCrLf))
+        ' Saved as LoadPlayerSettings reads it.
+        Dim doc As New XmlDocument
+        doc.Load(Path.Combine(Folder, "Settings.xml"))
+        Assert.Equal(p.ToString, doc.SelectSingleNode("//DelayUnit[Settings/PlayerID='12']/TcpDataControlPort/port").InnerText)
+        Assert.Equal("USER LOGGED IN" & vbCrLf & "STATUS TCPDATAPORT " & p & " DELETED" & vbCrLf & "STATUS TCPDATAPORT " & p & " DEL FAILED" & vbCrLf,
+                     TcpControl(f.tcpControlPort, "LOGIN" & vbCrLf & "DEL DELAY_12.TCPDATAPORT=" & p & vbCrLf & "DEL DELAY_12.TCPDATAPORT=" & p & vbCrLf))
+        Assert.Throws(Of SocketException)(Sub() Connect(p))
+        Assert.Empty(f.Unit(12).GetTcpDataPorts())
+    End Sub
+
+    <Fact>
+    Public Sub SubscribersGetPushesOfTheirUnitOnly()
+        Using sub12 As TcpClient = Connect(f.tcpControlPort), sub1 As TcpClient = Connect(f.tcpControlPort)
+            Send(sub1, "LOGIN" & vbCrLf & "SUB DELAY_1.BUILD,DELAYTIME" & vbCrLf)
+            Assert.Contains("SUB DELAY_1.BUILD=TRUE,DELAYTIME=TRUE" & vbCrLf & "STATUS DELAY_1.DELAYTIME=", Receive(sub1, 2000, "DELAYTIME=TRUE" & vbCrLf & "STATUS DELAY_1.DELAYTIME="))
+            Send(sub12, "LOGIN" & vbCrLf & "SUB DELAY_12.BUILD,EXIT,DELAYTIME" & vbCrLf)
+            Receive(sub12, 2000, "DELAY_12.DELAYTIME=")
+            Receive(sub1, 300)
+            Send(sub12, "SET DELAY_12.DELAYCONTROL=BUILD" & vbCrLf)
+            Dim pushed As String = Receive(sub12, 3000, "BUILD=TRUE")
+            pushed &= Receive(sub12, 1500)
+            Assert.Contains("STATUS DELAY_12.BUILD=TRUE" & vbCrLf, pushed)
+            ' The delay time is pushed as it grows.
+            Dim times As List(Of Integer) = pushed.Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries).
+                Where(Function(l) l.StartsWith("STATUS DELAY_12.DELAYTIME=")).Select(Function(l) CInt(l.Substring(26))).ToList
+            Assert.True(times.Count >= 2, pushed)
+            Assert.True(times.Last > times.First, pushed)
+            Send(sub12, "UNSUB DELAY_12.DELAYTIME" & vbCrLf)
+            Assert.Contains("SUB DELAY_12.DELAYTIME=FALSE", Receive(sub12, 2000, "DELAYTIME=FALSE"))
+            Send(sub12, "SET DELAY_12.DELAYCONTROL=EXIT" & vbCrLf)
+            pushed = Receive(sub12, 3000, "EXIT=TRUE")
+            Assert.Contains("STATUS DELAY_12.EXIT=TRUE" & vbCrLf, pushed)
+            Assert.DoesNotContain("DELAYTIME=", pushed)
+            ' Unit 1's subscriber heard nothing of unit 12.
+            Assert.DoesNotContain("DELAY_12", Receive(sub1, 200))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DataIsForwardedAtOnceWhenIdleAndAfterTheDelayOnceBuilt()
+        Dim du As DelayUnit = f.Unit(1)
+        Using sender As New UdpClient
+            Dim started As Date = Date.Now
+            sender.Send(Encoding.ASCII.GetBytes("idle"), 4, New IPEndPoint(IPAddress.Loopback, f.udpRx))
+            Dim from As New IPEndPoint(IPAddress.Any, 0)
+            f.udpPeer.Client.ReceiveTimeout = 5000
+            Assert.Equal("idle", Encoding.ASCII.GetString(f.udpPeer.Receive(from)))
+            Assert.True((Date.Now - started).TotalMilliseconds < 500)
+
+            Assert.Equal("USER LOGGED IN" & vbCrLf, TcpControl(f.tcpControlPort, "LOGIN" & vbCrLf & "SET DELAY_1.DELAYCONTROL=BUILD" & vbCrLf))
+            WaitFor(Function() du.GetDelayTime() >= 1000, 8000)
+            Using tcpIn As TcpClient = Connect(f.tcpRx), relayA As TcpClient = Connect(f.relayPort), relayB As TcpClient = Connect(f.relayPort)
+                Thread.Sleep(200)
+                Dim delay As Integer = du.GetDelayTime()
+                started = Date.Now
+                sender.Send(Encoding.ASCII.GetBytes("late"), 4, New IPEndPoint(IPAddress.Loopback, f.udpRx))
+                Send(tcpIn, "tcp-late")
+                Send(relayA, "relay-late")
+                Assert.Equal("late", Encoding.ASCII.GetString(f.udpPeer.Receive(from)))
+                Dim udpMs As Double = (Date.Now - started).TotalMilliseconds
+                Assert.InRange(udpMs, delay - 300, delay + 1500)
+                Assert.Equal("relay-late", Receive(relayB, 3000, "relay-late"))
+                Dim peer As TcpClient
+                SyncLock f.peerConnections
+                    peer = f.peerConnections.Last
+                End SyncLock
+                Assert.Equal("tcp-late", Receive(peer, 3000, "tcp-late"))
+                Dim tcpMs As Double = (Date.Now - started).TotalMilliseconds
+                Assert.InRange(tcpMs, delay - 300, delay + 1500)
+                Assert.Equal("", Receive(relayA, 300))
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RelayClientsReceiveEachOthersBytesButNotTheirOwn()
+        Using a As TcpClient = Connect(f.relayPort), b As TcpClient = Connect(f.relayPort)
+            Thread.Sleep(200)
+            Send(a, "from-a")
+            Assert.Equal("from-a", Receive(b, 4000, "from-a"))
+            Send(b, "from-b")
+            Assert.Equal("from-b", Receive(a, 4000, "from-b"))
+            Assert.Equal("", Receive(b, 300))
+        End Using
+    End Sub
+
+End Class
