@@ -20,10 +20,14 @@ Public Class SettingsTests
             "<blade><address>127.0.0.1</address><guid>b1</guid><name>One</name></blade><blade><address>127.0.0.2</address><guid>b2</guid><name>Two</name></blade>"
         doc.SelectSingleNode("/configuration/globalSettings/mailGroups").InnerXml =
             "<mailGroup><name>Night</name><guid>g1</guid><addresss><address><sendTo>a@localhost</sendTo><sendPreAudio>True</sendPreAudio><sendPostAudio>False</sendPostAudio></address></addresss></mailGroup>"
+        Dim socketPort As XmlNode = doc.SelectSingleNode("/configuration/globalSettings/websocketPort")
+        socketPort.ParentNode.RemoveChild(socketPort)
         Dim svc As TestService = Start(doc)
         Dim file As String = Path.Combine(Folder, "Settings.xml")
         Try
             Dim before As Dictionary(Of String, String) = Globals(file)
+            svc.keepsLogsForDays = 3
+            before("keepsLogsForDays") = "3"
             svc.SaveSettings()
             Dim after As Dictionary(Of String, String) = Globals(file)
             For Each pair In before
