@@ -45,6 +45,10 @@ Partial Public Class Http
         Me.sortingoptions = sorting
         Me.axiagpio = axiagpio
         Me.useSsl = useSSL
+        ' The server answers from Start() on, before the caller's initializer sets these again.
+        Me.db = sorting.db
+        Me.EPLicence = ProfanityDelay.EPLicence
+        Me.cssTheme = sorting.webTheme
         Http.serverCertificate = cert
 
         ' HTTPS is used only when the flag is set and a certificate was supplied; otherwise the
@@ -140,7 +144,8 @@ Partial Public Class Http
         Dim collection = Me.db.GetCollection(Of RPCookie)("cookies")
         ' LiteDB builds the index on the first call; later calls leave it as it is.
         collection.EnsureIndex(Function(x) x.SessionID)
-        Dim matched As IEnumerable(Of RPCookie) = collection.Find(Function(x) x.SessionID.Equals(header.cookie("JSESSIONID").Value))
+        Dim sessionid As String = header.cookie("JSESSIONID").Value
+        Dim matched As IEnumerable(Of RPCookie) = collection.Find(Function(x) x.SessionID.Equals(sessionid))
         If matched IsNot Nothing And matched.Count > 0 Then
             collection.Delete(matched(0).Id)
         End If

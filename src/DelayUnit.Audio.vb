@@ -330,6 +330,9 @@ Partial Public Class DelayUnit
             PingPongDelayBuffer.PlayBackSpeed = 1.0
             _delayState._state = DelayState.State.IDLE
 
+            ' Meters read MinDb until audio passes them.
+            inLeftDB = CInt(MinDb) : inRightDB = CInt(MinDb) : outLeftDB = CInt(MinDb) : outRightDB = CInt(MinDb)
+            postCensorOutLeftDB = CInt(MinDb) : postCensorOutRightDB = CInt(MinDb)
             _waveindirect = New BufferedWaveProvider(_globalWaveFormat) With {.DiscardOnBufferOverflow = True}
             _predelaymeter = New SampleChannel(_waveindirect)
             AddHandler _predelaymeter.PreVolumeMeter, AddressOf PreDelayMeter

@@ -15,6 +15,7 @@ Partial Public Class DelayUnit
     Private _exitOverlap As Boolean
     Private _coughRebuild As Boolean
     Private _externalFillOn As Boolean
+    Private _fillInput As ccMixerInput
     Private Const ExternalMixerInputName As String = "external"
 
     Public Sub BuildDelay()
@@ -124,6 +125,8 @@ Partial Public Class DelayUnit
                 startBuild(False)
             ElseIf all AndAlso _delayState._state <> DelayState.State.IDLE Then
                 StopFill()
+                ' A rollout under way ends too: the active buffer takes the input again.
+                PingPongDelayBuffer.TurnOffInActiveBuffer(True)
                 PingPongDelayBuffer.PlayBackSpeed = 1
                 SetDelayState(DelayState.State.IDLE)
             End If
@@ -140,21 +143,23 @@ Partial Public Class DelayUnit
         Dim state = _delayState._state
         If state <> DelayState.State.BUILDING AndAlso state <> DelayState.State.EXITING Then Exit Sub
         SyncLock _controlLock
-            ' The block just added is still in the buffer when this runs.
+            ' The block just added is still in the buffer when this runs: the delay once it has
+            ' been read out is one block less.
             Dim blockms As Double = count * 1000.0 / pp.WaveFormat.AverageBytesPerSecond
             Select Case _delayState._state
                 Case DelayState.State.BUILDING
                     If _activeBuildMode = BuildModeType.DELAYBUILDMODE.PREROLL Then
-                        If pp.BufferedDurationInActiveBuffer.TotalMilliseconds >= DelaySize Then
+                        If pp.BufferedDurationInActiveBuffer.TotalMilliseconds >= DelaySize + blockms Then
                             pp.ToggleActiveBuffer()
                             EndBuild()
                         End If
-                    ElseIf pp.totalSamples >= DelaySize Then
+                    ElseIf pp.totalSamples >= DelaySize + blockms Then
                         EndBuild()
                     End If
                 Case DelayState.State.EXITING
                     If _activeExitMode = ExitModeType.DELAYEXITMODE.COMPRESS Then
-                        If pp.totalSamples <= blockms + 20 Then
+                        ' Done once the block just added is all that is left.
+                        If pp.totalSamples <= blockms + 1 Then
                             pp.PlayBackSpeed = 1
                             SetDelayState(DelayState.State.IDLE)
                         End If
@@ -227,15 +232,12 @@ Partial Public Class DelayUnit
     End Sub
 
     ''' <summary>
-    ''' Status outputs leave through statusDispatcher when there is one, so the audio thread that
+    ''' Status outputs leave in order through the unit's statusDispatcher, so the audio thread that
     ''' ends a build or an exit never waits on a peer.
     ''' </summary>
     Private Sub SendStatus(ByVal send As Action)
-        If Not statusDispatcher Is Nothing Then
-            statusDispatcher.Post(send)
-        Else
-            send()
-        End If
+        If statusDispatcher Is Nothing Then statusDispatcher = New StatusDispatcher("DelayUnit_" & playerid, logger)
+        statusDispatcher.Post(send)
     End Sub
 
 #Region "Fill audio"
@@ -260,7 +262,8 @@ Partial Public Class DelayUnit
             reader = New AudioFileReader(file)
             fillControl = New VarispeedSampleProvider(FitFormat(reader, _mixer.WaveFormat), If(WaveOutMode = WaveOutputMode.ASIO, 10, 100), New SoundTouchProfile(True, False), "fill", False)
             fillControl.PlaybackRate2 = 1
-            _mixer.AddMixerInput(fillControl, True, "fill", False)
+            _fillInput = New ccMixerInput(fillControl, "fill", False) With {.ChannelActive = True}
+            _mixer.AddMixerInput(_fillInput)
             previousDelayFillAsset = file
             logger.Info("DelayUnit_" & playerid & " fill audio: " & file)
         Catch ex As Exception
@@ -273,7 +276,11 @@ Partial Public Class DelayUnit
             If Not _mixer Is Nothing Then _mixer.TurnOffMixerInput(ExternalMixerInputName)
             _externalFillOn = False
         End If
-        If Not _mixer Is Nothing Then _mixer.RemoveInputByName("fill")
+        ' Removed under the mixer's lock, so no read is using the file when it closes.
+        If Not _fillInput Is Nothing Then
+            _mixer.RemoveMixerInput(_fillInput)
+            _fillInput = Nothing
+        End If
         If Not reader Is Nothing Then
             reader.Dispose()
             reader = Nothing
@@ -400,9 +407,6 @@ Partial Public Class DelayUnit
         ' While an INSERT build holds the output, what is live now airs DelaySize later.
         If _delayState._state = DelayState.State.BUILDING AndAlso PingPongDelayBuffer.PlayBackSpeed = 0 Then delayms = DelaySize
         Dim fire As DateTime = time.AddMilliseconds(delayms + offsetMS)
-        If value = True Then
-            globalcensorontime = New CensorTiming(delayms, offsetMS, time, fire, True)
-        End If
         Dim wait As Double = (fire - DateTime.Now).TotalMilliseconds
         If wait < 1 Then
             CallByName(obj, propName, CallType.Let, value)
@@ -410,7 +414,6 @@ Partial Public Class DelayUnit
         End If
         Dim t As New DelayedCommandTimer(obj, propName, value) With {.Interval = wait, .AutoReset = False}
         AddHandler t.Elapsed, AddressOf DelayedCommandElapsed
-        If commandtimerList Is Nothing Then commandtimerList = New List(Of DelayedCommandTimer)
         SyncLock commandtimerList
             commandtimerList.Add(t)
         End SyncLock

@@ -27,7 +27,7 @@ Partial Public Class DelayUnit
             End If
         Next
         subscriptionState = _delayState._state
-        subscriptionTimer = New Timers.Timer(SubscriptionIntervalMs) With {.AutoReset = True}
+        subscriptionTimer = New Timers.Timer(SubscriptionIntervalMs) With {.AutoReset = False}
         AddHandler subscriptionTimer.Elapsed, AddressOf SubscriptionTick
         subscriptionTimer.Start()
     End Sub
@@ -77,6 +77,14 @@ Partial Public Class DelayUnit
             End If
         Catch ex As Exception
         End Try
+        ' One tick at a time: a client that is slow to take its line delays the next tick.
+        Dim t As Timers.Timer = subscriptionTimer
+        If Not t Is Nothing Then
+            Try
+                t.Start()
+            Catch ex As ObjectDisposedException
+            End Try
+        End If
     End Sub
 
     Private Sub PushSubscription(subclass As String, key As String, value As String, always As Boolean)

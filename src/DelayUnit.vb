@@ -510,7 +510,7 @@ Partial Public Class DelayUnit
                 _ExtwaveinDeviceIndex = GetWaveInDeviceIndex(value)
 
             ElseIf WaveOutMode = WaveOutputMode.ASIO Then
-                ' The ASIO lookup matches by name. When it finds a device, it sets both the index
+                ' The ASIO lookup matches by name or ID. When it finds a device, it sets both the index
                 ' and asioextinputoffset. When nothing matches, both keep their previous values.
                 Dim dev As WaveOutOptions = asioinputs.Find(Function(s) s.FriendlyName = value OrElse s.ID = value)
                 If Not dev Is Nothing Then

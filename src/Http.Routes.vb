@@ -9,7 +9,7 @@ Imports WebSocketSharp.Server
 Partial Public Class Http
 
     ' Posted values that may be empty; every other posted value is required.
-    Private Shared ReadOnly optionalFields As String() = {"mailUser", "mailPass", "mailFrom", "sslCertPath", "sslCertPass", "DefaultFillFile", "emailGroup", "password"}
+    Private Shared ReadOnly optionalFields As String() = {"mailUser", "mailPass", "mailFrom", "sslCertPath", "sslCertPass", "DefaultFillFile", "emailGroup"}
     Private Shared ReadOnly numericFields As String() = {"webPort", "webTheme", "keepsLogsForDays", "keepsDumpFilesForDays", "defaultEncodingRate", "mailPort", "syslogRemotePort",
         "delaysize", "dumpsize", "offset", "buildrate", "exitrate", "censorfrequency", "censoramplitude", "precensoroffsettimems", "postcensoroffsettimems",
         "rolloutoffset", "censorunderfill", "censoroverfill"}

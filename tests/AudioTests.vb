@@ -107,10 +107,10 @@ Public Class AudioTests
             Assert.True(m.Success, reply)
             ' within one 10 ms buffer: the callback may be between input and output
             Assert.InRange(CInt(m.Groups(1).Value), delayMs - 10, delayMs + 10)
-            ' Noise of peak 0.5 reads about -6 dB in and out; the silent channels read MinDb (-60)
+            ' Noise of peak 0.5 reads about -6 dB in and out
             Assert.InRange(u1.inLeftDB, -8, -5)
             Assert.InRange(u1.outRightDB, -8, -5)
-            Assert.Equal(-60, units.Find(Function(u) u.playerid = 2).postCensorOutLeftDB)
+            Assert.InRange(units.Find(Function(u) u.playerid = 2).inRightDB, -8, -5)
         Finally
             StopService(svc)
             File.Delete(Path.Combine(Folder, "asio-in.wav"))
@@ -193,7 +193,7 @@ Public Class AudioTests
             u.PostCough = True
             u.AddSamples(ToBytes(Noise(1, 960, 4)(0)), 3840)
             u.GetOutput().Read(o, 0, 960)
-            Assert.True(o.Take(960).All(Function(s) s = 0), String.Join(",", o.Take(20)) & " pc=" & u.PostCough & " cp=" & u.CensorPost)
+            Assert.True(o.Take(960).All(Function(s) s = 0), String.Join(",", o.Take(960).Where(Function(s) s <> 0).Take(5)))
         Finally
             u.StopDelayUnit()
         End Try

@@ -90,11 +90,12 @@ Public Class ControlTests
     Private Function MeasuredDelay(outs As List(Of Single())) As Integer
         Dim idx As Integer = MarkerIndex(outs.Last()(Block - 1))
         Assert.NotEqual(-1, idx)
-        Return (((inputIndex - 1) Mod 400) - idx + 400) Mod 400 * 10
+        Return ((((inputIndex - 1) Mod 400) - idx + 400) Mod 400) * 10
     End Function
 
+    ''' <summary>The input blocks the output played, leaving out the censor tone's blocks.</summary>
     Private Shared Function Heard(outs As IEnumerable(Of Single())) As HashSet(Of Integer)
-        Return New HashSet(Of Integer)(outs.SelectMany(Function(o) o).Select(AddressOf MarkerIndex))
+        Return New HashSet(Of Integer)(outs.Where(Function(o) Not IsTone(o)).SelectMany(Function(o) o).Select(AddressOf MarkerIndex))
     End Function
 
     Private Shared Function IsTone(o As Single()) As Boolean
@@ -110,9 +111,9 @@ Public Class ControlTests
 
     <Fact>
     Public Sub BuildInsertPlaysTheFillFileUntilTheDelayIsBuilt()
-        Dim fillDir As String = Path.Combine(TestHost.Folder, "fillfiles")
-        Directory.CreateDirectory(fillDir)
-        Using w As New WaveFileWriter(Path.Combine(fillDir, "control-fill.wav"), WaveFormat.CreateIeeeFloatWaveFormat(48000, 2))
+        Dim fillFile As String = Path.Combine(TestHost.Folder, "fillfiles", "control-fill.wav")
+        Directory.CreateDirectory(Path.GetDirectoryName(fillFile))
+        Using w As New WaveFileWriter(fillFile, WaveFormat.CreateIeeeFloatWaveFormat(48000, 2))
             Dim fill(96000 * 2 - 1) As Single
             For i As Integer = 0 To fill.Length - 1
                 fill(i) = -0.5F
@@ -123,6 +124,9 @@ Public Class ControlTests
         du.BuildMode.FillDelayFillAudio = True
         du._defaultfillfile = "control-fill.wav"
         Assert.True(MeasuredDelay(Pump(du, 20)) <= 10)
+        Dim ember As New List(Of String), web As New List(Of String)
+        AddHandler du.UpdateEmber, Sub(unit, control, value) ember.Add(CType(control, AxiaStatus.Status).ToString & "=" & value.ToString)
+        AddHandler du.BroadcastMessage, Sub(m) web.Add(m)
 
         du.BuildDelay()
         Assert.Equal(DelayState.State.BUILDING, du.DelayStatus)
@@ -135,6 +139,18 @@ Public Class ControlTests
         Assert.True(du.DelaySafe)
         Assert.InRange(du.totalSamples, 1000, 1030)
         Assert.InRange(MeasuredDelay(Pump(du, 20)), 990, 1030)
+        ' Each state change reaches the status outputs and the web, in order.
+        Dim until As Date = Date.Now.AddSeconds(3)
+        While web.Count < 2 AndAlso Date.Now < until
+            Thread.Sleep(20)
+        End While
+        Assert.True(ember.IndexOf("build=True") < ember.IndexOf("build=False"))
+        Assert.True(ember.IndexOf("build=False") < ember.IndexOf("indelay=True"))
+        Assert.Contains("delayfull=True", ember)
+        Assert.Equal(2, web.Count)
+        Assert.Contains("building", web(0))
+        Assert.Contains("in_delay", web(1))
+        File.Delete(fillFile)
     End Sub
 
     <Fact>
@@ -148,7 +164,8 @@ Public Class ControlTests
         Dim outs = Pump(du, 300, until:=Function() du.DelayStatus = DelayState.State.IDLE)
         Assert.Equal(DelayState.State.IDLE, du.DelayStatus)
         Assert.InRange(outs.Count, 180, 220) ' 1000 ms gone at 0.5 ms a ms
-        Assert.True(MeasuredDelay(Pump(du, 10)) <= 30)
+        Assert.InRange(du.totalSamples, 0, 1)
+        Assert.True(MeasuredDelay(Pump(du, 10)) <= 10)
 
         BuildToSize(du)
         du.ExitMode.ExitMode = ExitModeType.DELAYEXITMODE.ROLLOUT
@@ -159,8 +176,8 @@ Public Class ControlTests
         Assert.InRange(outs.Count, 95, 110) ' the delay plays out at normal speed
         ' What came in during the rollout, up to the overlap, never airs.
         Assert.Empty(Heard(outs).Intersect(Enumerable.Range(liveFrom + 2, 85).Select(Function(i) i Mod 400)))
-        Assert.True(MeasuredDelay(Pump(du, 10)) <= 30)
-        Assert.InRange(du.totalSamples, 0, 30)
+        Assert.True(MeasuredDelay(Pump(du, 10)) <= 10)
+        Assert.InRange(du.totalSamples, 0, 10)
     End Sub
 
     <Fact>
@@ -271,9 +288,9 @@ Public Class ControlTests
         Dim sink As New SmtpSink(cert, False)
         Dim memory As New Appender.MemoryAppender
         Config.BasicConfigurator.Configure(memory)
+        Dim dir As String = Path.Combine(TestHost.Folder, "control-dumps")
+        If Directory.Exists(dir) Then Directory.Delete(dir, True)
         Try
-            Dim dir As String = Path.Combine(TestHost.Folder, "control-dumps")
-            If Directory.Exists(dir) Then Directory.Delete(dir, True)
             Dim group As New EmailGroup("Engineers", "g1")
             group.Add("eng@localhost")
             group.Add("post-only@localhost", False, True)
@@ -319,6 +336,7 @@ Public Class ControlTests
             Assert.Contains(memory.GetEvents(), Function(e) e.RenderedMessage.Contains("email group") AndAlso e.RenderedMessage.Contains("unknown"))
         Finally
             LogManager.ResetConfiguration()
+            If Directory.Exists(dir) Then Directory.Delete(dir, True)
             sink.Dispose()
             mt.Dispose()
         End Try

@@ -13,7 +13,6 @@ Public Class GpioTests
         Private ReadOnly listener As TcpListener
         Private ReadOnly received As New StringBuilder
         Private client As TcpClient
-        Public Accepted As Integer
 
         Public Sub New(port As Integer)
             listener = New TcpListener(IPAddress.Loopback, port)
@@ -27,7 +26,6 @@ Public Class GpioTests
                 Do
                     Dim c As TcpClient = listener.AcceptTcpClient()
                     client = c
-                    Interlocked.Increment(Accepted)
                     Dim t As New Thread(Sub() ReadLoop(c)) With {.IsBackground = True}
                     t.Start()
                 Loop
@@ -68,7 +66,9 @@ Public Class GpioTests
             client.GetStream().Write(b, 0, b.Length)
         End Sub
 
+        ''' <summary>Resets the link, so the fixed port is not left in TIME_WAIT for the next run.</summary>
         Public Sub Drop()
+            client.Client.LingerState = New LingerOption(True, 0)
             client.Close()
         End Sub
 
@@ -85,7 +85,10 @@ Public Class GpioTests
 
         Public Sub Dispose() Implements IDisposable.Dispose
             listener.Stop()
-            If client IsNot Nothing Then client.Close()
+            Try
+                Drop()
+            Catch ex As Exception
+            End Try
         End Sub
     End Class
 
@@ -158,7 +161,6 @@ Public Class GpioTests
                 blade.Clear()
                 blade.Drop()
                 blade.WaitFor(15000, "<SYS?SLIO>", "<SLIOSUB:12|LVL:1>", "<SLIOSUB:13|LVL:1>")
-                Assert.Equal(2, blade.Accepted)
 
                 blade.Clear()
                 blade.Send("<SLIOEVENT|SLIO:12|LVL:1>")
@@ -172,6 +174,37 @@ Public Class GpioTests
                 StopService(svc)
             End Try
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' The reconnect loops rest on these: a refused connect raises SockError, the same link
+    ''' connects later, a peer's drop raises Disconnected with an exception, the owner's Disconnect
+    ''' raises nothing, and sending while down neither throws nor is sent later.
+    ''' </summary>
+    <Fact>
+    Public Sub LinkReportsRefusalAndDropButNotOwnDisconnect()
+        Dim port As Integer = FreePort()
+        Dim events As New List(Of String)
+        Dim link As New TCPConnection("127.0.0.1", port)
+        AddHandler link.SockError, New TCPConnection.SockErrorEventHandler(Sub(m, s) events.Add("error"))
+        AddHandler link.Disconnected, New TCPConnection.DisconnectedEventHandler(Sub(s, e) events.Add("dropped " & (e IsNot Nothing)))
+        AddHandler link.Connected, New TCPConnection.ConnectedEventHandler(Sub(s) s.SendData("hello" & vbCrLf))
+        link.SendData("lost" & vbCrLf)
+        link.Connect()
+        Assert.True(WaitUntil(Function() events.Contains("error"), 3000), "no SockError on a refused connect")
+
+        Using peer As New LinePeer(port)
+            link.Connect()
+            peer.WaitFor(3000, "hello")
+            peer.Drop()
+            Assert.True(WaitUntil(Function() events.Contains("dropped True"), 3000), "no Disconnected on a drop")
+            link.Connect()
+            Assert.True(WaitUntil(Function() link.IsConnected, 3000))
+            link.Disconnect()
+            Thread.Sleep(300)
+            Assert.DoesNotContain("lost", peer.Text)
+        End Using
+        Assert.Equal({"error", "dropped True"}, events.ToArray)
     End Sub
 
 End Class

@@ -94,9 +94,11 @@ Public Class MailTests
         SetGlobal(doc, "mailAuth", "true")
         SetGlobal(doc, "mailUser", "bds")
         SetGlobal(doc, "mailPass", "s3cret")
+        SetGlobal(doc, "mailAudioSend", "true")
         Dim webPort As String = doc.SelectSingleNode("/configuration/globalSettings/webPort").InnerText
         svc = Start(doc)
 
+        Assert.True(svc.mailsendaudio)
         Dim mails As List(Of MimeMessage) = sink.WaitFor("Grace Period", 2)
         Assert.Equal({"bds:s3cret", "bds:s3cret"}, sink.Logins.ToArray())
         Dim bodies As String = String.Join("|", mails.Select(Function(m) m.HtmlBody))
@@ -140,13 +142,15 @@ Public Class MailTests
         svc.CheckLogPurge()
 
         Dim left As String() = files.Keys.Where(Function(k) File.Exists(Path.Combine(Folder, k))).ToArray()
+        For Each k As String In left
+            File.Delete(Path.Combine(Folder, k))
+        Next
         Assert.Equal({"logs/new.log", "DumpFiles/new.mp3"}, left)
     End Sub
 
     <Fact>
     Public Sub SyslogEnabledSendsTheLogLinesToTheRemoteAddress()
         Using udp As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
-            udp.Client.ReceiveTimeout = 10000
             Dim doc As XmlDocument = DefaultSettings()
             SetGlobal(doc, "syslogEnabled", "true")
             SetGlobal(doc, "syslogRemoteAddress", "127.0.0.1")
@@ -157,6 +161,7 @@ Public Class MailTests
 
             Dim lines As New List(Of String)
             Do
+                Assert.True(udp.Client.Poll(10000000, SelectMode.SelectRead), "no syslog line in 10 s")
                 Dim from As IPEndPoint = Nothing
                 lines.Add(Encoding.UTF8.GetString(udp.Receive(from)))
             Loop Until lines.Last().Contains("syslog check")

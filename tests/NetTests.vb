@@ -37,8 +37,8 @@ Public Class NetFixture
         t.Start()
         Dim unit1 As XmlElement = AddUnit(doc, 1)
         unit1.SelectSingleNode("dataPorts").InnerXml =
-            DataPort(1, udpRx, 1, CType(udpPeer.Client.LocalEndPoint, IPEndPoint).Port) &
-            DataPort(0, tcpRx, 2, CType(tcpPeer.LocalEndpoint, IPEndPoint).Port)
+            DataPort(1, udpRx, 1, CType(udpPeer.Client.LocalEndPoint, IPEndPoint).Port, "") &
+            DataPort(0, tcpRx, 2, CType(tcpPeer.LocalEndpoint, IPEndPoint).Port, "hi\r\n")
         unit1.SelectSingleNode("TcpDataControlPort").InnerXml = "<port>" & relayPort & "</port>"
         AddUnit(doc, 12)
         svc = Start(doc)
@@ -47,10 +47,10 @@ Public Class NetFixture
         WaitForPort(relayPort)
     End Sub
 
-    Private Shared Function DataPort(datatype As Integer, rx As Integer, ctl As Integer, tx As Integer) As String
+    Private Shared Function DataPort(datatype As Integer, rx As Integer, ctl As Integer, tx As Integer, init As String) As String
         Return "<port><datatype>" & datatype & "</datatype><id>" & Guid.NewGuid.ToString & "</id><name>in" & ctl & "</name><receivePort>" & rx &
             "</receivePort><controlID>" & ctl & "</controlID><enable>True</enable><loggingEnabled>False</loggingEnabled><txPorts><txPort><datatype>" & datatype &
-            "</datatype><id>" & Guid.NewGuid.ToString & "</id><ctlid>1</ctlid><init></init><address>127.0.0.1</address><port>" & tx &
+            "</datatype><id>" & Guid.NewGuid.ToString & "</id><ctlid>1</ctlid><init>" & init & "</init><address>127.0.0.1</address><port>" & tx &
             "</port><name>out" & ctl & "</name><enabled>True</enabled><enabledlog>False</enabledlog></txPort></txPorts></port>"
     End Function
 
@@ -148,6 +148,7 @@ Public Class NetTests
         Dim doc As New XmlDocument
         doc.Load(Path.Combine(Folder, "Settings.xml"))
         Assert.Equal(p.ToString, doc.SelectSingleNode("//DelayUnit[Settings/PlayerID='12']/TcpDataControlPort/port").InnerText)
+        Assert.Equal("hi\r\n", doc.SelectSingleNode("//DelayUnit[Settings/PlayerID='1']//txPort[datatype='0']/init").InnerText)
         Assert.Equal("USER LOGGED IN" & vbCrLf & "STATUS TCPDATAPORT " & p & " DELETED" & vbCrLf & "STATUS TCPDATAPORT " & p & " DEL FAILED" & vbCrLf,
                      TcpControl(f.tcpControlPort, "LOGIN" & vbCrLf & "DEL DELAY_12.TCPDATAPORT=" & p & vbCrLf & "DEL DELAY_12.TCPDATAPORT=" & p & vbCrLf))
         Assert.Throws(Of SocketException)(Sub() Connect(p))
@@ -210,12 +211,24 @@ Public Class NetTests
                 SyncLock f.peerConnections
                     peer = f.peerConnections.Last
                 End SyncLock
-                Assert.Equal("tcp-late", Receive(peer, 3000, "tcp-late"))
+                ' The sender's init message went out when it connected.
+                Assert.Equal("hi" & vbCrLf & "tcp-late", Receive(peer, 3000, "tcp-late"))
                 Dim tcpMs As Double = (Date.Now - started).TotalMilliseconds
                 Assert.InRange(tcpMs, delay - 300, delay + 1500)
                 Assert.Equal("", Receive(relayA, 300))
             End Using
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub ControlPortIsOpenedAgainAfterItsListenerFails()
+        Dim old As tcpServer = f.svc.new_server
+        ' The accept fails as when the socket breaks; the service then stops that server and starts another.
+        Dim listener As TcpListener = GetType(tcpServer).GetField("listener", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(old)
+        listener.Stop()
+        WaitFor(Function() f.svc.new_server IsNot old, 5000)
+        WaitForPort(f.tcpControlPort)
+        Assert.Equal("USER LOGGED IN" & vbCrLf, TcpControl(f.tcpControlPort, "LOGIN" & vbCrLf))
     End Sub
 
     <Fact>

@@ -79,6 +79,7 @@ Public Module TestHost
     Public Function Start(doc As XmlDocument, ParamArray args As String()) As TestService
         doc.Save(Path.Combine(Folder, "Settings.xml"))
         File.Delete(Path.Combine(Folder, "bdsserver.db"))
+        File.Delete(Path.Combine(Folder, "bdsserver-log.db"))
         Dim svc As New TestService
         svc.Start(args)
         svc.DelayUnitThread.Join(30000)
