@@ -1,6 +1,4 @@
-Imports System.Reflection
 Imports System.Runtime.InteropServices
-Imports System.Security.Cryptography.X509Certificates
 Imports log4net
 Imports MimeKit
 Imports NAudio.Wave
@@ -284,8 +282,7 @@ Public Class ControlTests
     Public Sub DumpWritesTwoMp3sAndMailsThemToTheUnitsGroup()
         ' The mail tests' sink certificate, trusted for the time of this test.
         Dim mt As New MailTests()
-        Dim cert = CType(GetType(MailTests).GetField("cert", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mt), X509Certificate2)
-        Dim sink As New SmtpSink(cert, False)
+        Dim sink As New SmtpSink(mt.cert, False)
         Dim memory As New Appender.MemoryAppender
         Config.BasicConfigurator.Configure(memory)
         Dim dir As String = Path.Combine(TestHost.Folder, "control-dumps")

@@ -51,7 +51,7 @@ Public Class MailTests
         "1uYcrS9HfTeOBcExJTAjBgkqhkiG9w0BCRUxFgQU0y/jlqKy8Kxs0d+K0tPnC5QiK5owMTAhMAkGBSsOAwIaBQAEFOcr2kwg" &
         "0mb8uu4qtOos+AdF7w9tBAgDR26dwUBWXgICCAA="
 
-    Private ReadOnly cert As New X509Certificate2(Convert.FromBase64String(TestPfx), "test")
+    Friend ReadOnly cert As New X509Certificate2(Convert.FromBase64String(TestPfx), "test")
     Private trustStore As Object
     Private trustedCert As Object
     Private sink As SmtpSink
