@@ -15,6 +15,14 @@ Public Class ServiceTests
             Assert.Equal("STATUS" & vbCrLf & "BEGIN" & vbCrLf & "END" & vbCrLf, reply)
             Assert.Empty(svc.DelayUnits)
             Assert.True(File.Exists(Path.Combine(Folder, "bdsserver.db")))
+
+            ' The daily licence check refuses as the start did, and loads no unit.
+            Dim memory As New log4net.Appender.MemoryAppender
+            log4net.Config.BasicConfigurator.Configure(memory)
+            svc.CheckLicenceThreaded()
+            Assert.Contains(memory.GetEvents(), Function(e) e.RenderedMessage.Contains("no valid licence"))
+            Assert.Empty(svc.DelayUnits)
+            Assert.Equal(0, ProfanityDelay.EPLicence.PlayerCount)
         Finally
             StopService(svc)
         End Try
