@@ -78,11 +78,6 @@ Public Class AxiaStatus
     End Property
 End Class
 
-''' <summary>The blade a Wheatstone port belongs to, by its guid.</summary>
-Public Class WSServerRef
-    Public _guid As String = ""
-End Class
-
 ''' <summary>
 ''' A Wheatstone SLIO status port on one blade (Server holds the blade guid); it shows one delay
 ''' unit state.
@@ -93,7 +88,7 @@ Public Class WSStatus
     End Sub
 
     Public _port As Integer
-    Public _server As New WSServerRef
+    Public _server As New WSServerGroup("", "", "")
     Public type As AxiaStatus.Status
 
     Public Property Port As Integer
@@ -131,7 +126,7 @@ Public Class WSControl
     End Sub
 
     Public _port As Integer
-    Public _server As New WSServerRef
+    Public _server As New WSServerGroup("", "", "")
     Public type As AxiaControl.ControlType
 
     Public Property Port As Integer
