@@ -257,7 +257,7 @@ Partial Public Class DelayUnit
     End Function
 
     Public Function GetWaveInDeviceIndex(name As String) As Integer
-        Return ListWaveDevices(True).FindIndex(Function(s) s.FriendlyName = name OrElse s.ID = name)
+        Return Helpers.GetWaveInDevices().FindIndex(Function(s) s.FriendlyName = name OrElse s.ID = name)
     End Function
 
     Public Function GetWasapiInDeviceIndex(name As String) As Integer
@@ -272,7 +272,7 @@ Partial Public Class DelayUnit
             Case WaveOutputMode.WASAPI
                 Return ListWasapiDevices(DataFlow.Capture)
             Case Else
-                Return ListWaveDevices(True)
+                Return Helpers.GetWaveInDevices()
         End Select
     End Function
 
@@ -283,22 +283,8 @@ Partial Public Class DelayUnit
             Case WaveOutputMode.WASAPI
                 Return ListWasapiDevices(DataFlow.Render)
             Case Else
-                Return ListWaveDevices(False)
+                Return Helpers.GetWaveOutDevices()
         End Select
-    End Function
-
-    Private Function ListWaveDevices(input As Boolean) As List(Of WaveOutOptions)
-        Dim list As New List(Of WaveOutOptions)
-        Try
-            Dim n As Integer = If(input, WaveIn.DeviceCount, WaveOut.DeviceCount)
-            For i As Integer = 0 To n - 1
-                Dim name As String = If(input, WaveIn.GetCapabilities(i).ProductName, WaveOut.GetCapabilities(i).ProductName)
-                list.Add(New WaveOutOptions With {.ID = CStr(i), .FriendlyName = name})
-            Next
-        Catch ex As Exception
-            logger.Debug("DelayUnit_" & playerid & " cannot list WaveIn/WaveOut devices: " & ex.Message)
-        End Try
-        Return list
     End Function
 
     Private Function ListWasapiDevices(flow As DataFlow) As List(Of WaveOutOptions)

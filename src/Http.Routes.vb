@@ -365,30 +365,6 @@ Partial Public Class Http
         httpsv.Stop()
     End Sub
 
-    ''' <summary>The WinMM input devices; empty where WinMM is missing.</summary>
-    Public Function GetWaveInDevices() As List(Of WaveOutOptions)
-        Dim devices As New List(Of WaveOutOptions)
-        Try
-            For i As Integer = 0 To WaveIn.DeviceCount - 1
-                devices.Add(New WaveOutOptions With {.FriendlyName = WaveIn.GetCapabilities(i).ProductName, .ID = i.ToString})
-            Next
-        Catch ex As Exception
-        End Try
-        Return devices
-    End Function
-
-    ''' <summary>The WinMM output devices; empty where WinMM is missing.</summary>
-    Public Function GetWaveOutDevices() As List(Of WaveOutOptions)
-        Dim devices As New List(Of WaveOutOptions)
-        Try
-            For i As Integer = 0 To WaveOut.DeviceCount - 1
-                devices.Add(New WaveOutOptions With {.FriendlyName = WaveOut.GetCapabilities(i).ProductName, .ID = i.ToString})
-            Next
-        Catch ex As Exception
-        End Try
-        Return devices
-    End Function
-
     ''' <summary>A "Set-Cookie:" header line for the whole site.</summary>
     Public Function SetCookie(name As String, value As String, expires As DateTime) As String
         Return "Set-Cookie: " & name & "=" & value & "; expires=" & expires.ToString("R") & "; path=/; HttpOnly" & vbCrLf
