@@ -31,6 +31,7 @@ Partial Public Class DelayUnit
         dataPortList = New List(Of dataChannel)
         _tcpServerDataList = New List(Of tcpServerData)
         BuildMode = New BuildModeType
+        AddHandler BuildMode.InsertModeChanged, Sub(m) asioexternalinputenable = (m = BuildModeType.INSERTMODE.EXTERNAL)
         ExitMode = New ExitModeType
         DumpMode = New DumpModeType
         BuildAfterDumpNode = New BuildAfterDumpType
@@ -344,10 +345,6 @@ Partial Public Class DelayUnit
             PostCensorDelayBuffer.BufferDuration = TimeSpan.FromMilliseconds(Math.Max(_postcensordelayoffset, 0) + 10000)
             _postcensoredelaymeter = New SampleChannel(PostCensorDelayBuffer)
             AddHandler _postcensoredelaymeter.PreVolumeMeter, AddressOf PostCensorMeter
-
-            If WaveOutMode = WaveOutputMode.ASIO Then
-                asioexternalinputenable = (BuildMode.BuildInsertMode = BuildModeType.INSERTMODE.EXTERNAL.ToString)
-            End If
         Catch ex As Exception
             logger.Error("DelayUnit_" & playerid & " could not build its audio path", ex)
             Return

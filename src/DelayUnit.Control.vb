@@ -351,14 +351,14 @@ Partial Public Class DelayUnit
     ''' The fill file for the given time: that of the first fill schedule covering its day of week
     ''' and time of day, else defaultFillFile, in the fillfiles folder beside the program.
     ''' </summary>
-    Public Function GetFillFile(ByVal time As DateTime) As String
+    Private Function GetFillFile(ByVal time As DateTime) As String
         Return ScheduledFile(FillSchedule, _defaultfillfile, time)
     End Function
 
     ''' <summary>
     ''' The censor file for the given time, chosen as GetFillFile does, else defaultDumpCensorFile.
     ''' </summary>
-    Public Function GetCensorFile(ByVal time As DateTime) As String
+    Private Function GetCensorFile(ByVal time As DateTime) As String
         Return ScheduledFile(CensorSchedule, DefaultCensorFile, time)
     End Function
 

@@ -146,7 +146,6 @@ Partial Public Class DelayUnit
     Public Function DeleteTcpControlPort(port As Integer) As Boolean
         Dim server As tcpServer = tcpServer.all_servers.Find(Function(s) s.port = port)
         If server Is Nothing Then Return False
-        tcpServer.all_servers.Remove(server)
         server.StopListening()
         Return True
     End Function

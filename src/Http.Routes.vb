@@ -8,12 +8,6 @@ Imports WebSocketSharp.Server
 
 Partial Public Class Http
 
-    ' Posted values that may be empty; every other posted value is required.
-    Private Shared ReadOnly optionalFields As String() = {"mailUser", "mailPass", "mailFrom", "sslCertPath", "sslCertPass", "DefaultFillFile", "emailGroup"}
-    Private Shared ReadOnly numericFields As String() = {"webPort", "webTheme", "keepsLogsForDays", "keepsDumpFilesForDays", "defaultEncodingRate", "mailPort", "syslogRemotePort",
-        "delaysize", "dumpsize", "offset", "buildrate", "exitrate", "censorfrequency", "censoramplitude", "precensoroffsettimems", "postcensoroffsettimems",
-        "rolloutoffset", "censorunderfill", "censoroverfill"}
-
     ''' <summary>
     ''' GET: the login page, stylesheets and scripts for anyone; with a session the other pages, the
     ''' JSON under /api/ and the downloads. /logout ends the session.
@@ -77,8 +71,7 @@ Partial Public Class Http
     End Sub
 
     ''' <summary>
-    ''' POST: /login for anyone; with a session the configuration posts. A post with an empty
-    ''' required value answers 400 and changes nothing.
+    ''' POST: /login for anyone; with a session the configuration posts.
     ''' </summary>
     Public Sub ProcessPost(sender As Object, e As HttpRequestEventArgs)
         Try
@@ -99,16 +92,6 @@ Partial Public Class Http
             End If
 
             Dim form As NameValueCollection = ReadForm(e.Request)
-            For Each key As String In form.AllKeys
-                If key IsNot Nothing AndAlso String.IsNullOrEmpty(form(key)) AndAlso Not optionalFields.Contains(key) Then
-                    SendText(e.Response, 400, "Error: " & key & " is empty")
-                    Return
-                End If
-                If numericFields.Contains(key) AndAlso Not IsNumeric(form(key)) Then
-                    SendText(e.Response, 400, "Error: " & key & " is not a number")
-                    Return
-                End If
-            Next
 
             Select Case path
                 Case "/settings/save"
@@ -123,9 +106,7 @@ Partial Public Class Http
                     End If
                 Case "/players/delete"
                     Dim guid As String = form("guid")
-                    If String.IsNullOrEmpty(guid) Then
-                        SendText(e.Response, 400, "Error: guid is empty")
-                    ElseIf DelayUnit.Find(Function(x) x.DelayUnitGuid.ToString = guid) Is Nothing Then
+                    If DelayUnit.Find(Function(x) x.DelayUnitGuid.ToString = guid) Is Nothing Then
                         SendText(e.Response, 404, "Error: no delay unit " & guid)
                     Else
                         RaiseEvent DeletePlayer(guid)
@@ -135,13 +116,9 @@ Partial Public Class Http
                     sortingoptions.ReloadAllPlayers(EventArgs.Empty)
                     SendText(e.Response, 200, "Players reloading")
                 Case "/blades/add"
-                    If String.IsNullOrEmpty(form("name")) OrElse String.IsNullOrEmpty(form("address")) Then
-                        SendText(e.Response, 400, "Error: name and address are needed")
-                    Else
-                        sortingoptions.AddWS(form("name"), form("address"))
-                        RaiseEvent SaveSettings()
-                        SendText(e.Response, 200, "Blade added")
-                    End If
+                    sortingoptions.AddWS(form("name"), form("address"))
+                    RaiseEvent SaveSettings()
+                    SendText(e.Response, 200, "Blade added")
                 Case Else
                     SendText(e.Response, 404, "Not found")
             End Select
@@ -222,7 +199,7 @@ Partial Public Class Http
         Dim useAxia As Boolean = pd.AxiaGpioObj.useAxia
         Dim useEmberPlus As Boolean = pd.useEmberPlus
         Dim syslog As String = pd.syslogEnabled & pd.syslogServer & pd.syslogPort
-        Dim web As String = pd.WebPort & pd.sslCertPath & pd.sslCertPass
+        Dim web As String = pd.WebPort & pd.sslCertPath & pd.sslCertPass & pd.useSSL
 
         For Each key As String In form.AllKeys
             Dim v As String = form(key)
@@ -246,6 +223,7 @@ Partial Public Class Http
                     pd.mailsendaudio = CBool(v)
                 Case "sslCertPath" : pd.sslCertPath = v
                 Case "sslCertPass" : pd.sslCertPass = v
+                Case "useSSL" : pd.useSSL = CBool(v)
                 Case "syslogEnabled" : pd.syslogEnabled = CBool(v)
                 Case "syslogRemoteAddress" : pd.syslogServer = v
                 Case "syslogRemotePort" : pd.syslogPort = v
@@ -287,7 +265,7 @@ Partial Public Class Http
         If pd.syslogEnabled & pd.syslogServer & pd.syslogPort <> syslog Then
             If pd.syslogEnabled Then pd.updateUDPAppender(pd.syslogServer, pd.syslogPort) Else pd.disableUDPAppender()
         End If
-        If pd.WebPort & pd.sslCertPath & pd.sslCertPass <> web Then
+        If pd.WebPort & pd.sslCertPath & pd.sslCertPass & pd.useSSL <> web Then
             ' The answer goes out on this server before it is replaced.
             SendText(e.Response, 200, "Settings saved; the web server restarts on port " & pd.WebPort)
             pd.Execute(AddressOf pd.ReloadWebServer, 500)
@@ -340,6 +318,8 @@ Partial Public Class Http
                     .CommonName = cert.GetNameInfo(X509NameType.SimpleName, False), .Issuer = cert.Issuer, .IssueDate = cert.NotBefore,
                     .ExpirationDate = cert.NotAfter, .SerialNumber = cert.SerialNumber, .SignatureAlgorithm = cert.SignatureAlgorithm.FriendlyName,
                     .Status = If(cert.HasPrivateKey, "private key", "no private key")})
+                sortingoptions.useSSL = True
+                RaiseEvent SaveSettings()
                 SendText(e.Response, 200, "Certificate " & name & " saved; the web server restarts")
                 sortingoptions.Execute(AddressOf sortingoptions.ReloadWebServer, 500)
             Case Else

@@ -338,8 +338,6 @@ Partial Public Class ProfanityDelay
                     EPLicence.isValid = True
                 End If
             End If
-        Else
-            logger.Info("Licence check - no valid licence loaded")
         End If
     End Sub
 

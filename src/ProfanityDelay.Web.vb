@@ -5,10 +5,11 @@ Partial Public Class ProfanityDelay
 
     ''' <summary>
     ''' The web server's certificate: the active row of "sslcertificates" (its password stored with
-    ''' PasswordHash), else the file named by sslCertPath with sslCertPass. Nothing when neither
-    ''' loads, and the server then runs plain HTTP.
+    ''' PasswordHash), else the file named by sslCertPath with sslCertPass. Nothing while useSSL is
+    ''' off or when neither loads, and the server then runs plain HTTP.
     ''' </summary>
     Public Function TryLoadCert() As X509Certificate2
+        If Not useSSL Then Return Nothing
         Try
             Dim col = db.GetCollection(Of sslcertificates)("sslcertificates")
             For Each row As sslcertificates In col.FindAll

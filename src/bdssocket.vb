@@ -62,7 +62,6 @@ Public Class bdssocket
                 Array.Copy(databuffer(x), 0, totaldata, totallen, 38)
                 totallen = totallen + 38
             Next
-            metertimer.Start()
             Return totaldata
         Catch ex As Exception
         End Try
@@ -117,16 +116,6 @@ Public Class bdssocket
                         Dim delayunit = DelayUnits.Find(Function(x As DelayUnit) x.DelayUnitGuid.ToString = delayunitguid)
                         If Not delayunit Is Nothing Then
                             delayunit.PostCough = False
-                        End If
-                    Case "postcensoron"
-                        Dim delayunit = DelayUnits.Find(Function(x As DelayUnit) x.DelayUnitGuid.ToString = delayunitguid)
-                        If Not delayunit Is Nothing Then
-                            delayunit.CensorPost = True
-                        End If
-                    Case "postcensoroff"
-                        Dim delayunit = DelayUnits.Find(Function(x As DelayUnit) x.DelayUnitGuid.ToString = delayunitguid)
-                        If Not delayunit Is Nothing Then
-                            delayunit.CensorPost = False
                         End If
                     Case "axiamsgon"
                         SendAxiaMessage = True

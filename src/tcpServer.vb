@@ -41,6 +41,7 @@ Public Class tcpServer
             Dim log_appender As log4net.Appender.IAppender = Logger4net.CreateFileAppender("TCPControlAppender_" & id, AppDomain.CurrentDomain.BaseDirectory & "\logs\tcpcontrol\tcpcontrolserver_" & port & "_" & DateTime.Now.ToString("yyyy-MM-dd_HH-mm-ss") & ".log")
             Logger4net.AddAppender2(log, log_appender)
             listener = New TcpListener(IPAddress.Any, port)
+            all_servers.Add(Me)
         Catch ex As Exception
 
         End Try
@@ -114,15 +115,19 @@ Public Class tcpServer
     End Sub
 
     ''' <summary>
-    ''' After this, a blocked accept in Listen fails, so RaiseFailure and RestartService fire.
+    ''' After this, a blocked accept in Listen fails, so RaiseFailure and RestartService fire. The
+    ''' restart stops this server again while a DEL may still be stopping it: one at a time.
     ''' </summary>
     Public Sub StopListening()
-        If listener IsNot Nothing Then
-            listener.Stop()
-            listener.Stop()
-            listener.Server.Close()
-            listener = Nothing
-        End If
+        all_servers.Remove(Me)
+        SyncLock Me
+            If listener IsNot Nothing Then
+                listener.Stop()
+                listener.Stop()
+                listener.Server.Close()
+                listener = Nothing
+            End If
+        End SyncLock
     End Sub
 End Class
 

@@ -1,7 +1,6 @@
 ' Stand-in for the LAME MP3 encoder wrapper: hands on to Debian's libmp3lame (libmp3lame.so.0, package libmp3lame0) through DllImport, so the MP3s are real.
 ' Members:
-'   LameDLLWrap.LAMEPreset (Enum): ABR_8 ... ABR_320 (= kbit/s), V9 (410) ... V0 (500), R3MIX (1000), STANDARD (1001),
-'     EXTREME, INSANE, STANDARD_FAST, EXTREME_FAST, MEDIUM, MEDIUM_FAST (1007), as lame.h numbers them.
+'   LameDLLWrap.LAMEPreset (Enum): only the type is named by the service; STANDARD (1001) as lame.h numbers it.
 '   LameDLLWrap.LibMp3Lame (IDisposable): New(); properties InputSampleRate, NumChannels, BitRate As Integer (each set is
 '     passed to LAME at once); SetPreset(preset As LAMEPreset) As Integer; InitParams() As Integer (LAME's result, 0 = ok);
 '     Write(samples As Short(), nSamples As Integer, output As Byte(), outputSize As Integer, mono As Boolean) As Integer
@@ -9,14 +8,12 @@
 '       returns MP3 bytes written to output, negative on a LAME error);
 '     Write(samples As Single(), nSamples As Integer, output As Byte(), outputSize As Integer, mono As Boolean) As Integer
 '       (the same for IEEE float samples, -1..1);
-'     Flush(output As Byte(), outputSize As Integer) As Integer (the last frames); GetLameTagFrame(Byte()) As Integer;
-'     Dispose() (lame_close).
-'   LameDLLWrap.LameMP3FileWriter (a write-only Stream): New(outFileName As String, format As WaveFormat, quality As LAMEPreset),
-'     New(outFileName As String, format As WaveFormat, bitRate As Integer) (CBR kbit/s), and the same two with
-'     outStream As Stream (left open on Dispose). format: 16-bit PCM or 32-bit IEEE float, 1 or 2 channels.
+'     Flush(output As Byte(), outputSize As Integer) As Integer (the last frames); Dispose() (lame_close).
+'   LameDLLWrap.LameMP3FileWriter (a write-only Stream): New(outFileName As String, format As WaveFormat, bitRate As Integer)
+'     (CBR kbit/s). format: 16-bit PCM or 32-bit IEEE float, 1 or 2 channels.
 '     Write(buffer As Byte(), offset As Integer, count As Integer) encodes at once (a partial frame waits);
-'     Flush() flushes the output stream; Dispose()/Close() encode the last frames, write the LAME tag (seekable output)
-'     and close a file it opened. ReadOnly WaveFormat; Length/Position = MP3 bytes written so far.
+'     Flush() flushes the file; Dispose()/Close() encode the last frames and close the file.
+'     ReadOnly WaveFormat; Length/Position = MP3 bytes written so far.
 Imports System.IO
 Imports System.Runtime.InteropServices
 Imports NAudio.Wave
@@ -24,41 +21,7 @@ Imports NAudio.Wave
 Namespace LameDLLWrap
 
     Public Enum LAMEPreset As Integer
-        ABR_8 = 8
-        ABR_16 = 16
-        ABR_24 = 24
-        ABR_32 = 32
-        ABR_40 = 40
-        ABR_48 = 48
-        ABR_56 = 56
-        ABR_64 = 64
-        ABR_80 = 80
-        ABR_96 = 96
-        ABR_112 = 112
-        ABR_128 = 128
-        ABR_160 = 160
-        ABR_192 = 192
-        ABR_224 = 224
-        ABR_256 = 256
-        ABR_320 = 320
-        V9 = 410
-        V8 = 420
-        V7 = 430
-        V6 = 440
-        V5 = 450
-        V4 = 460
-        V3 = 470
-        V2 = 480
-        V1 = 490
-        V0 = 500
-        R3MIX = 1000
         STANDARD = 1001
-        EXTREME = 1002
-        INSANE = 1003
-        STANDARD_FAST = 1004
-        EXTREME_FAST = 1005
-        MEDIUM = 1006
-        MEDIUM_FAST = 1007
     End Enum
 
     Friend Module NativeLame
@@ -86,8 +49,6 @@ Namespace LameDLLWrap
         <DllImport(LameLib)> Friend Function lame_encode_buffer_interleaved_ieee_float(gfp As IntPtr, pcm As IntPtr, nsamples As Integer, mp3buf As Byte(), mp3buf_size As Integer) As Integer
         End Function
         <DllImport(LameLib)> Friend Function lame_encode_flush(gfp As IntPtr, mp3buf As Byte(), size As Integer) As Integer
-        End Function
-        <DllImport(LameLib)> Friend Function lame_get_lametag_frame(gfp As IntPtr, buffer As Byte(), size As UIntPtr) As UIntPtr
         End Function
     End Module
 
@@ -170,11 +131,6 @@ Namespace LameDLLWrap
             Return lame_encode_flush(_context, output, outputSize)
         End Function
 
-        ''' <summary>Copies the LAME/Xing tag frame (to be written over the stream's first frame); returns its length.</summary>
-        Public Function GetLameTagFrame(output As Byte()) As Integer
-            Return CInt(lame_get_lametag_frame(_context, output, New UIntPtr(CUInt(output.Length))).ToUInt32())
-        End Function
-
         Public Sub Dispose() Implements IDisposable.Dispose
             If _context <> IntPtr.Zero Then
                 lame_close(_context)
@@ -188,32 +144,13 @@ Namespace LameDLLWrap
 
         Private _lame As LibMp3Lame
         Private _out As Stream
-        Private ReadOnly _ownsStream As Boolean
-        Private ReadOnly _startPosition As Long
         Private ReadOnly _format As WaveFormat
         Private _pending As Byte() = New Byte(-1) {}
         Private _mp3 As Byte() = New Byte(-1) {}
         Private _written As Long
 
-        Public Sub New(outFileName As String, format As WaveFormat, quality As LAMEPreset)
-            Me.New(File.Create(outFileName), format, CInt(quality), True, True)
-        End Sub
-
         Public Sub New(outFileName As String, format As WaveFormat, bitRate As Integer)
-            Me.New(File.Create(outFileName), format, bitRate, False, True)
-        End Sub
-
-        Public Sub New(outStream As Stream, format As WaveFormat, quality As LAMEPreset)
-            Me.New(outStream, format, CInt(quality), True, False)
-        End Sub
-
-        Public Sub New(outStream As Stream, format As WaveFormat, bitRate As Integer)
-            Me.New(outStream, format, bitRate, False, False)
-        End Sub
-
-        Private Sub New(outStream As Stream, format As WaveFormat, rate As Integer, isPreset As Boolean, ownsStream As Boolean)
-            _ownsStream = ownsStream
-            _out = outStream
+            _out = File.Create(outFileName)
             Try
                 If format Is Nothing Then Throw New ArgumentNullException("format")
                 If format.Channels < 1 OrElse format.Channels > 2 Then Throw New ArgumentException("Unsupported number of channels " & format.Channels, "format")
@@ -222,19 +159,14 @@ Namespace LameDLLWrap
                     Throw New ArgumentException("Unsupported format " & format.ToString(), "format")
                 End If
                 _format = format
-                _startPosition = If(outStream.CanSeek, outStream.Position, 0)
                 _lame = New LibMp3Lame()
                 _lame.InputSampleRate = format.SampleRate
                 _lame.NumChannels = format.Channels
-                If isPreset Then
-                    _lame.SetPreset(CType(rate, LAMEPreset))
-                Else
-                    _lame.BitRate = rate
-                End If
+                _lame.BitRate = bitRate
                 If _lame.InitParams() < 0 Then Throw New ArgumentException("LAME refused these settings", "format")
             Catch
                 If _lame IsNot Nothing Then _lame.Dispose()
-                If ownsStream Then outStream.Dispose()
+                _out.Dispose()
                 Throw
             End Try
         End Sub
@@ -291,21 +223,10 @@ Namespace LameDLLWrap
                 Try
                     EnsureMp3Buffer(0)
                     WriteOut(_lame.Flush(_mp3, _mp3.Length))
-                    If _out.CanSeek Then
-                        Dim tag(8191) As Byte
-                        Dim n As Integer = _lame.GetLameTagFrame(tag)
-                        If n > 0 AndAlso n <= tag.Length Then
-                            Dim endPos As Long = _out.Position
-                            _out.Position = _startPosition
-                            _out.Write(tag, 0, n)
-                            _out.Position = endPos
-                        End If
-                    End If
-                    _out.Flush()
                 Finally
                     _lame.Dispose()
                     _lame = Nothing
-                    If _ownsStream Then _out.Dispose()
+                    _out.Dispose()
                 End Try
             End If
             MyBase.Dispose(disposing)

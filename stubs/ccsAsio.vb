@@ -2,18 +2,18 @@
 ' The device reads its input channels from asio-in.wav beside the program (AppDomain BaseDirectory; looped; silence when
 ' the file is absent; samples are taken as they are, at the file's own rate) and appends its output channels to
 ' asio-out.wav beside the program (IEEE float, DriverOutputChannelCount channels, sample rate of InitRecordAndPlayback),
-' flushed about every 100 ms and on Stop, Pause and Dispose.
+' flushed about every 100 ms and on Stop and Dispose.
 ' Members:
 '   ccsAsio.ccsAsioOutDriver (IDisposable)
 '     New(), New(driverName As String)            only New(driverName) opens asio-in.wav
 '     Shared GetDriverNames() As String()          {"File ASIO"}
-'     SamplesPerBuffer As Integer = 480 (frames per callback; set before InitRecordAndPlayback)
+'     ReadOnly SamplesPerBuffer As Integer = 480 (frames per callback)
 '     ChannelOffset, InputChannelOffset As Integer (output channel of an InitRecordAndPlayback source; first input channel)
 '     InitRecordAndPlayback(waveProvider As IWaveProvider, recordChannels As Integer, recordOnlySampleRate As Integer)
-'     Play(), [Stop](), Pause(), Dispose(), ReadOnly PlaybackState As NAudio.Wave.PlaybackState
+'     Play(), [Stop](), Dispose(), ReadOnly PlaybackState As NAudio.Wave.PlaybackState
 '     Events: AudioAvailable As EventHandler(Of AsioEventArgs) (once per buffer, on a background thread),
 '             PlaybackStopped As EventHandler(Of StoppedEventArgs), PlaybackStart As EventHandler,
-'             PlaybackPaused As EventHandler
+'             PlaybackPaused As EventHandler (never raised: nothing pauses the device)
 '     ReadOnly DriverInputChannelCount (asio-in.wav's channel count, at least 2), DriverOutputChannelCount (8)
 '     AsioInputChannelName(i) As String ("Input 1"...), AsioOutputChannelName(i) As String ("Output 1"...)
 '     outputBufferStream(source As Object, buffers As IntPtr(), channelOffset As Integer): reads SamplesPerBuffer
@@ -86,7 +86,7 @@ Namespace ccsAsio
         Public Event PlaybackStart As EventHandler
         Public Event PlaybackPaused As EventHandler
 
-        Public Property SamplesPerBuffer As Integer = 480
+        Public ReadOnly Property SamplesPerBuffer As Integer = 480
         Public Property ChannelOffset As Integer
         Public Property InputChannelOffset As Integer
 
@@ -173,11 +173,6 @@ Namespace ccsAsio
         Public Sub [Stop]()
             Halt(PlaybackState.Stopped)
             RaiseEvent PlaybackStopped(Me, New StoppedEventArgs())
-        End Sub
-
-        Public Sub Pause()
-            Halt(PlaybackState.Paused)
-            RaiseEvent PlaybackPaused(Me, EventArgs.Empty)
         End Sub
 
         ''' <summary>Ends the callback thread (waits for it unless called from it) and flushes asio-out.wav.</summary>

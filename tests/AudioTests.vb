@@ -37,13 +37,17 @@ Public Class AudioTests
         End Using
     End Function
 
-    ''' <summary>The lag (frames) at which the last 2000 frames of output equal the input, or -1.</summary>
+    ''' <summary>
+    ''' The lag (frames) at which 2000 frames of output equal the input, or -1. They end 200 ms
+    ''' before the end of the output, which the service's stop may cut into.
+    ''' </summary>
     Private Shared Function FindLag(input As Single(), output As Single()) As Integer
-        Dim probe As Integer = output.Length - 2000
+        Dim probe As Integer = output.Length - 11600
         For lag As Integer = 0 To Math.Min(probe, 200000)
             Dim ok As Boolean = True
-            For k As Integer = probe To output.Length - 1
-                If k - lag >= input.Length OrElse Math.Abs(output(k) - input(k - lag)) > 0.0000001 Then
+            For k As Integer = probe To probe + 1999
+                ' the ccsAsio stand-in loops asio-in.wav
+                If Math.Abs(output(k) - input((k - lag) Mod input.Length)) > 0.0000001 Then
                     ok = False
                     Exit For
                 End If
@@ -80,6 +84,10 @@ Public Class AudioTests
         SetGlobal(doc, "waveMode", "ASIO")
         AddUnit(doc, 1)
         AddUnit(doc, 2, "Input 3", "Output 5")
+        ' Unit 3 inserts its external input (inputs 3-4) while it builds a long delay
+        Dim unit3 As XmlElement = AddUnit(doc, 3, "Input 3", "Output 7")
+        unit3.SelectSingleNode("Settings/DelaySizeMS").InnerText = "30000"
+        unit3.SelectSingleNode("Settings/fillDelayFillAudio").InnerText = "True"
         Dim input As Single()() = Noise(4, 48000 * 10, 1)
         Using w As New WaveFileWriter(Path.Combine(Folder, "asio-in.wav"), WaveFormat.CreateIeeeFloatWaveFormat(48000, 4))
             For f As Integer = 0 To input(0).Length - 1
@@ -94,6 +102,8 @@ Public Class AudioTests
             Dim units As List(Of DelayUnit) = LoadUnits(svc)
             Dim u1 As DelayUnit = units.Find(Function(u) u.playerid = 1)
             Thread.Sleep(600)
+            Dim port As Integer = CInt(doc.SelectSingleNode("/configuration/globalSettings/tcpControl").InnerText)
+            TcpControl(port, "LOGIN" & vbCrLf & "SET DELAY_3.DELAYINSERTMODE=EXTERNAL" & vbCrLf & "SET DELAY_3.DELAYBUILDMODE=INSERT" & vbCrLf & "SET DELAY_3.DELAYCONTROL=BUILD" & vbCrLf)
             ' Output held while input is recorded: the buffer fills, as a build at speed 0 does
             u1.PingPongDelayBuffer.PlayBackSpeed = 0
             Thread.Sleep(500)
@@ -101,7 +111,6 @@ Public Class AudioTests
             Thread.Sleep(600)
             delayMs = u1.GetDelayTime()
             Assert.InRange(delayMs, 350, 800)
-            Dim port As Integer = CInt(doc.SelectSingleNode("/configuration/globalSettings/tcpControl").InnerText)
             Dim reply As String = TcpControl(port, "GET DELAY_1.DELAYSTATE,DELAYTIME,DELAYSIZE" & vbCrLf)
             Dim m = Text.RegularExpressions.Regex.Match(reply, "DELAYSTATE=IDLE,DELAYTIME=(\d+),DELAYSIZE=2000")
             Assert.True(m.Success, reply)
@@ -124,6 +133,8 @@ Public Class AudioTests
         Assert.Equal(0, FindLag(input(2), output(4)))
         Assert.Equal(0, FindLag(input(3), output(5)))
         Assert.True(output(2).All(Function(s) s = 0))
+        ' Unit 3: outputs 7-8 play the external input live during the insert
+        Assert.InRange(FindLag(input(2), output(6)), 0, 960)
     End Sub
 
     <Fact>

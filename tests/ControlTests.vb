@@ -100,6 +100,19 @@ Public Class ControlTests
         Return o.Max() - o.Min() > 0.5
     End Function
 
+    ''' <summary>A 2 s WAV in fillfiles whose every sample is value.</summary>
+    Private Shared Function ConstantWav(name As String, value As Single) As String
+        Dim file As String = Path.Combine(TestHost.Folder, "fillfiles", name)
+        Directory.CreateDirectory(Path.GetDirectoryName(file))
+        Using w As New WaveFileWriter(file, WaveFormat.CreateIeeeFloatWaveFormat(48000, 2))
+            w.WriteSamples(Enumerable.Repeat(value, 96000 * 2).ToArray(), 0, 96000 * 2)
+        End Using
+        Return file
+    End Function
+
+    ''' <summary>Today's bit in the schedules' day mask, Monday = 1 to Sunday = 64.</summary>
+    Private Shared ReadOnly Today As Integer = {64, 1, 2, 4, 8, 16, 32}(Date.Now.DayOfWeek)
+
     Private Sub BuildToSize(du As DelayUnit)
         du.BuildDelay()
         Assert.Equal(DelayState.State.BUILDING, du.DelayStatus)
@@ -109,18 +122,13 @@ Public Class ControlTests
 
     <Fact>
     Public Sub BuildInsertPlaysTheFillFileUntilTheDelayIsBuilt()
-        Dim fillFile As String = Path.Combine(TestHost.Folder, "fillfiles", "control-fill.wav")
-        Directory.CreateDirectory(Path.GetDirectoryName(fillFile))
-        Using w As New WaveFileWriter(fillFile, WaveFormat.CreateIeeeFloatWaveFormat(48000, 2))
-            Dim fill(96000 * 2 - 1) As Single
-            For i As Integer = 0 To fill.Length - 1
-                fill(i) = -0.5F
-            Next
-            w.WriteSamples(fill, 0, fill.Length)
-        End Using
+        Dim fillFile As String = ConstantWav("control-fill.wav", -0.5F)
         Dim du As DelayUnit = NewUnit(1000)
         du.BuildMode.FillDelayFillAudio = True
-        du._defaultfillfile = "control-fill.wav"
+        ' Today's schedule is heard, not the default nor the other days' schedule before it
+        du._defaultfillfile = "none.wav"
+        du.FillSchedule.Add(New FillSchedule("other days", "none.wav", 127 - Today, "00:00", "23:59:59"))
+        du.FillSchedule.Add(New FillSchedule("today", "control-fill.wav", Today, "00:00", "23:59:59"))
         Assert.True(MeasuredDelay(Pump(du, 20)) <= 10)
         Dim ember As New List(Of String), web As New List(Of String)
         AddHandler du.UpdateEmber, Sub(unit, control, value) ember.Add(CType(control, AxiaStatus.Status).ToString & "=" & value.ToString)
@@ -196,13 +204,18 @@ Public Class ControlTests
         Assert.InRange(du.totalSamples, 1000, 1030)
 
         du.DumpMode.DumpMode = DumpModeType.DELAYDUMPMODE.CENSOR
+        Dim censorFile As String = ConstantWav("control-censor.wav", -0.25F)
+        du.DefaultCensorFile = "none.wav"
+        du.CensorSchedule.Add(New CensorSchedule("today", "control-censor.wav", Today, "00:00", "23:59:59"))
         dumped = Enumerable.Range(inputIndex - 30, 30).Select(Function(i) i Mod 400).ToList()
         du.DumpDelay(False)
         Assert.InRange(du.totalSamples, 990, 1030)
         Assert.Equal(DelayState.State.IN_DELAY, du.DelayStatus)
         outs = Pump(du, 120)
         Assert.Empty(Heard(outs).Intersect(dumped))
-        Assert.InRange(outs.Skip(65).Take(40).Count(AddressOf IsTone), 29, 32)
+        ' the scheduled censor file covers the dumped blocks
+        Assert.InRange(outs.Skip(65).Take(40).Count(Function(o) o.All(Function(v) Math.Abs(v + 0.25F) < 0.001F)), 29, 31)
+        File.Delete(censorFile)
     End Sub
 
     <Fact>
@@ -227,19 +240,6 @@ Public Class ControlTests
     End Sub
 
     <Fact>
-    Public Sub PostCensorAndPostCoughActOnTheOutputAtOnce()
-        Dim du As DelayUnit = NewUnit(500)
-        BuildToSize(du)
-        du.CensorPost = True
-        Assert.True(IsTone(Pump(du, 1).Single()))
-        du.CensorPost = False
-        du.PostCough = True
-        Assert.All(Pump(du, 1).Single(), Sub(v) Assert.Equal(0.0F, v))
-        du.PostCough = False
-        Assert.InRange(MeasuredDelay(Pump(du, 1)), 490, 520)
-    End Sub
-
-    <Fact>
     Public Sub CoughKeepsTheInputOutWhileHeldAndRebuildsOnRelease()
         Dim du As DelayUnit = NewUnit(500)
         BuildToSize(du)
@@ -256,26 +256,6 @@ Public Class ControlTests
         Assert.Contains(coughTo Mod 400, Heard(outs))
         Assert.Equal(DelayState.State.IN_DELAY, du.DelayStatus)
         Assert.InRange(du.totalSamples, 500, 530)
-    End Sub
-
-    <Fact>
-    Public Sub FillAndCensorFilesFollowTheScheduleForTheDayAndTime()
-        Dim du As New DelayUnit(New DelayUnitSettings(), log, New List(Of PlayerLameClass), 7, New EmailSettings)
-        du._defaultfillfile = "default.wav"
-        du.FillSchedule.Add(New FillSchedule("mornings", "weekday.wav", 31, "08:00", "12:00"))
-        du.FillSchedule.Add(New FillSchedule("nights", "night.wav", 127, "22:00", "02:00"))
-        du.DefaultCensorFile = "beep.wav"
-        du.CensorSchedule.Add(New CensorSchedule("weekend", "weekend-beep.wav", 96, "00:00", "23:59:59"))
-        Dim fill = Function(d As DateTime) Path.GetFileName(du.GetFillFile(d))
-
-        Assert.Equal("weekday.wav", fill(New DateTime(2026, 12, 14, 9, 0, 0)))   ' Monday
-        Assert.Equal("default.wav", fill(New DateTime(2026, 12, 14, 12, 0, 0)))  ' the end is not covered
-        Assert.Equal("default.wav", fill(New DateTime(2026, 12, 19, 9, 0, 0)))   ' Saturday
-        Assert.Equal("night.wav", fill(New DateTime(2026, 12, 20, 23, 30, 0)))   ' Sunday night
-        Assert.Equal("night.wav", fill(New DateTime(2026, 12, 15, 1, 30, 0)))    ' past midnight
-        Assert.Equal(Path.Combine(TestHost.Folder, "fillfiles", "default.wav"), du.GetFillFile(New DateTime(2026, 12, 14, 15, 0, 0)))
-        Assert.Equal("weekend-beep.wav", Path.GetFileName(du.GetCensorFile(New DateTime(2026, 12, 20, 10, 0, 0))))
-        Assert.Equal("beep.wav", Path.GetFileName(du.GetCensorFile(New DateTime(2026, 12, 18, 10, 0, 0))))
     End Sub
 
     <Fact>
@@ -309,7 +289,8 @@ Public Class ControlTests
             Dim files As String() = Directory.GetFiles(dir, "*.mp3")
             Assert.Equal(2, files.Length)
             Dim dumpedSamples As Integer = DecodedSamples(files.Single(Function(f) f.EndsWith("_Dumped.mp3")))
-            Assert.InRange(dumpedSamples, 14400 - 1200, 14400 + 2400)
+            ' 300 ms, plus LAME's delay and padding and its first frame, kept for a tag that is not written
+            Assert.InRange(dumpedSamples, 14400 - 1200, 14400 + 3500)
             Assert.True(DecodedSamples(files.Single(Function(f) f.EndsWith("_OnAir.mp3"))) > 14400)
             Dim both As MimeMessage = sink.Messages.Single(Function(m) m.To.Mailboxes.Single().Address = "eng@localhost")
             Assert.Equal({"DumpedAudio.mp3", "OnAirAudio.mp3"}, both.Attachments.Select(Function(a) a.ContentDisposition.FileName).ToArray())

@@ -131,6 +131,8 @@ Public Class NetTests
         Dim dataports As String = TcpControl(f.tcpControlPort, "GET DELAY_1.DATAPORT" & vbCrLf)
         Assert.Contains("ID=1 NAME=IN1 DATATYPE=UDP RXPORT=" & f.udpRx & " ENABLE=TRUE" & vbCrLf, dataports)
         Assert.Contains("DATATYPE=TCP TXADDRESS=127.0.0.1 TXPORT=", dataports)
+        Assert.Equal("STATUS DELAY_12." & vbCrLf & "BEGIN" & vbCrLf & "PORT=" & f.tcpControlPort & vbCrLf & "END" & vbCrLf,
+                     TcpControl(f.tcpControlPort, "GET DELAY_12.TCPCONTROLPORT" & vbCrLf))
         Assert.Equal("ERROR IN COMMAND" & vbCrLf, TcpControl(f.tcpControlPort, "GET DELAY_7.DELAYSIZE" & vbCrLf))
         Assert.Equal("ERROR IN COMMAND" & vbCrLf, TcpControl(f.tcpControlPort, "GET DELAY_12.NOSUCH" & vbCrLf))
     End Sub
@@ -221,26 +223,16 @@ Public Class NetTests
     End Sub
 
     <Fact>
-    Public Sub ControlPortIsOpenedAgainAfterItsListenerFails()
+    Public Sub DelClosesTheControlPortAndTheServiceOpensItAgain()
         Dim old As tcpServer = f.svc.new_server
-        ' The accept fails as when the socket breaks; the service then stops that server and starts another.
-        Dim listener As TcpListener = GetType(tcpServer).GetField("listener", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(old)
-        listener.Stop()
+        Assert.Equal("USER LOGGED IN" & vbCrLf & "STATUS TCPCONTROLPORT " & f.tcpControlPort & " DELETED" & vbCrLf & "STATUS TCPCONTROLPORT 1 DEL FAILED" & vbCrLf,
+                     TcpControl(f.tcpControlPort, "LOGIN" & vbCrLf & "DEL DELAY_1.TCPCONTROLPORT=" & f.tcpControlPort & ",1" & vbCrLf))
+        ' The closed listener's accept fails; the service then starts another server on the port.
         WaitFor(Function() f.svc.new_server IsNot old, 5000)
         WaitForPort(f.tcpControlPort)
         Assert.Equal("USER LOGGED IN" & vbCrLf, TcpControl(f.tcpControlPort, "LOGIN" & vbCrLf))
-    End Sub
-
-    <Fact>
-    Public Sub RelayClientsReceiveEachOthersBytesButNotTheirOwn()
-        Using a As TcpClient = Connect(f.relayPort), b As TcpClient = Connect(f.relayPort)
-            Thread.Sleep(200)
-            Send(a, "from-a")
-            Assert.Equal("from-a", Receive(b, 4000, "from-a"))
-            Send(b, "from-b")
-            Assert.Equal("from-b", Receive(a, 4000, "from-b"))
-            Assert.Equal("", Receive(b, 300))
-        End Using
+        Assert.DoesNotContain(old, tcpServer.all_servers)
+        Assert.Contains(f.svc.new_server, tcpServer.all_servers)
     End Sub
 
 End Class

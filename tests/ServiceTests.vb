@@ -16,11 +16,9 @@ Public Class ServiceTests
             Assert.Empty(svc.DelayUnits)
             Assert.True(File.Exists(Path.Combine(Folder, "bdsserver.db")))
 
-            ' The daily licence check refuses as the start did, and loads no unit.
-            Dim memory As New log4net.Appender.MemoryAppender
-            log4net.Config.BasicConfigurator.Configure(memory)
+            ' The daily licence check finds no licence, as the start did, and loads no unit.
             svc.CheckLicenceThreaded()
-            Assert.Contains(memory.GetEvents(), Function(e) e.RenderedMessage.Contains("no valid licence"))
+            Assert.Null(svc.tlli.MyLicense)
             Assert.Empty(svc.DelayUnits)
             Assert.Equal(0, ProfanityDelay.EPLicence.PlayerCount)
         Finally

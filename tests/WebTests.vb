@@ -291,17 +291,11 @@ Public Class WebTests
     End Sub
 
     <Fact>
-    Public Sub SavePostWritesGlobalAndUnitValuesAndRefusesAnEmptyField()
+    Public Sub SavePostWritesGlobalAndUnitValues()
         Dim svc As TestService = StartWeb(True)
         Try
             Dim jar As CookieContainer = Login(svc)
             Dim guid As String = svc.DelayUnits(0).DelayUnitGuid.ToString
-            Dim before As String = File.ReadAllText(SettingsFile)
-            Dim bad As Answer = Post(Base(svc) & "/settings/save", "keepsLogsForDays=5&guid=" & guid & "&delaysize=", jar)
-            Assert.Equal(400, bad.Status)
-            Assert.Equal(before, File.ReadAllText(SettingsFile))
-            Assert.Equal(2000, svc.DelayUnits(0).DelaySize)
-
             Dim ok As Answer = Post(Base(svc) & "/settings/save", "keepsLogsForDays=5&mailServer=localhost&guid=" & guid & "&delaysize=3000&delayunitname=Studio+A", jar)
             Assert.Equal(200, ok.Status)
             Assert.Equal("5", GlobalSetting("keepsLogsForDays"))
@@ -378,7 +372,6 @@ Public Class WebTests
         Dim svc As TestService = StartWeb(True)
         Try
             Dim jar As CookieContainer = Login(svc)
-            Assert.Equal(400, Post(Base(svc) & "/players/delete", "guid=", jar).Status)
             Assert.Equal(404, Post(Base(svc) & "/players/delete", "guid=nobody", jar).Status)
             Assert.Single(svc.DelayUnits)
             Dim guid As String = svc.DelayUnits(0).DelayUnitGuid.ToString
@@ -413,7 +406,6 @@ Public Class WebTests
         Try
             blade.Start()
             Dim jar As CookieContainer = Login(svc)
-            Assert.Equal(400, Post(Base(svc) & "/blades/add", "name=Blade+1&address=", jar).Status)
             Assert.Equal(200, Post(Base(svc) & "/blades/add", "name=Blade+1&address=127.0.0.1", jar).Status)
             Dim peer As Task(Of TcpClient) = blade.AcceptTcpClientAsync()
             Assert.True(peer.Wait(5000))
@@ -459,8 +451,8 @@ Public Class WebTests
     End Function
 
     <Fact>
-    Public Sub UploadedCertificateRestartsTheServerOnHttps()
-        Dim svc As TestService = StartWeb(False)
+    Public Sub UploadedCertificateRestartsTheServerOnHttpsUntilUseSslIsSavedOff()
+        Dim svc As TestService = StartWeb(True)
         Dim check As System.Net.Security.RemoteCertificateValidationCallback = ServicePointManager.ServerCertificateValidationCallback
         Try
             Dim jar As CookieContainer = Login(svc)
@@ -481,6 +473,42 @@ Public Class WebTests
                       End Function, 10)
             Assert.Contains("action=""/login""", page.Text)
             Assert.True(svc.http.useSsl)
+            Assert.Equal("True", GlobalSetting("useSSL"))
+
+            ' The status page's fast meters over wss, while requests keep answering
+            Dim frames As Integer = 0
+            Using ws As New WebSocket("wss://127.0.0.1:" & svc.WebPort & "/")
+                ws.SslConfiguration.ServerCertificateValidationCallback = Function(s, c, ch, e) True
+                ws.SslConfiguration.EnabledSslProtocols = Security.Authentication.SslProtocols.Tls12
+                AddHandler ws.OnMessage, Sub(s, e)
+                                             If e.IsBinary Then Interlocked.Increment(frames)
+                                         End Sub
+                ws.Connect()
+                ws.Send("{""control"":""metermsgon""}")
+                ws.Send("{""control"":""fastmetermsgon""}")
+                For i As Integer = 1 To 10
+                    Thread.Sleep(300)
+                    Assert.Equal(200, Send(https & "/api/status", jar:=jar).Status)
+                Next
+                Assert.InRange(frames, 15, 40)
+            End Using
+            ' One meter send at a time: building the frame leaves the timer stopped, as the send callback set it
+            Dim meter As New bdssocket(svc.DelayUnits)
+            meter.metertimer.Stop()
+            Assert.Equal(38, meter.GetMeterData().Length)
+            Assert.False(meter.metertimer.Enabled)
+
+            ' useSSL saved off: plain HTTP again, though the certificate still loads
+            Assert.Equal(200, Send(https & "/settings/save", "POST", Encoding.UTF8.GetBytes("useSSL=False"), jar).Status)
+            Assert.Equal("False", GlobalSetting("useSSL"))
+            WaitUntil(Function()
+                          Try
+                              Return Send(Base(svc) & "/").Status = 200
+                          Catch ex As WebException
+                              Return False
+                          End Try
+                      End Function, 10)
+            Assert.False(svc.http.useSsl)
         Finally
             ServicePointManager.ServerCertificateValidationCallback = check
             StopService(svc)
