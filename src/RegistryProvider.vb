@@ -13,13 +13,17 @@ Public Class RegistryProvider
     ''' <summary>Parameter n of a unit is Parameters(n - 1); the delay state is read only.</summary>
     Public Shared ReadOnly Parameters As String() = {"censor", "postcensor", "cough", "postcough", "delaystate"}
 
-    ''' <summary>The parameter number for an AxiaStatus.Status that DelayUnit.GetEmberMessage sends, 0 for none.</summary>
+    ''' <summary>
+    ''' The parameter number for an AxiaStatus.Status that DelayUnit.GetEmberMessage sends, 0 for none;
+    ''' the four delay states are the delay state parameter.
+    ''' </summary>
     Public Shared Function ParameterNumber(control As Integer) As Integer
         Select Case control
             Case AxiaStatus.Status.precensor : Return 1
             Case AxiaStatus.Status.postcensor : Return 2
             Case AxiaStatus.Status.cough : Return 3
             Case AxiaStatus.Status.postcough : Return 4
+            Case AxiaStatus.Status.build, AxiaStatus.Status.[exit], AxiaStatus.Status.idle, AxiaStatus.Status.indelay : Return 5
         End Select
         Return 0
     End Function
@@ -44,14 +48,15 @@ Public Class RegistryProvider
     Private Function UnitNode(du As DelayUnit) As GlowContainer
         Dim node As New GlowQualifiedNode({RootNumber, du.playerid}) With {.Identifier = "DelayUnit_" & du.playerid, .Description = du.DelayUnitName}
         For n As Integer = 1 To Parameters.Length
-            node.Children.Add(New GlowQualifiedParameter({RootNumber, du.playerid, n}) With {.Identifier = Parameters(n - 1), .Value = GetValue(du, n)})
+            node.Children.Add(New GlowQualifiedParameter({RootNumber, du.playerid, n}) With {.Identifier = Parameters(n - 1), .Value = GetValue(du, n), .Access = If(n = 5, 1, 3)})
         Next
         Return node
     End Function
 
     ''' <summary>
     ''' Each element of the root is a command (for the root itself) or a qualified node or parameter
-    ''' that holds a command or, for a parameter, carries a value to set.
+    ''' that holds a command or, for a parameter, carries a value to set (the reader gives nested ones
+    ''' their full path).
     ''' </summary>
     Public Sub ReadGlow(root As GlowContainer, client As EmberClient, delayunits As List(Of DelayUnit), log As ILog)
         For Each element As GlowContainer In root.Children
@@ -90,7 +95,8 @@ Public Class RegistryProvider
                     Case 4 : du.PostCough = CBool(element.Value)
                 End Select
                 If log IsNot Nothing Then log.Info("[EMBER+] DelayUnit_" & du.playerid & " " & Parameters(number - 1) & " set to " & CStr(element.Value))
-                client.Write(ParameterUpdate(du.playerid, number, GetValue(du, number)))
+                ' the value set: the Censor getter reads the buffer state until the held audio reaches the output
+                client.Write(ParameterUpdate(du.playerid, number, CBool(element.Value)))
                 If client.Host IsNot Nothing Then client.Host.RaiseCommand(path)
             End If
         Next

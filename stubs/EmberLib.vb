@@ -1,14 +1,17 @@
-' Stand-in for the Ember+ library (EmberLib and BerLib), which is not served. It is NOT a full Glow
-' codec: it does the S101 framing (BOF 0xFE, EOF 0xFF, escape 0xFD with XOR 0x20, CRC-CCITT) and the
-' keep-alive request and answer for real, and carries only the Glow content the service uses: a node,
-' a parameter at a numeric path with its value, and the GetDirectory and Subscribe commands, in a
-' small BER-like TLV encoding of its own. Only the types and members the service calls are here.
+' Stand-in for the Ember+ library (EmberLib and BerLib), which is not served. It does the S101 framing
+' (BOF 0xFE, EOF 0xFF, escape 0xFD with XOR 0x20, CRC-CCITT) and the keep-alive request and answer, and
+' reads and writes Glow in BER as the Ember+ specification defines it, but only the part the service
+' uses: Root, RootElementCollection, QualifiedNode and QualifiedParameter (and the nested Node and
+' Parameter a consumer may send), ElementCollection and Command (subscribe, unsubscribe, getDirectory);
+' node identifier and description, parameter identifier, value (boolean, integer, UTF8String) and
+' access. Other elements and fields are skipped. It is NOT a full Glow codec: no matrix, function,
+' stream or template. Only the types and members the service calls are here.
 Imports System.IO
 Imports System.Text
 
 Namespace BerLib
 
-    ''' <summary>Tag, BER length (short or long form), content.</summary>
+    ''' <summary>Single-byte tag, BER length (short or long form; indefinite on read), content.</summary>
     Public NotInheritable Class BerTlv
 
         Public Shared Sub Write(output As Stream, tag As Integer, content As Byte())
@@ -26,12 +29,26 @@ Namespace BerLib
             output.Write(content, 0, content.Length)
         End Sub
 
+        Public Shared Function Tlv(tag As Integer, content As Byte()) As Byte()
+            Dim ms As New MemoryStream
+            Write(ms, tag, content)
+            Return ms.ToArray()
+        End Function
+
         ''' <summary>Reads one TLV at pos and moves pos past it; throws on data that ends early.</summary>
         Public Shared Function Read(data As Byte(), ByRef pos As Integer, ByRef tag As Integer) As Byte()
             tag = data(pos)
             Dim length As Integer = data(pos + 1)
             pos += 2
-            If (length And &H80) <> 0 Then
+            If length = &H80 Then
+                ' indefinite form (constructed values): the TLVs inside run to the end-of-contents 00 00
+                Dim start As Integer = pos, inner As Integer
+                While data(pos) <> 0 OrElse data(pos + 1) <> 0
+                    Read(data, pos, inner)
+                End While
+                pos += 2
+                Return data.Skip(start).Take(pos - 2 - start).ToArray()
+            ElseIf (length And &H80) <> 0 Then
                 Dim n As Integer = length And &H7F
                 length = 0
                 For i As Integer = 1 To n
@@ -46,12 +63,33 @@ Namespace BerLib
             Return content
         End Function
 
-        Public Shared Function Int32Bytes(value As Integer) As Byte()
-            Return New Byte() {CByte((value >> 24) And &HFF), CByte((value >> 16) And &HFF), CByte((value >> 8) And &HFF), CByte(value And &HFF)}
+        ''' <summary>The TLVs one after another in data, each as its tag and content.</summary>
+        Public Shared Function ReadAll(data As Byte()) As List(Of (Tag As Integer, Content As Byte()))
+            Dim list As New List(Of (Tag As Integer, Content As Byte()))
+            Dim pos As Integer = 0, tag As Integer
+            While pos < data.Length
+                Dim content As Byte() = Read(data, pos, tag)
+                list.Add((tag, content))
+            End While
+            Return list
         End Function
 
-        Public Shared Function ReadInt32(data As Byte(), pos As Integer) As Integer
-            Return (CInt(data(pos)) << 24) Or (CInt(data(pos + 1)) << 16) Or (CInt(data(pos + 2)) << 8) Or data(pos + 3)
+        ''' <summary>An INTEGER TLV, in the fewest bytes of two's complement.</summary>
+        Public Shared Function IntegerTlv(value As Integer) As Byte()
+            Dim b As Byte() = BitConverter.GetBytes(value).Reverse().ToArray()
+            Dim n As Integer = 0
+            While n < 3 AndAlso ((b(n) = 0 AndAlso b(n + 1) < &H80) OrElse (b(n) = &HFF AndAlso b(n + 1) >= &H80))
+                n += 1
+            End While
+            Return Tlv(2, b.Skip(n).ToArray())
+        End Function
+
+        Public Shared Function ReadInteger(content As Byte()) As Integer
+            Dim value As Integer = If(content(0) >= &H80, -1, 0)
+            For Each b As Byte In content
+                value = (value << 8) Or b
+            Next
+            Return value
         End Function
     End Class
 
@@ -237,15 +275,16 @@ Namespace EmberLib.Glow
     ''' with the fields of all of them (each kind writes those it has) and its child elements.
     ''' </summary>
     Public Class GlowContainer
+        ' Glow application tags (constructed): Root [APP 0], Parameter [APP 1], Command [APP 2], Node [APP 3],
+        ' ElementCollection [APP 4], QualifiedParameter [APP 9], QualifiedNode [APP 10], RootElementCollection [APP 11]
         Public Const TagRoot As Integer = &H60
         Public Const TagCommand As Integer = &H62
         Public Const TagQualifiedParameter As Integer = &H69
         Public Const TagQualifiedNode As Integer = &H6A
-        Private Const FieldPath As Integer = &H80
-        Private Const FieldIdentifier As Integer = &H81
-        Private Const FieldValue As Integer = &H82
-        Private Const FieldNumber As Integer = &H83
-        Private Const FieldDescription As Integer = &H84
+        Private Const TagParameter As Integer = &H61
+        Private Const TagNode As Integer = &H63
+        Private Const TagElementCollection As Integer = &H64
+        Private Const TagRootElementCollection As Integer = &H6B
 
         Public ReadOnly Property Tag As Integer
         Public Property Path As Integer()
@@ -255,6 +294,8 @@ Namespace EmberLib.Glow
         Public Property Value As Object
         ''' <summary>The command number (GlowCommandType).</summary>
         Public Property Number As Integer
+        ''' <summary>Parameter access: 1 read, 3 readWrite; 0 is not written (a consumer then takes read).</summary>
+        Public Property Access As Integer
         Public ReadOnly Property Children As New List(Of GlowContainer)
 
         Protected Sub New(tag As Integer)
@@ -262,75 +303,109 @@ Namespace EmberLib.Glow
         End Sub
 
         Public Sub Encode(output As Framing.GlowOutput)
-            Dim data As Byte() = ToBytes()
+            Dim data As Byte() = ToBytes(False)
             output.Write(data, 0, data.Length)
         End Sub
 
-        Public Function ToBytes() As Byte()
-            Dim content As New MemoryStream
-            If Path IsNot Nothing Then
-                Dim p As New MemoryStream
-                For Each n As Integer In Path
-                    p.Write(BerLib.BerTlv.Int32Bytes(n), 0, 4)
+        ''' <summary>
+        ''' The root holds its elements in RootElementCollection, each in [0]. A node or parameter is
+        ''' written qualified (path [0] RELATIVE-OID), or as a child nested (Node or Parameter, number [0]
+        ''' the last arc of its path); contents [1] is a SET of explicit fields, children [2] an
+        ''' ElementCollection.
+        ''' </summary>
+        Private Function ToBytes(nested As Boolean) As Byte()
+            Dim elements As Byte() = Children.SelectMany(Function(c) BerLib.BerTlv.Tlv(&HA0, c.ToBytes(Tag <> TagRoot))).ToArray()
+            If Tag = TagRoot Then Return BerLib.BerTlv.Tlv(TagRoot, BerLib.BerTlv.Tlv(TagRootElementCollection, elements))
+            Dim fields As New List(Of Byte)
+            If Tag = TagCommand Then
+                fields.AddRange(BerLib.BerTlv.Tlv(&HA0, BerLib.BerTlv.IntegerTlv(Number)))
+            ElseIf nested Then
+                fields.AddRange(BerLib.BerTlv.Tlv(&HA0, BerLib.BerTlv.IntegerTlv(Path.Last())))
+            Else
+                Dim oid As New List(Of Byte)
+                For Each arc As Integer In Path
+                    ' base 128, most significant first; the high bit says another byte follows
+                    For i As Integer = 28 To 0 Step -7
+                        If arc >> i > 0 OrElse i = 0 Then oid.Add(CByte(((arc >> i) And &H7F) Or If(i > 0, &H80, 0)))
+                    Next
                 Next
-                BerLib.BerTlv.Write(content, FieldPath, p.ToArray())
+                fields.AddRange(BerLib.BerTlv.Tlv(&HA0, BerLib.BerTlv.Tlv(13, oid.ToArray())))
             End If
-            If Identifier IsNot Nothing Then BerLib.BerTlv.Write(content, FieldIdentifier, Encoding.UTF8.GetBytes(Identifier))
-            If Description IsNot Nothing Then BerLib.BerTlv.Write(content, FieldDescription, Encoding.UTF8.GetBytes(Description))
-            If Tag = TagCommand Then BerLib.BerTlv.Write(content, FieldNumber, BerLib.BerTlv.Int32Bytes(Number))
+            Dim contents As New List(Of Byte)
+            If Identifier IsNot Nothing Then contents.AddRange(BerLib.BerTlv.Tlv(&HA0, BerLib.BerTlv.Tlv(12, Encoding.UTF8.GetBytes(Identifier))))
+            If Description IsNot Nothing Then contents.AddRange(BerLib.BerTlv.Tlv(&HA1, BerLib.BerTlv.Tlv(12, Encoding.UTF8.GetBytes(Description))))
             If Value IsNot Nothing Then
-                ' BER style: a Boolean is 0x00 or 0xFF
-                If TypeOf Value Is Boolean Then
-                    BerLib.BerTlv.Write(content, FieldValue, New Byte() {1, If(CBool(Value), CByte(&HFF), CByte(0))})
-                ElseIf TypeOf Value Is Integer Then
-                    BerLib.BerTlv.Write(content, FieldValue, New Byte() {2}.Concat(BerLib.BerTlv.Int32Bytes(CInt(Value))).ToArray())
-                Else
-                    BerLib.BerTlv.Write(content, FieldValue, New Byte() {3}.Concat(Encoding.UTF8.GetBytes(Value.ToString())).ToArray())
-                End If
+                contents.AddRange(BerLib.BerTlv.Tlv(&HA2, If(TypeOf Value Is Boolean, BerLib.BerTlv.Tlv(1, {If(CBool(Value), CByte(&HFF), CByte(0))}),
+                    If(TypeOf Value Is Integer, BerLib.BerTlv.IntegerTlv(CInt(Value)), BerLib.BerTlv.Tlv(12, Encoding.UTF8.GetBytes(Value.ToString()))))))
             End If
-            For Each child As GlowContainer In Children
-                Dim c As Byte() = child.ToBytes()
-                content.Write(c, 0, c.Length)
-            Next
-            Dim ms As New MemoryStream
-            BerLib.BerTlv.Write(ms, Tag, content.ToArray())
-            Return ms.ToArray()
+            If Access <> 0 Then contents.AddRange(BerLib.BerTlv.Tlv(&HA5, BerLib.BerTlv.IntegerTlv(Access)))
+            If contents.Count > 0 Then fields.AddRange(BerLib.BerTlv.Tlv(&HA1, BerLib.BerTlv.Tlv(&H31, contents.ToArray())))
+            If Children.Count > 0 Then fields.AddRange(BerLib.BerTlv.Tlv(&HA2, BerLib.BerTlv.Tlv(TagElementCollection, elements)))
+            Return BerLib.BerTlv.Tlv(If(Not nested OrElse Tag = TagCommand, Tag, If(Tag = TagQualifiedNode, TagNode, TagParameter)), fields.ToArray())
         End Function
 
-        ''' <summary>Decodes one element and its children; unknown fields are skipped.</summary>
+        ''' <summary>Decodes the element at pos (a Root) and its children; Nothing for an element it does not know.</summary>
         Public Shared Function Decode(data As Byte(), ByRef pos As Integer) As GlowContainer
             Dim tag As Integer
             Dim content As Byte() = BerLib.BerTlv.Read(data, pos, tag)
+            Return If(tag = TagRoot, Decode(tag, content, New Integer() {}, True), Nothing)
+        End Function
+
+        ''' <summary>
+        ''' A nested Node or Parameter becomes a qualified one with its full path (parent's path and its
+        ''' number). Where hoist is set (the root, and nested Nodes below it), a nested Node that holds
+        ''' no command hands its children on in its place, so the elements that carry a command or a
+        ''' value reach the root. Unknown elements and fields are skipped.
+        ''' </summary>
+        Private Shared Function Decode(tag As Integer, content As Byte(), parent As Integer(), hoist As Boolean) As GlowContainer
             Dim glow As GlowContainer
             Select Case tag
                 Case TagRoot : glow = New GlowRootElementCollection()
                 Case TagCommand : glow = New GlowCommand(0)
-                Case TagQualifiedParameter : glow = New GlowQualifiedParameter(Nothing)
-                Case TagQualifiedNode : glow = New GlowQualifiedNode(Nothing)
-                Case Else : Throw New InvalidDataException("unknown Glow element tag " & tag)
+                Case TagQualifiedParameter, TagParameter : glow = New GlowQualifiedParameter(parent)
+                Case TagQualifiedNode, TagNode : glow = New GlowQualifiedNode(parent)
+                Case Else : Return Nothing
             End Select
-            Dim p As Integer = 0
-            While p < content.Length
-                If content(p) >= TagRoot AndAlso content(p) < FieldPath Then
-                    glow.Children.Add(Decode(content, p))
-                    Continue While
-                End If
-                Dim field As Integer
-                Dim f As Byte() = BerLib.BerTlv.Read(content, p, field)
-                Select Case field
-                    Case FieldPath
-                        glow.Path = Enumerable.Range(0, f.Length \ 4).Select(Function(i) BerLib.BerTlv.ReadInt32(f, i * 4)).ToArray()
-                    Case FieldIdentifier : glow.Identifier = Encoding.UTF8.GetString(f)
-                    Case FieldDescription : glow.Description = Encoding.UTF8.GetString(f)
-                    Case FieldNumber : glow.Number = BerLib.BerTlv.ReadInt32(f, 0)
-                    Case FieldValue
-                        Select Case f(0)
-                            Case 1 : glow.Value = f(1) <> 0
-                            Case 2 : glow.Value = BerLib.BerTlv.ReadInt32(f, 1)
-                            Case Else : glow.Value = Encoding.UTF8.GetString(f, 1, f.Length - 1)
+            For Each field In BerLib.BerTlv.ReadAll(content)
+                Dim v = If(tag = TagRoot, field, BerLib.BerTlv.ReadAll(field.Content)(0))
+                If tag = TagCommand Then
+                    If field.Tag = &HA0 Then glow.Number = BerLib.BerTlv.ReadInteger(v.Content)
+                ElseIf v.Tag = TagRootElementCollection OrElse v.Tag = TagElementCollection Then
+                    For Each item In BerLib.BerTlv.ReadAll(v.Content)
+                        Dim e = BerLib.BerTlv.ReadAll(item.Content)(0)
+                        Dim child As GlowContainer = Decode(e.Tag, e.Content, If(glow.Path, parent), hoist AndAlso e.Tag = TagNode)
+                        If child IsNot Nothing AndAlso hoist AndAlso e.Tag = TagNode AndAlso Not child.Children.Exists(Function(c) c.Tag = TagCommand) Then
+                            glow.Children.AddRange(child.Children)
+                        ElseIf child IsNot Nothing Then
+                            glow.Children.Add(child)
+                        End If
+                    Next
+                ElseIf v.Tag = &H31 Then
+                    For Each c In BerLib.BerTlv.ReadAll(v.Content)
+                        Dim x = BerLib.BerTlv.ReadAll(c.Content)(0)
+                        Select Case c.Tag
+                            Case &HA0 : glow.Identifier = Encoding.UTF8.GetString(x.Content)
+                            Case &HA1 : glow.Description = Encoding.UTF8.GetString(x.Content)
+                            Case &HA5 : glow.Access = BerLib.BerTlv.ReadInteger(x.Content)
+                            Case &HA2
+                                Select Case x.Tag
+                                    Case 1 : glow.Value = x.Content(0) <> 0
+                                    Case 2 : glow.Value = BerLib.BerTlv.ReadInteger(x.Content)
+                                    Case 12 : glow.Value = Encoding.UTF8.GetString(x.Content)
+                                End Select
                         End Select
-                End Select
-            End While
+                    Next
+                ElseIf field.Tag = &HA0 AndAlso v.Tag = 13 Then
+                    Dim path As New List(Of Integer), arc As Integer = 0
+                    For Each b As Byte In v.Content
+                        arc = (arc << 7) Or (b And &H7F)
+                        If b < &H80 Then path.Add(arc) : arc = 0
+                    Next
+                    glow.Path = path.ToArray()
+                ElseIf field.Tag = &HA0 Then
+                    glow.Path = parent.Concat({BerLib.BerTlv.ReadInteger(v.Content)}).ToArray()
+                End If
+            Next
             Return glow
         End Function
     End Class
@@ -368,7 +443,7 @@ Namespace EmberLib.Glow.Framing
 
     ''' <summary>
     ''' Collects EmBER packages from S101 messages (flags first/last) and raises the root handler with
-    ''' the decoded GlowContainer; content it cannot decode raises Error.
+    ''' the decoded GlowContainer; content it cannot decode raises Error, a package that is no Root is skipped.
     ''' </summary>
     Public Class GlowReader : Inherits EmberLib.Framing.FramingReader
 
@@ -410,7 +485,7 @@ Namespace EmberLib.Glow.Framing
                 RaiseEvent [Error](Me, New ErrorArgs(2, "Glow decode failed: " & ex.Message))
                 Return
             End Try
-            If _rootReady IsNot Nothing Then _rootReady(Me, New AsyncDomReader.RootReadyArgs(root))
+            If root IsNot Nothing AndAlso _rootReady IsNot Nothing Then _rootReady(Me, New AsyncDomReader.RootReadyArgs(root))
         End Sub
 
         Public Overrides Sub Dispose()

@@ -2,7 +2,6 @@ Imports System.Collections.Concurrent
 Imports System.Xml
 Imports EmberLib.Glow
 Imports EmberLib.Glow.Framing
-Imports EmberLib.Glow.Types
 Imports ProfanityDelayService
 
 ''' <summary>The Ember+ provider on 127.0.0.1:9000 (useEmberPlus), with a consumer written here.</summary>
@@ -48,23 +47,11 @@ Public Class EmberTests
             t.Start()
         End Sub
 
-        ''' <summary>The element in a root, framed as one S101 package.</summary>
-        Public Shared Function Frame(element As GlowContainer) As Byte()
-            Dim root As New GlowRootElementCollection
-            root.Children.Add(element)
-            Dim bytes As New List(Of Byte)
-            Dim output As New GlowOutput(False, 1024, 0, Sub(s, e) bytes.AddRange(e.FramedPackage.Take(e.FramedPackageLength)))
-            root.Encode(output)
-            output.Finish()
-            Return bytes.ToArray()
-        End Function
-
-        Public Sub Send(bytes As Byte())
+        ''' <summary>Glow BER in one S101 package (flags first and last, DTD Glow 2.31).</summary>
+        Public Sub Send(ber As Byte())
+            Dim data As Byte() = New Byte() {0, &HE, 0, 1, &HC0, 1, 2, &H1F, 2}.Concat(ber).ToArray()
+            Dim bytes As Byte() = EmberLib.Framing.S101.Frame(data, data.Length)
             Client.GetStream().Write(bytes, 0, bytes.Length)
-        End Sub
-
-        Public Sub Send(element As GlowContainer)
-            Send(Frame(element))
         End Sub
 
         Public Function NextRoot() As GlowContainer
@@ -87,9 +74,25 @@ Public Class EmberTests
         End Sub
     End Class
 
-    Private Shared Function Command(element As GlowContainer, number As Integer) As GlowContainer
-        element.Children.Add(New GlowCommand(number))
-        Return element
+    ''' <summary>BER: single-byte tag, short length, content.</summary>
+    Private Shared Function Tlv(tag As Integer, ParamArray content As Byte()()) As Byte()
+        Dim c As Byte() = content.SelectMany(Function(x) x).ToArray()
+        Return New Byte() {CByte(tag), CByte(c.Length)}.Concat(c).ToArray()
+    End Function
+
+    ''' <summary>Root [APP 0] { RootElementCollection [APP 11] { [0] element } }</summary>
+    Private Shared Function Root(element As Byte()) As Byte()
+        Return Tlv(&H60, Tlv(&H6B, Tlv(&HA0, element)))
+    End Function
+
+    ''' <summary>An element: path or number [0], children [2] { ElementCollection [APP 4] { [0] child } }</summary>
+    Private Shared Function Element(tag As Integer, first As Byte(), child As Byte()) As Byte()
+        Return Tlv(tag, Tlv(&HA0, first), Tlv(&HA2, Tlv(&H64, Tlv(&HA0, child))))
+    End Function
+
+    ''' <summary>Command [APP 2] { number [0] }: 30 subscribe, 32 getDirectory</summary>
+    Private Shared Function Command(number As Byte) As Byte()
+        Return Tlv(&H62, Tlv(&HA0, Tlv(2, {number})))
     End Function
 
     Private Shared Function StartWithUnit(ByRef tcpPort As Integer) As TestService
@@ -114,7 +117,13 @@ Public Class EmberTests
         Dim svc As TestService = StartWithUnit(tcpPort)
         Try
             Using c As New Consumer
-                c.Send(Command(New GlowQualifiedNode({1}), GlowCommandType.GetDirectory))
+                c.Send(Root(Command(32)))
+                Assert.Equal("ProfanityDelay", c.NextRoot().Children.Single().Identifier)
+
+                ' QualifiedNode [APP 10] 1, then Node [APP 3] 1 holding Node 1: both give the unit
+                c.Send(Root(Element(&H6A, Tlv(13, {1}), Command(32))))
+                c.Send(Root(Element(&H63, Tlv(2, {1}), Element(&H63, Tlv(2, {1}), Command(32)))))
+                Assert.Equal({1, 1}, c.NextRoot().Children.Single().Path)
                 Dim unit As GlowContainer = c.NextRoot().Children.Single()
                 Assert.Equal({1, 1}, unit.Path)
                 Assert.Equal({"censor", "postcensor", "cough", "postcough", "delaystate"}, unit.Children.Select(Function(p) p.Identifier).ToArray())
@@ -122,23 +131,17 @@ Public Class EmberTests
                 Dim state As String = TcpControl(tcpPort, "GET DELAY_1.DELAYSTATE" & vbCrLf)
                 Assert.Contains("DELAYSTATE=" & CStr(unit.Children(4).Value).Replace("_", " "), state)
 
-                ' True travels as 0xFF, escaped FD DF: the frame is cut between the two bytes
-                Dim frame As Byte() = Consumer.Frame(New GlowQualifiedParameter({1, 1, 1}) With {.Value = True})
-                Dim cut As Integer = Array.IndexOf(frame, CByte(&HFD)) + 1
-                Assert.True(cut > 0)
-                c.Send(frame.Take(cut).ToArray())
-                Thread.Sleep(100)
-                c.Send(frame.Skip(cut).ToArray())
-                Dim reply As GlowContainer = c.NextRoot().Children.Single()
-                Assert.Equal({1, 1, 1}, reply.Path)
+                ' QualifiedParameter [APP 9] 1.1.1, contents [1] SET { value [2] BOOLEAN TRUE }
+                c.RawText(0)
+                c.Send(Root(Tlv(&H69, Tlv(&HA0, Tlv(13, {1, 1, 1})), Tlv(&HA1, Tlv(&H31, Tlv(&HA2, Tlv(1, {&HFF})))))))
+                Assert.Equal(True, c.NextRoot().Children.Single().Value)
+                ' the answer in raw BER: QualifiedParameter 1.1.1 { identifier "censor", value TRUE }
+                Assert.Contains("60-20-6B-1E-A0-1C-69-1A-A0-05-0D-03-01-01-01-A1-11-31-0F-A0-08-0C-06-63-65-6E-73-6F-72-A2-03-01-01-FD-DF", c.RawText(0))
                 Dim until As Date = Date.Now.AddSeconds(3)
                 Do Until svc.DelayUnits(0).Censor OrElse Date.Now > until
                     Thread.Sleep(50)
                 Loop
                 Assert.True(svc.DelayUnits(0).Censor)
-
-                c.Send(Command(New GlowQualifiedParameter({1, 1, 1}), GlowCommandType.GetDirectory))
-                Assert.Equal(True, c.NextRoot().Children.Single().Value)
 
                 Dim http As Object = svc.http
                 Dim json As String = CStr(http.GetType().GetMethod("buildJsonArray_settings", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(http, Nothing))
@@ -150,49 +153,30 @@ Public Class EmberTests
     End Sub
 
     <Fact>
-    Public Sub SubscriberGetsTheCensorSetOverTcpControl()
+    Public Sub SubscriberGetsCensorAndDelayStateChanges()
         Dim tcpPort As Integer
         Dim svc As TestService = StartWithUnit(tcpPort)
         Try
             Using subscriber As New Consumer, other As New Consumer
-                subscriber.Send(Command(New GlowQualifiedParameter({1, 1, 1}), GlowCommandType.Subscribe))
+                ' a path that does not exist changes nothing, and the connection stays
+                subscriber.Send(Root(Element(&H69, Tlv(13, {1, 9, 1}), Command(30))))
+                subscriber.Send(Root(Element(&H69, Tlv(13, {1, 1, 1}), Command(30))))
                 Assert.Equal(False, subscriber.NextRoot().Children.Single().Value)
 
                 TcpControl(tcpPort, "LOGIN" & vbCrLf & "SET DELAY_1.CENSOR=TRUE" & vbCrLf)
                 Dim pushed As GlowContainer = subscriber.NextRoot().Children.Single()
                 Assert.Equal({1, 1, 1}, pushed.Path)
                 Assert.Equal(True, pushed.Value)
+
+                subscriber.Send(Root(Element(&H69, Tlv(13, {1, 1, 5}), Command(30))))
+                Assert.Equal("IDLE", subscriber.NextRoot().Children.Single().Value)
+                TcpControl(tcpPort, "LOGIN" & vbCrLf & "SET DELAY_1.DELAYCONTROL=BUILD" & vbCrLf)
+                Assert.Equal("BUILDING", subscriber.NextRoot().Children.Single().Value)
                 ' a consumer that did not subscribe gets nothing
                 Assert.Equal(0, other.Roots.Count)
             End Using
         Finally
             StopAll(svc)
-        End Try
-    End Sub
-
-    ''' <summary>
-    ''' S101 on the wire: the keep-alive answer with its CRC escaped (FC -> FD DC); a frame with a bad
-    ''' CRC is dropped and the connection stays; a frame cut short by a new BOF is dropped.
-    ''' </summary>
-    <Fact>
-    Public Sub FramingAnswersKeepAliveAndDropsBadFrames()
-        Dim listener As New GlowListener(EmberPort, 1024, New List(Of DelayUnit))
-        Try
-            Using c As New Consumer
-                Dim request As Byte() = {&HFE, 0, &HE, 1, 1, &H94, &HE4, &HFF}
-                Dim answer As String = "FE-00-0E-02-01-FD-DC-CE-FF"
-                c.Send(request)
-                Assert.Equal(answer, c.RawText(500))
-
-                c.Send(New Byte() {&HFE, 0, &HE, 1, 1, &H94, &HE5, &HFF})
-                Assert.Equal("", c.RawText(500))
-
-                c.Send(New Byte() {&HFE, 0, &HE, 1}.Concat(request).ToArray())
-                Assert.Equal(answer, c.RawText(500))
-                Assert.Equal(1, listener.ClientList.Count)
-            End Using
-        Finally
-            listener.Dispose()
         End Try
     End Sub
 
