@@ -13,45 +13,7 @@ Public Class MailTests
 
     Private Const HashtableText As String = "Hashtable insert failed. Load factor too high. The most common cause is multiple threads writing to the Hashtable simultaneously"
 
-    ' A self-signed CN=localhost certificate (SAN localhost, valid to 2046) for the sink, made with
-    ' openssl; PFX password "test".
-    Private Const TestPfx As String =
-        "MIIJYQIBAzCCCScGCSqGSIb3DQEHAaCCCRgEggkUMIIJEDCCA8cGCSqGSIb3DQEHBqCCA7gwggO0AgEAMIIDrQYJKoZIhvcN" &
-        "AQcBMBwGCiqGSIb3DQEMAQMwDgQIRUvrNv7ch6YCAggAgIIDgGy4hhpVV14zEbqJ7GulkBfRnhy80fMds9ZioFjqog4OE9wd" &
-        "t2QuutvvSdjWVAZjKRGtYRW89JzI/EbzOqf0JeX05wTHm/syOaIsDZ42UE26zqHTxU95BrC3ZEznG9rLpB+zUe3P1l43cDTs" &
-        "LQgXSppX8G8wY4MaT2w7JnR5z9pnucqgyhJnDgFYE2r6wa5KSCC1ONiHu1wGPt9SNzRLUc8sncpUAW9RvWKv6pBj4ea5usW8" &
-        "bfHdU4XWHx8AXR8ma+yIGzNEMsEZUenxTr4h9NIjO28fQfgAKmLP5weBPC3UbCCwgJLvSmiRnDoEabOpXVZhCzSJG1MFnm2n" &
-        "v5qz6o/ZdZkHo0j5TcwyZ7Vzya9X5jh8FX3XuoQrPq1gdhNRJ+vnrsrL7uxGQ0sQsek4TJJQk29ZWqwyxzEUziMkxOyGC+ql" &
-        "LgEu3SZhI1LIZFaET2hfXhgdWL1mq7TjBKfAks8v7j3tYNVtGStOnv1WyIAPkKpkGHzTqMAObdin160z8wxZXciXjsvNlXyk" &
-        "vVrbPThRvgtHbteH0TsxTkJb9NqLNlE/3E7nKmQYVv9o8IJRX39c535VIqq6pj1o59gtTD3gjJ1O9JWUze86G9wLexrmiDxQ" &
-        "eJarLGAQuOoJLWUjWGZAYcfOqJGbTfd5Veng1BWDDd+EItUTKiTg3WZu+W3oNSNk7oezjJaWP9avAejOA6SPzvjJnOSkyU9V" &
-        "8GsjGmt7qHza72yiDodkkYtPnzzIP/BCAnvWF++4XSEWDPQL82kOJdUykeJsqLLe4Wql4DWC0nTSfFNQE0UXdqeuUJc2xnnG" &
-        "lcQZG8MMtpEYEzdKr0QmQuJftfhLgn+RLY/NrF6O1hdT296hAa3WKdXEGHuDroUukIqdyxuFGlKCKquZlNqdWtn0qTbE3V8q" &
-        "yxtgFiWKUzX0ncmtdoO+oAMKsMCGR8SBshct04+ObVxdkbWz9mg15HUVTbCAu4w88mJlsudSY39emps35iaGy7xDEyyRf/yk" &
-        "pfCEx6YLh+o0NBajmy5yKYk9x52CNYgNr9YtO6bMLwLNZvm1Q/GEbBt/M02wqm3kL3QCeZj/K8Zu3u8l1S4aZ1sa5aXIdHwz" &
-        "6OMS+bXev7lUhdFDRxveHphXy2jPx/Ra6FF4nSedwf6hnyGpOQya4UT+4fkgeDDtYm/D6tx4E6jE38hAeXGado6JjRvfMIIF" &
-        "QQYJKoZIhvcNAQcBoIIFMgSCBS4wggUqMIIFJgYLKoZIhvcNAQwKAQKgggTuMIIE6jAcBgoqhkiG9w0BDAEDMA4ECE/XQdLk" &
-        "JQaRAgIIAASCBMgbLmmPQ0NlbTADXCQZyAa+OVvtDJOSdjgSh2QDMg4AprFowdROjt71yejmmD/r5yTeePc+m9W6tK48c9E7" &
-        "bX/lrSyY8XgchQ1VdulKOP8Ey3TPwgkjBZBnsHiVNwXl3vKV45YeylW8PqiVfNd0cd3mrkSNc7aQtXORfftR8F/Qq2DSFUbE" &
-        "PBUpTpadoMiwadf8+NuN+rqTubdYiPIfHLFdZ3f36nTEOjdaOIWx3V1Rxl9KmqpYO5evPakKTzDtDdiFsxu4/Py3/V6H1o2P" &
-        "htxVoZxA7A/pNLFMBUqP8cyDfD0KTNLv/TvmcYAVLcVraF+sG/l2yoHJyl/cbG4qtwkITt1K6ctwRXKhr/12t178fC5nnNDh" &
-        "niAtsCT11dQ+XKPNoI1I8by0XT2+rJFJbHCwiPucQByNf9kx0MJlKv1zxe99Pxw7H9ezE7thtiuA0sKdvuHhSGtQtXKql10f" &
-        "O2+0ud9C0p/50h6ldsJJ5bOx9Lidsb1CwnQebd5QZo4Ph4n5mNGT5v5ARgFVgFUYmY43LvsYwgCuiKPwrcGKb2/7sldx79kD" &
-        "zvvZzhu2/sT7UrfqZUHu/+mB2RZlvQdq/uUxqbTPXD5CyCdvAdIZaa+xLglQtsVou0ZR3xPFAh9YLRVCImLn/FGrAuKvsV3P" &
-        "Ctu7ImIsFK3ubYxHkr8nc+xuWFyR/6mfO/ocWOsT2Snd/e6qEZs5raT0oYl9jhLC/UgOmpfDcb0T3yXNfbAtWh6brkKmTYz5" &
-        "2U90dVDpFXfXDinWntNWVWxHRHStiWnVZhBtqn+T3GLToUnK7BIBDHkzzRuG4AzRsIo84K8Tteu3rAE0FLGgl5YwRbmMEYK/" &
-        "13fTL/EbzL45hu5L3U3W8jwFCujwDRvD8pSAkIiMz05zVXenUOejQxWyMrMJX2wpA4J57S1CmtvSrKRdXGTw99XMpwIZIjxl" &
-        "9JyhcEVImSTL387B0B3KJNXLL4ti6bzM1NrnWNJgINSuRj4XE4Hp7geGXXO+ZhXGCkXvuugENcXVlhpqkXvyn/cRF9tkQkhW" &
-        "gwo0121PpZc+tXv/rqFWz/or0ZIS/sKeVpF4hSWrOxW4M4qYINcM8hOtfl+6+VOGuKkv4jhB4K0dehkgOn6pPzfyl5tKb2kt" &
-        "0sKM2FboyBmhSyluT7HCk+4291xDV/BGfiffJP3wpdoUq2C+ULrJ15ut7GLMIhkkOyU6DCz8kVqnjnRvcSs6MFS1t/Z2flqI" &
-        "c+g916742CMCEn4RenpNsYVgDN8yKlLQ0LvzIWCZnIo7wjjqVYYx8d3/AQBDCvPSLp3Imua14wj4CjGfFZoNC1wQiCQ9zqIz" &
-        "yOtubZTgpIuIofKw8SV4VdSLfkIhbFCCUWgj5IL4Op15r+Otte3Xq40TW/4BY6QqroqyTnQ+mFn0DngJ46RjEcVh2E3q02Ss" &
-        "xxBpuR53ddcIkjAaJkJCI4baMkWatKEhucE7SNjBd09VYagF1mIWa6OwOncoC+LTGYrfbvjiQxNuq8GTZqE6l9jW6SH7zE2b" &
-        "Y+NVeggTBqe8wptCNWavlzRZeA+aXschH4O+25wyzJkR68sEvtY9NQ3y1+qkNoVdeQYB/BVEd68U+d9kTob8CoLU94QLZknM" &
-        "1uYcrS9HfTeOBcExJTAjBgkqhkiG9w0BCRUxFgQU0y/jlqKy8Kxs0d+K0tPnC5QiK5owMTAhMAkGBSsOAwIaBQAEFOcr2kwg" &
-        "0mb8uu4qtOos+AdF7w9tBAgDR26dwUBWXgICCAA="
-
-    Friend ReadOnly cert As New X509Certificate2(Convert.FromBase64String(TestPfx), "test")
+    Friend ReadOnly cert As New X509Certificate2(SelfSignedPfx("test"), "test")
     Private trustStore As Object
     Private trustedCert As Object
     Private sink As SmtpSink

@@ -138,4 +138,18 @@ Public Module TestHost
         End Using
     End Function
 
+    ''' <summary>A self-signed CN=localhost PFX made by openssl, in the legacy encryption Mono reads.</summary>
+    Public Function SelfSignedPfx(password As String) As Byte()
+        Dim dir As String = Path.Combine(Folder, "test-cert")
+        Directory.CreateDirectory(dir)
+        For Each args As String In {"req -x509 -newkey rsa:2048 -nodes -keyout key.pem -out cert.pem -days 30 -subj /CN=localhost -addext subjectAltName=DNS:localhost",
+                                    "pkcs12 -export -out cert.pfx -inkey key.pem -in cert.pem -passout pass:" & password & " -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1"}
+            Using p As Process = Process.Start(New ProcessStartInfo("openssl", args) With {.WorkingDirectory = dir, .UseShellExecute = False, .RedirectStandardError = True})
+                p.StandardError.ReadToEnd()
+                p.WaitForExit()
+            End Using
+        Next
+        Return File.ReadAllBytes(Path.Combine(dir, "cert.pfx"))
+    End Function
+
 End Module

@@ -113,6 +113,15 @@ Public Class WebTests
         Assert.True(condition(), If(what Is Nothing, "", what()))
     End Sub
 
+    ''' <summary>Whether the page answers 200 now (False while the server restarts).</summary>
+    Private Function Answers(url As String) As Boolean
+        Try
+            Return Send(url).Status = 200
+        Catch ex As WebException
+            Return False
+        End Try
+    End Function
+
     <Fact>
     Public Sub ServesTheLoginPageAndTheThemeStylesheetWithoutASession()
         Dim svc As TestService = StartWeb(False, Sub(d) SetGlobal(d, "webTheme", "1"))
@@ -436,20 +445,6 @@ Public Class WebTests
         End Try
     End Sub
 
-    ''' <summary>A self-signed PFX made by openssl, in the legacy encryption Mono reads.</summary>
-    Private Function SelfSignedPfx(password As String) As Byte()
-        Dim dir As String = Path.Combine(Folder, "web-test-cert")
-        Directory.CreateDirectory(dir)
-        For Each args As String In {"req -x509 -newkey rsa:2048 -nodes -keyout key.pem -out cert.pem -days 30 -subj /CN=localhost",
-                                    "pkcs12 -export -out cert.pfx -inkey key.pem -in cert.pem -passout pass:" & password & " -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1"}
-            Using p As Process = Process.Start(New ProcessStartInfo("openssl", args) With {.WorkingDirectory = dir, .UseShellExecute = False, .RedirectStandardError = True})
-                p.StandardError.ReadToEnd()
-                p.WaitForExit()
-            End Using
-        Next
-        Return File.ReadAllBytes(Path.Combine(dir, "cert.pfx"))
-    End Function
-
     <Fact>
     Public Sub UploadedCertificateRestartsTheServerOnHttpsUntilUseSslIsSavedOff()
         Dim svc As TestService = StartWeb(True)
@@ -462,16 +457,8 @@ Public Class WebTests
 
             ServicePointManager.ServerCertificateValidationCallback = Function(s, c, ch, e) True
             Dim https As String = "https://127.0.0.1:" & svc.WebPort
-            Dim page As Answer = Nothing
-            WaitUntil(Function()
-                          Try
-                              page = Send(https & "/")
-                              Return page.Status = 200
-                          Catch ex As WebException
-                              Return False
-                          End Try
-                      End Function, 10)
-            Assert.Contains("action=""/login""", page.Text)
+            WaitUntil(Function() Answers(https & "/"), 10)
+            Assert.Contains("action=""/login""", Send(https & "/").Text)
             Assert.True(svc.http.useSsl)
             Assert.Equal("True", GlobalSetting("useSSL"))
 
@@ -501,18 +488,12 @@ Public Class WebTests
             ' useSSL saved off: plain HTTP again, though the certificate still loads
             Assert.Equal(200, Send(https & "/settings/save", "POST", Encoding.UTF8.GetBytes("useSSL=False"), jar).Status)
             Assert.Equal("False", GlobalSetting("useSSL"))
-            WaitUntil(Function()
-                          Try
-                              Return Send(Base(svc) & "/").Status = 200
-                          Catch ex As WebException
-                              Return False
-                          End Try
-                      End Function, 10)
+            WaitUntil(Function() Answers(Base(svc) & "/"), 10)
             Assert.False(svc.http.useSsl)
         Finally
             ServicePointManager.ServerCertificateValidationCallback = check
             StopService(svc)
-            For Each dir As String In {"certificates", "web-test-cert"}
+            For Each dir As String In {"certificates", "test-cert"}
                 If Directory.Exists(Path.Combine(Folder, dir)) Then Directory.Delete(Path.Combine(Folder, dir), True)
             Next
         End Try
