@@ -25,6 +25,8 @@ Public Class SettingsTests
         Dim svc As TestService = Start(doc)
         Dim file As String = Path.Combine(Folder, "Settings.xml")
         Try
+            ' the blades are joined on their own thread (WSThread)
+            svc.WSThread.Join(5000)
             Dim before As Dictionary(Of String, String) = Globals(file)
             svc.keepsLogsForDays = 3
             before("keepsLogsForDays") = "3"

@@ -280,10 +280,11 @@ Public Class WebTests
             ' A debug session gets a broadcast once and the debug messages; a plain one only the broadcast.
             Dim plain As New Concurrent.ConcurrentQueue(Of String)
             Using ws2 As New WebSocket("ws://127.0.0.1:" & svc.WebPort & "/")
-                AddHandler ws2.OnMessage, Sub(s, e)
-                                              If Not e.IsBinary Then plain.Enqueue(e.Data)
-                                          End Sub
+                AddHandler ws2.OnMessage, Sub(s, e) plain.Enqueue(If(e.IsBinary, "meter", e.Data))
                 ws2.Connect()
+                ' a meter frame: the server holds the session before the broadcasts
+                ws2.Send("{""control"":""metermsgon""}")
+                WaitUntil(Function() plain.Contains("meter"))
                 svc.http.BroadcastMessage("to all")
                 svc.http.BroadcastDebugMessage("to debug")
                 svc.http.BroadcastAxiaMessage("to axia")
