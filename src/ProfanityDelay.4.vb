@@ -121,17 +121,18 @@ Partial Public Class ProfanityDelay
     Public Sub StartHttp()
         sslcert = TryLoadCert()
 
-        ' With no certificate, SSL is forced off and every stored certificate is marked inactive,
-        ' so none shows as active in use.
+        ' With no certificate, SSL is forced off. When SSL was on, no certificate loaded, so every
+        ' stored certificate is marked inactive and none shows as active in use.
         If sslcert Is Nothing Then
-            useSSL = False
             Dim col = db.GetCollection(Of sslcertificates)("sslcertificates")
             col.EnsureIndex(Function(x) x._guid)
 
             For Each xssl As sslcertificates In col.FindAll
+                If Not useSSL Then Exit For
                 xssl.isActive = False
                 col.Update(xssl)
             Next
+            useSSL = False
 
         Else
             useSSL = True

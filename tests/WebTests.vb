@@ -491,6 +491,12 @@ Public Class WebTests
             Assert.Equal("False", GlobalSetting("useSSL"))
             WaitUntil(Function() Answers(Base(svc) & "/"), 10)
             Assert.False(svc.http.useSsl)
+
+            ' Saved on again: HTTPS with the uploaded certificate, which stays active
+            Assert.Equal(200, Send(Base(svc) & "/settings/save", "POST", Encoding.UTF8.GetBytes("useSSL=True"), jar).Status)
+            WaitUntil(Function() Answers(https & "/"), 10)
+            Assert.True(svc.http.useSsl)
+            Assert.EndsWith("web.pfx", svc.db.GetCollection(Of sslcertificates)("sslcertificates").FindAll().Single(Function(x) x.isActive).Filename)
         Finally
             ServicePointManager.ServerCertificateValidationCallback = check
             StopService(svc)
