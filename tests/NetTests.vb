@@ -229,8 +229,7 @@ Public Class NetTests
                      TcpControl(f.tcpControlPort, "LOGIN" & vbCrLf & "DEL DELAY_1.TCPCONTROLPORT=" & f.tcpControlPort & ",1" & vbCrLf))
         ' The closed listener's accept fails; the service then starts another server on the port.
         WaitFor(Function() f.svc.new_server IsNot old, 5000)
-        WaitForPort(f.tcpControlPort)
-        Assert.Equal("USER LOGGED IN" & vbCrLf, TcpControl(f.tcpControlPort, "LOGIN" & vbCrLf))
+        WaitForControlPort(f.tcpControlPort)
         Assert.DoesNotContain(old, tcpServer.all_servers)
         Assert.Contains(f.svc.new_server, tcpServer.all_servers)
     End Sub

@@ -84,7 +84,7 @@ Public Module TestHost
         svc.Start(args)
         svc.DelayUnitThread.Join(30000)
         WaitForPort(CInt(doc.SelectSingleNode("/configuration/globalSettings/webPort").InnerText))
-        WaitForPort(CInt(doc.SelectSingleNode("/configuration/globalSettings/tcpControl").InnerText))
+        WaitForControlPort(CInt(doc.SelectSingleNode("/configuration/globalSettings/tcpControl").InnerText))
         Return svc
     End Function
 
@@ -118,6 +118,22 @@ Public Module TestHost
             End Try
         Loop While Date.Now < until
         Throw New TimeoutException("port " & port & " did not open")
+    End Sub
+
+    ''' <summary>
+    ''' Waits for a control server that answers a LOGIN. A bare connect that closes before the server
+    ''' reads it ends the server's accept loop until the service restarts it.
+    ''' </summary>
+    Public Sub WaitForControlPort(port As Integer)
+        Dim until As Date = Date.Now.AddSeconds(20)
+        Do
+            Try
+                If TcpControl(port, "LOGIN" & vbCrLf, 200) <> "" Then Return
+            Catch ex As Exception When TypeOf ex Is SocketException OrElse TypeOf ex Is IOException
+            End Try
+            Thread.Sleep(100)
+        Loop While Date.Now < until
+        Throw New TimeoutException("control port " & port & " did not answer")
     End Sub
 
     ''' <summary>Sends lines to the TCP control port and returns what came back within the wait.</summary>
