@@ -276,6 +276,7 @@ Partial Public Class ProfanityDelay
         Try
 
             new_server = New tcpServer(port, Me.DelayUnits) With {.EPLicence = EPLicence}
+            tcpControl.db = db
             ' Messages from the control server reach web clients only once http is set; before
             ' that they are dropped.
             AddHandler new_server.WebsocketSend, New tcpServer.WebsocketSendEventHandler(Sub(str)

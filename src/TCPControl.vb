@@ -8,6 +8,7 @@ Public Class tcpControl
     Private data() As Byte
     Public Shared AllConnectedClientList As New List(Of tcpControl)()
     Public Shared wait_aSec As String = ""
+    Public Shared db As LiteDB.LiteDatabase
     Public Shared Event whocon(whoConnected As String)
     Public Shared Event whodiscon(whoDisconnected As String)
     Public Event WebsocketSend(str As String)
@@ -285,13 +286,17 @@ Public Class tcpControl
             SyncLock wait_aSec
                 If a(0) <> "" Then
                     If a(0) = "LOGIN" Then
-                        whologgedin = True
-                        SendMessage("USER LOGGED IN" & vbCrLf)
-                        If a.Count > 1 Then
-                            If a(1) = "user" Then
+                        ' LOGIN <user> <password>, checked against the users of bdsserver.db as the web
+                        ' login checks them.
+                        whologgedin = False
+                        If a.Count > 2 Then
+                            Dim name As String = a(1)
+                            Dim user As bdsuser = db.GetCollection(Of bdsuser)("users").FindOne(Function(x) x.Username.Equals(name))
+                            If user IsNot Nothing AndAlso PasswordHash.Decode(user.Password) = a(2) Then
                                 whologgedin = True
                             End If
                         End If
+                        SendMessage(If(whologgedin, "USER LOGGED IN", "ERROR IN COMMAND - NOT LOGGED IN") & vbCrLf)
 
                     ElseIf a(0) = "SET" Then
                         If whologgedin Then

@@ -103,7 +103,7 @@ Public Class AudioTests
             Dim u1 As DelayUnit = units.Find(Function(u) u.playerid = 1)
             Thread.Sleep(600)
             Dim port As Integer = CInt(doc.SelectSingleNode("/configuration/globalSettings/tcpControl").InnerText)
-            TcpControl(port, "LOGIN" & vbCrLf & "SET DELAY_3.DELAYINSERTMODE=EXTERNAL" & vbCrLf & "SET DELAY_3.DELAYBUILDMODE=INSERT" & vbCrLf & "SET DELAY_3.DELAYCONTROL=BUILD" & vbCrLf)
+            TcpControl(port, "LOGIN admin password" & vbCrLf & "SET DELAY_3.DELAYINSERTMODE=EXTERNAL" & vbCrLf & "SET DELAY_3.DELAYBUILDMODE=INSERT" & vbCrLf & "SET DELAY_3.DELAYCONTROL=BUILD" & vbCrLf)
             ' Output held while input is recorded: the buffer fills, as a build at speed 0 does
             u1.PingPongDelayBuffer.PlayBackSpeed = 0
             Thread.Sleep(500)

@@ -163,14 +163,14 @@ Public Class EmberTests
                 subscriber.Send(Root(Element(&H69, Tlv(13, {1, 1, 1}), Command(30))))
                 Assert.Equal(False, subscriber.NextRoot().Children.Single().Value)
 
-                TcpControl(tcpPort, "LOGIN" & vbCrLf & "SET DELAY_1.CENSOR=TRUE" & vbCrLf)
+                TcpControl(tcpPort, "LOGIN admin password" & vbCrLf & "SET DELAY_1.CENSOR=TRUE" & vbCrLf)
                 Dim pushed As GlowContainer = subscriber.NextRoot().Children.Single()
                 Assert.Equal({1, 1, 1}, pushed.Path)
                 Assert.Equal(True, pushed.Value)
 
                 subscriber.Send(Root(Element(&H69, Tlv(13, {1, 1, 5}), Command(30))))
                 Assert.Equal("IDLE", subscriber.NextRoot().Children.Single().Value)
-                TcpControl(tcpPort, "LOGIN" & vbCrLf & "SET DELAY_1.DELAYCONTROL=BUILD" & vbCrLf)
+                TcpControl(tcpPort, "LOGIN admin password" & vbCrLf & "SET DELAY_1.DELAYCONTROL=BUILD" & vbCrLf)
                 Assert.Equal("BUILDING", subscriber.NextRoot().Children.Single().Value)
                 ' a consumer that did not subscribe gets nothing
                 Assert.Equal(0, other.Roots.Count)

@@ -114,10 +114,14 @@ Public Class NetTests
 
     <Fact>
     Public Sub LoginGatesSetAndSetChangesTheUnitWithoutAReply()
-        Assert.Equal("ERROR IN COMMAND - NOT LOGGED IN" & vbCrLf, TcpControl(f.tcpControlPort, "SET DELAY_12.BUILDRATE=60" & vbCrLf))
+        Dim refused As String = "ERROR IN COMMAND - NOT LOGGED IN" & vbCrLf
+        Assert.Equal(refused, TcpControl(f.tcpControlPort, "SET DELAY_12.BUILDRATE=60" & vbCrLf))
+        ' A bare LOGIN or a wrong password is refused and SET stays gated.
+        Assert.Equal(refused & refused, TcpControl(f.tcpControlPort, "LOGIN" & vbCrLf & "SET DELAY_12.BUILDRATE=60" & vbCrLf))
+        Assert.Equal(refused & refused, TcpControl(f.tcpControlPort, "LOGIN admin wrong" & vbCrLf & "SET DELAY_12.BUILDRATE=60" & vbCrLf))
         Assert.Equal(50, f.Unit(12).BuildRate)
         ' Four commands in one packet: each is answered in turn, a good SET answers nothing.
-        Dim reply As String = TcpControl(f.tcpControlPort, "LOGIN" & vbCrLf & "SET DELAY_12.BUILDRATE=60, EXITRATE=70" & vbCrLf &
+        Dim reply As String = TcpControl(f.tcpControlPort, "LOGIN admin password" & vbCrLf & "SET DELAY_12.BUILDRATE=60, EXITRATE=70" & vbCrLf &
                                          "GET DELAY_12.BUILDRATE,EXITRATE" & vbCrLf & "SET DELAY_12.NOSUCH=1" & vbCrLf)
         Assert.Equal("USER LOGGED IN" & vbCrLf & "STATUS DELAY_12.BUILDRATE=60,EXITRATE=70" & vbCrLf & "ERROR IN COMMAND" & vbCrLf, reply)
         Assert.Equal(70, f.Unit(12).ExitRate)
@@ -142,7 +146,7 @@ Public Class NetTests
         Dim p As Integer = FreePort()
         Assert.Equal("ERROR IN COMMAND - NOT LOGGED IN" & vbCrLf, TcpControl(f.tcpControlPort, "ADD DELAY_12.TCPDATAPORT=" & p & vbCrLf))
         Assert.Equal("USER LOGGED IN" & vbCrLf & "STATUS TCPDATAPORT " & p & " ADDED" & vbCrLf & "STATUS TCPDATAPORT " & p & " FAILED" & vbCrLf,
-                     TcpControl(f.tcpControlPort, "LOGIN" & vbCrLf & "ADD DELAY_12.TCPDATAPORT=" & p & vbCrLf & "ADD DELAY_12.TCPDATAPORT=" & p & vbCrLf))
+                     TcpControl(f.tcpControlPort, "LOGIN admin password" & vbCrLf & "ADD DELAY_12.TCPDATAPORT=" & p & vbCrLf & "ADD DELAY_12.TCPDATAPORT=" & p & vbCrLf))
         Connect(p).Close()
         Assert.Equal("STATUS DELAY_12." & vbCrLf & "BEGIN" & vbCrLf & "PORT=" & p & vbCrLf & "END" & vbCrLf,
                      TcpControl(f.tcpControlPort, "GET DELAY_12.TCPDATAPORT" & vbCrLf))
@@ -152,7 +156,7 @@ Public Class NetTests
         Assert.Equal(p.ToString, doc.SelectSingleNode("//DelayUnit[Settings/PlayerID='12']/TcpDataControlPort/port").InnerText)
         Assert.Equal("hi\r\n", doc.SelectSingleNode("//DelayUnit[Settings/PlayerID='1']//txPort[datatype='0']/init").InnerText)
         Assert.Equal("USER LOGGED IN" & vbCrLf & "STATUS TCPDATAPORT " & p & " DELETED" & vbCrLf & "STATUS TCPDATAPORT " & p & " DEL FAILED" & vbCrLf,
-                     TcpControl(f.tcpControlPort, "LOGIN" & vbCrLf & "DEL DELAY_12.TCPDATAPORT=" & p & vbCrLf & "DEL DELAY_12.TCPDATAPORT=" & p & vbCrLf))
+                     TcpControl(f.tcpControlPort, "LOGIN admin password" & vbCrLf & "DEL DELAY_12.TCPDATAPORT=" & p & vbCrLf & "DEL DELAY_12.TCPDATAPORT=" & p & vbCrLf))
         Assert.Throws(Of SocketException)(Sub() Connect(p))
         Assert.Empty(f.Unit(12).GetTcpDataPorts())
     End Sub
@@ -160,9 +164,9 @@ Public Class NetTests
     <Fact>
     Public Sub SubscribersGetPushesOfTheirUnitOnly()
         Using sub12 As TcpClient = Connect(f.tcpControlPort), sub1 As TcpClient = Connect(f.tcpControlPort)
-            Send(sub1, "LOGIN" & vbCrLf & "SUB DELAY_1.BUILD,DELAYTIME" & vbCrLf)
+            Send(sub1, "LOGIN admin password" & vbCrLf & "SUB DELAY_1.BUILD,DELAYTIME" & vbCrLf)
             Assert.Contains("SUB DELAY_1.BUILD=TRUE,DELAYTIME=TRUE" & vbCrLf & "STATUS DELAY_1.DELAYTIME=", Receive(sub1, 2000, "DELAYTIME=TRUE" & vbCrLf & "STATUS DELAY_1.DELAYTIME="))
-            Send(sub12, "LOGIN" & vbCrLf & "SUB DELAY_12.BUILD,EXIT,DELAYTIME" & vbCrLf)
+            Send(sub12, "LOGIN admin password" & vbCrLf & "SUB DELAY_12.BUILD,EXIT,DELAYTIME" & vbCrLf)
             Receive(sub12, 2000, "DELAY_12.DELAYTIME=")
             Receive(sub1, 300)
             Send(sub12, "SET DELAY_12.DELAYCONTROL=BUILD" & vbCrLf)
@@ -196,7 +200,7 @@ Public Class NetTests
             Assert.Equal("idle", Encoding.ASCII.GetString(f.udpPeer.Receive(from)))
             Assert.True((Date.Now - started).TotalMilliseconds < 500)
 
-            Assert.Equal("USER LOGGED IN" & vbCrLf, TcpControl(f.tcpControlPort, "LOGIN" & vbCrLf & "SET DELAY_1.DELAYCONTROL=BUILD" & vbCrLf))
+            Assert.Equal("USER LOGGED IN" & vbCrLf, TcpControl(f.tcpControlPort, "LOGIN admin password" & vbCrLf & "SET DELAY_1.DELAYCONTROL=BUILD" & vbCrLf))
             WaitFor(Function() du.GetDelayTime() >= 1000, 8000)
             Using tcpIn As TcpClient = Connect(f.tcpRx), relayA As TcpClient = Connect(f.relayPort), relayB As TcpClient = Connect(f.relayPort)
                 Thread.Sleep(200)
@@ -226,7 +230,7 @@ Public Class NetTests
     Public Sub DelClosesTheControlPortAndTheServiceOpensItAgain()
         Dim old As tcpServer = f.svc.new_server
         Assert.Equal("USER LOGGED IN" & vbCrLf & "STATUS TCPCONTROLPORT " & f.tcpControlPort & " DELETED" & vbCrLf & "STATUS TCPCONTROLPORT 1 DEL FAILED" & vbCrLf,
-                     TcpControl(f.tcpControlPort, "LOGIN" & vbCrLf & "DEL DELAY_1.TCPCONTROLPORT=" & f.tcpControlPort & ",1" & vbCrLf))
+                     TcpControl(f.tcpControlPort, "LOGIN admin password" & vbCrLf & "DEL DELAY_1.TCPCONTROLPORT=" & f.tcpControlPort & ",1" & vbCrLf))
         ' The closed listener's accept fails; the service then starts another server on the port.
         WaitFor(Function() f.svc.new_server IsNot old, 5000)
         WaitForControlPort(f.tcpControlPort)

@@ -52,7 +52,7 @@ Public Class SettingsTests
         Dim svc As TestService = Start(doc)
         Try
             LoadUnits(svc)
-            TcpControl(tcpPort, "LOGIN" & vbCrLf & "SET DELAY_1.DELAYSIZE=7000,BUILDRATE=30" & vbCrLf)
+            TcpControl(tcpPort, "LOGIN admin password" & vbCrLf & "SET DELAY_1.DELAYSIZE=7000,BUILDRATE=30" & vbCrLf)
             Dim first As DelayUnit = svc.DelayUnits(0)
             Assert.Equal(7000, first.DelaySize)
             Assert.True(svc.ReloadPlayer(first.Guid))

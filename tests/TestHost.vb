@@ -128,7 +128,7 @@ Public Module TestHost
         Dim until As Date = Date.Now.AddSeconds(20)
         Do
             Try
-                If TcpControl(port, "LOGIN" & vbCrLf, 200) <> "" Then Return
+                If TcpControl(port, "LOGIN admin password" & vbCrLf, 200) <> "" Then Return
             Catch ex As Exception When TypeOf ex Is SocketException OrElse TypeOf ex Is IOException
             End Try
             Thread.Sleep(100)
