@@ -6,6 +6,8 @@ Imports Newtonsoft.Json.Linq
 Public Class tcpControl
     Private _client As TcpClient
     Private data() As Byte
+    ' Clients add and remove themselves on callback threads, so each change and walk of the list
+    ' holds its lock.
     Public Shared AllConnectedClientList As New List(Of tcpControl)()
     Public Shared wait_aSec As String = ""
     Public Shared db As LiteDB.LiteDatabase
@@ -95,7 +97,9 @@ Public Class tcpControl
         _client.SendTimeout = TCPConnection.DefaultSendTimeoutMs
         _client.ReceiveTimeout = TCPConnection.DefaultReceiveTimeoutMs
         _clientIP = client.Client.RemoteEndPoint.ToString()
-        AllConnectedClientList.Add(Me)
+        SyncLock AllConnectedClientList
+            AllConnectedClientList.Add(Me)
+        End SyncLock
         whoConnected = _clientIP
         whologgedin = False
     End Sub
@@ -115,7 +119,7 @@ Public Class tcpControl
     Public Sub ReceiveMessage(ByVal ar As IAsyncResult)
 
         Try
-            If Not _client.Connected Then Exit Sub
+            If Not _client.Connected Then CloseClient() : Exit Sub
             Dim bytesRead As Integer
             SyncLock _client.GetStream
                 bytesRead = _client.GetStream.EndRead(ar)
@@ -124,12 +128,14 @@ Public Class tcpControl
                 'The client has disconnected from the server
                 _client.Close()
                 whoDisconnected = _clientIP
-                For i = 0 To AllConnectedClientList.Count - 1
-                    If AllConnectedClientList(i)._clientIP = _clientIP Then
-                        AllConnectedClientList.RemoveAt(i)
-                        Exit For
-                    End If
-                Next
+                SyncLock AllConnectedClientList
+                    For i = 0 To AllConnectedClientList.Count - 1
+                        If AllConnectedClientList(i)._clientIP = _clientIP Then
+                            AllConnectedClientList.RemoveAt(i)
+                            Exit For
+                        End If
+                    Next
+                End SyncLock
                 _clientIP = Nothing
                 RaiseEvent whodiscon(whoDisconnected)
                 Dim jsonStr As JArray = New JArray(
@@ -161,6 +167,8 @@ Public Class tcpControl
                 End If
             End SyncLock
         Catch
+            ' A reset connection or a closed client: close it and leave the list.
+            CloseClient()
         End Try
     End Sub
 
@@ -192,39 +200,50 @@ Public Class tcpControl
             End If
         Catch
         End Try
-        AllConnectedClientList.Remove(Me)
+        SyncLock AllConnectedClientList
+            AllConnectedClientList.Remove(Me)
+        End SyncLock
     End Sub
 
     Public Sub purgeConnected4010Client()
-        For i = 0 To AllConnectedClientList.Count - 1
-            Dim c As tcpControl = AllConnectedClientList(i)
-            Try
-                c._client.Close()
-                whoDisconnected = _clientIP
-                RaiseEvent whodiscon(whoDisconnected)
-            Catch ex As Exception
-            End Try
-        Next
+        SyncLock AllConnectedClientList
+            For i = 0 To AllConnectedClientList.Count - 1
+                Dim c As tcpControl = AllConnectedClientList(i)
+                Try
+                    c._client.Close()
+                    whoDisconnected = c._clientIP
+                    RaiseEvent whodiscon(whoDisconnected)
+                Catch ex As Exception
+                End Try
+            Next
+            AllConnectedClientList.Clear()
+        End SyncLock
     End Sub
     Public Sub disconnectConnected4010Client(ip As String, port As String)
-        For i = 0 To AllConnectedClientList.Count - 1
-            Dim c As tcpControl = AllConnectedClientList(i)
-            If c.whoConnected = ip & ":" & port Then
-                c._client.Close()
-                AllConnectedClientList.RemoveAt(i)
-                whoDisconnected = _clientIP
-                RaiseEvent whodiscon(whoDisconnected)
-                Exit For
-            End If
-        Next
+        SyncLock AllConnectedClientList
+            For i = 0 To AllConnectedClientList.Count - 1
+                Dim c As tcpControl = AllConnectedClientList(i)
+                If c.whoConnected = ip & ":" & port Then
+                    c._client.Close()
+                    AllConnectedClientList.RemoveAt(i)
+                    whoDisconnected = c._clientIP
+                    RaiseEvent whodiscon(whoDisconnected)
+                    Exit For
+                End If
+            Next
+        End SyncLock
     End Sub
 
 
     Public Shared Sub broadcastmessage(ByVal msg As String, Optional subclass As String = "")
         Dim client As tcpControl
-        For i = 0 To AllConnectedClientList.Count - 1
+        Dim clients As tcpControl()
+        SyncLock AllConnectedClientList
+            clients = AllConnectedClientList.ToArray
+        End SyncLock
+        For i = 0 To clients.Count - 1
             Try
-                client = AllConnectedClientList(i)
+                client = clients(i)
                 Dim sock As TcpClient
 
                 If subclass <> "" And Not client.[GetType]().GetProperty(subclass) Is Nothing Then
@@ -271,7 +290,7 @@ Public Class tcpControl
 
             Catch ex As System.IO.IOException
                 Try
-                    AllConnectedClientList(i)._client.Close()
+                    clients(i)._client.Close()
                 Catch
                 End Try
             Catch ex As Exception

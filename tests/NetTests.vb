@@ -128,6 +128,19 @@ Public Class NetTests
     End Sub
 
     <Fact>
+    Public Sub AResetControlConnectionLeavesTheClientList()
+        Dim c As TcpClient = Connect(f.tcpControlPort)
+        Dim ep As String = c.Client.LocalEndPoint.ToString
+        Dim listed As Func(Of Boolean) = Function() Global.ProfanityDelayService.tcpControl.AllConnectedClientList.ToArray.Any(Function(x) x.whoConnected = ep)
+        Send(c, "GET DELAYUNITS" & vbCrLf)
+        Receive(c, 2000, "END")
+        Assert.True(listed())
+        c.LingerState = New LingerOption(True, 0)
+        c.Client.Close()
+        WaitFor(Function() Not listed(), 3000)
+    End Sub
+
+    <Fact>
     Public Sub GetAnswersStatusLinesAndRejectsUnknownUnits()
         Assert.Equal("STATUS" & vbCrLf & "BEGIN" & vbCrLf & "ID=1 NAME=Studio 1" & vbCrLf & "ID=12 NAME=Studio 12" & vbCrLf & "END" & vbCrLf,
                      TcpControl(f.tcpControlPort, "GET DELAYUNITS" & vbCrLf))
