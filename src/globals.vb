@@ -79,10 +79,9 @@ Public Class Scheduler
         Dim task As ScheduledTask
         task = CType(sender, ScheduledTask)
         ' Runs after both normal completion and StopTask, so a task leaves the dictionary either
-        ' way.
+        ' way. Only its own entry goes, not a pending entry of an equal delegate.
         RemoveHandler task.TaskComplete, AddressOf RemoveTask
-        Dim removed As ScheduledTask = Nothing
-        _scheduledTasks.TryRemove(task.Action, removed)
+        CType(_scheduledTasks, ICollection(Of KeyValuePair(Of Action, ScheduledTask))).Remove(New KeyValuePair(Of Action, ScheduledTask)(task.Action, task))
     End Sub
 End Class
 
@@ -102,18 +101,26 @@ Friend Class ScheduledTask
     End Sub
 
     Public Sub StopTask()
-        Timer.Stop()
-        RemoveHandler Timer.Elapsed, AddressOf TimerElapsed
-        Timer = Nothing
+        ' StopTask and TimerElapsed may run at once: the first to take the timer ends the task, the
+        ' other returns.
+        SyncLock Me
+            If Timer Is Nothing Then Return
+            Timer.Stop()
+            RemoveHandler Timer.Elapsed, AddressOf TimerElapsed
+            Timer = Nothing
+        End SyncLock
         RaiseEvent TaskComplete(Me, EventArgs.Empty)
     End Sub
 
     Private Sub TimerElapsed(sender As Object, e As Timers.ElapsedEventArgs)
         ' System.Timers.Timer repeats by default; stopping it and removing the handler first makes
         ' the action run once.
-        Timer.Stop()
-        RemoveHandler Timer.Elapsed, AddressOf TimerElapsed
-        Timer = Nothing
+        SyncLock Me
+            If Timer Is Nothing Then Return
+            Timer.Stop()
+            RemoveHandler Timer.Elapsed, AddressOf TimerElapsed
+            Timer = Nothing
+        End SyncLock
         Action.Invoke()
         RaiseEvent TaskComplete(Me, EventArgs.Empty)
     End Sub
@@ -162,10 +169,10 @@ Public Class StatusDispatcher
 
     ''' <summary>O(1), never blocks the caller. Drops the action if the queue is full.</summary>
     Public Sub Post(action As Action)
-        ' The IsAddingCompleted check can race with Dispose; TryAdd after CompleteAdding throws
-        ' InvalidOperationException, which is caught below.
-        If action Is Nothing OrElse _queue.IsAddingCompleted Then Return
+        ' After Dispose, IsAddingCompleted and TryAdd throw ObjectDisposedException, and TryAdd after
+        ' CompleteAdding throws InvalidOperationException; both are caught below.
         Try
+            If action Is Nothing OrElse _queue.IsAddingCompleted Then Return
             ' With no timeout, TryAdd returns False at once when MaxQueued items are pending
             ' instead of waiting.
             If Not _queue.TryAdd(action) Then

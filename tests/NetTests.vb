@@ -240,6 +240,18 @@ Public Class NetTests
     End Sub
 
     <Fact>
+    Public Sub DumpingTheDataQueueWhileASendRunsDoesNotThrow()
+        Dim s As New Scheduler, running As New ManualResetEvent(False), release As New ManualResetEvent(False)
+        s.Execute(Sub()
+                      running.Set()
+                      release.WaitOne(3000)
+                  End Sub, 1)
+        Assert.True(running.WaitOne(3000))
+        s.DumpScheduledTasks()
+        release.Set()
+    End Sub
+
+    <Fact>
     Public Sub DelClosesTheControlPortAndTheServiceOpensItAgain()
         Dim old As tcpServer = f.svc.new_server
         Assert.Equal("USER LOGGED IN" & vbCrLf & "STATUS TCPCONTROLPORT " & f.tcpControlPort & " DELETED" & vbCrLf & "STATUS TCPCONTROLPORT 1 DEL FAILED" & vbCrLf,
