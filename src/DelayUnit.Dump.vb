@@ -96,8 +96,8 @@ Partial Public Class DelayUnit
                     .auth = server.auth, .username = server.user, .password = server.pass}
                 smtpClient = New MailKit.Net.Smtp.SmtpClient
                 Try
-                    ' Implicit TLS, as the service's other mails connect.
-                    smtpClient.Connect(mail.server, CInt(mail.port), True)
+                    ' SSL on port 465, else STARTTLS when offered, as the service's other mails connect.
+                    smtpClient.Connect(mail.server, CInt(mail.port), MailKit.Security.SecureSocketOptions.Auto)
                     If mail.auth Then smtpClient.Authenticate(mail.username, mail.password)
                     smtpClient.Send(mail.msg)
                     smtpClient.Disconnect(True)

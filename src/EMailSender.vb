@@ -112,7 +112,7 @@ Public Class EmailMessagewithAttachment
                 msg.To.Add(New MimeKit.MailboxAddress("", sendto(i).address))
             Next
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 

@@ -372,17 +372,16 @@ Partial Public Class ProfanityDelay
 
         Dim client As New MailKit.Net.Smtp.SmtpClient
         Try
-            ' msg arrives as Object, so these members are resolved late at run time. The third
-            ' argument asks MailKit to connect over SSL.
-            client.Connect(msg.server, msg.port, True)
+            ' msg arrives as Object, so these members are resolved late at run time. Auto connects
+            ' over SSL on port 465 and elsewhere in plain text, with STARTTLS when the server offers it.
+            client.Connect(CStr(msg.server), CInt(msg.port), MailKit.Security.SecureSocketOptions.Auto)
             If msg.auth Then client.Authenticate(msg.username, msg.password)
             client.Send(msg.msg)
             client.Disconnect(True)
         Catch ex As Exception
-            logger.Debug("Main Thread Email Send - " & ex.ToString())
+            logger.Error("Main Thread Email Send - " & ex.ToString())
         End Try
         ' Disposal sits after the Try so the client is released whether the send failed or not.
-        ' Failures are logged at Debug level only.
         client.Dispose()
 
     End Sub

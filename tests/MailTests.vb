@@ -5,8 +5,8 @@ Imports MimeKit
 Imports ProfanityDelayService
 
 ''' <summary>
-''' E-mail alerts through SendMail to an implicit-TLS SMTP sink on loopback, the log purge and the
-''' remote syslog, each on a service started with no licence.
+''' E-mail alerts through SendMail to an SMTP sink on loopback (STARTTLS, or plain), the log purge
+''' and the remote syslog, each on a service started with no licence.
 ''' </summary>
 Public Class MailTests
     Implements IDisposable
@@ -39,8 +39,8 @@ Public Class MailTests
     End Sub
 
     ''' <summary>The default file with the sink as mail server and one group of one address.</summary>
-    Private Function MailSettings(needLogin As Boolean) As XmlDocument
-        sink = New SmtpSink(cert, needLogin)
+    Private Function MailSettings(needLogin As Boolean, Optional tls As Boolean = True) As XmlDocument
+        sink = New SmtpSink(If(tls, cert, Nothing), needLogin)
         Dim doc As XmlDocument = DefaultSettings()
         SetGlobal(doc, "mailServer", "localhost")
         SetGlobal(doc, "mailPort", sink.Port.ToString)
@@ -82,6 +82,12 @@ Public Class MailTests
 
         Dim alarm As MimeMessage = sink.WaitFor("Hashtable Error Detected", 1).Single()
         Assert.Contains("Hashtable Error Detected", alarm.HtmlBody)
+    End Sub
+
+    <Fact>
+    Public Sub ThePlainServerOfTheDefaultSettingsGetsTheMails()
+        svc = Start(MailSettings(False, False))
+        sink.WaitFor("Grace Period", 2)
     End Sub
 
     <Fact>
@@ -134,8 +140,8 @@ Public Class MailTests
 End Class
 
 ''' <summary>
-''' An SMTP server on loopback that speaks implicit TLS (as SendEmailThread connects), asks for
-''' AUTH PLAIN when told to, and keeps the logins and the messages it is sent.
+''' An SMTP server on loopback that offers STARTTLS when given a certificate, asks for AUTH PLAIN
+''' when told to, and keeps the logins and the messages it is sent.
 ''' </summary>
 Friend Class SmtpSink
     Implements IDisposable
@@ -169,10 +175,9 @@ Friend Class SmtpSink
 
     Private Sub Serve(c As TcpClient)
         Try
-            Using ssl As New SslStream(c.GetStream())
-                ssl.AuthenticateAsServer(cert, False, Security.Authentication.SslProtocols.Tls12, False)
-                Dim r As New StreamReader(ssl, Encoding.ASCII)
-                Dim w As New StreamWriter(ssl, Encoding.ASCII) With {.AutoFlush = True, .NewLine = vbCrLf}
+            Using plain As NetworkStream = c.GetStream()
+                Dim r As New StreamReader(plain, Encoding.ASCII)
+                Dim w As New StreamWriter(plain, Encoding.ASCII) With {.AutoFlush = True, .NewLine = vbCrLf}
                 Dim loggedIn As Boolean = False
                 w.WriteLine("220 localhost ESMTP")
                 Do
@@ -180,7 +185,13 @@ Friend Class SmtpSink
                     If line Is Nothing Then Exit Do
                     Dim cmd As String = line.ToUpperInvariant()
                     If cmd.StartsWith("EHLO") Then
-                        w.WriteLine("250-localhost" & If(needLogin, vbCrLf & "250 AUTH PLAIN", vbCrLf & "250 HELP"))
+                        w.WriteLine("250-localhost" & If(cert IsNot Nothing, vbCrLf & "250-STARTTLS", "") & If(needLogin, vbCrLf & "250 AUTH PLAIN", vbCrLf & "250 HELP"))
+                    ElseIf cmd = "STARTTLS" Then
+                        w.WriteLine("220 Ready to start TLS")
+                        Dim ssl As New SslStream(plain)
+                        ssl.AuthenticateAsServer(cert, False, Security.Authentication.SslProtocols.Tls12, False)
+                        r = New StreamReader(ssl, Encoding.ASCII)
+                        w = New StreamWriter(ssl, Encoding.ASCII) With {.AutoFlush = True, .NewLine = vbCrLf}
                     ElseIf cmd.StartsWith("AUTH PLAIN") Then
                         Dim arg As String = line.Substring(10).Trim()
                         If arg = "" Then
@@ -193,8 +204,8 @@ Friend Class SmtpSink
                         End SyncLock
                         loggedIn = True
                         w.WriteLine("235 2.7.0 Authentication successful")
-                    ElseIf cmd.StartsWith("MAIL") AndAlso needLogin AndAlso Not loggedIn Then
-                        w.WriteLine("530 5.7.0 Authentication required")
+                    ElseIf cmd.StartsWith("MAIL") AndAlso (needLogin AndAlso Not loggedIn OrElse cert IsNot Nothing AndAlso r.BaseStream Is plain) Then
+                        w.WriteLine("530 5.7.0 Authentication or STARTTLS required")
                     ElseIf cmd = "DATA" Then
                         w.WriteLine("354 End data with <CR><LF>.<CR><LF>")
                         Dim data As New StringBuilder
