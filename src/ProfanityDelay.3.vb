@@ -487,7 +487,7 @@ Partial Public Class ProfanityDelay
             '---------------------------------------------------------
             doc.Save(My.Application.Info.DirectoryPath & "\Settings.xml")
         Catch ex As Exception
-
+            logger.Error("Settings not saved - " & ex.ToString())
         End Try
 
     End Sub

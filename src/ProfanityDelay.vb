@@ -309,17 +309,17 @@ Partial Public Class ProfanityDelay
     End Sub
 
     ''' <summary>
-    ''' Any missing server node or unparsable flag ends the whole read silently. Groups added before
-    ''' the failure stay.
+    ''' A missing server node reads as empty ("false" for mailAuth). An unparsable flag ends the
+    ''' whole read silently; groups added before the failure stay.
     ''' </summary>
     Private Sub GetMailGroups(doc As XmlDocument)
         Try
-            mailServer = doc.SelectSingleNode("/configuration/globalSettings/mailServer").InnerText
-            mailPort = doc.SelectSingleNode("/configuration/globalSettings/mailPort").InnerText
-            mailAuth = doc.SelectSingleNode("/configuration/globalSettings/mailAuth").InnerText
-            mailUser = doc.SelectSingleNode("/configuration/globalSettings/mailUser").InnerText
-            mailPass = doc.SelectSingleNode("/configuration/globalSettings/mailPass").InnerText
-            mailFrom = doc.SelectSingleNode("/configuration/globalSettings/mailFrom").InnerText
+            mailServer = If(doc.SelectSingleNode("/configuration/globalSettings/mailServer")?.InnerText, "")
+            mailPort = If(doc.SelectSingleNode("/configuration/globalSettings/mailPort")?.InnerText, "")
+            mailAuth = If(doc.SelectSingleNode("/configuration/globalSettings/mailAuth")?.InnerText, "false")
+            mailUser = If(doc.SelectSingleNode("/configuration/globalSettings/mailUser")?.InnerText, "")
+            mailPass = If(doc.SelectSingleNode("/configuration/globalSettings/mailPass")?.InnerText, "")
+            mailFrom = If(doc.SelectSingleNode("/configuration/globalSettings/mailFrom")?.InnerText, "")
 
 
             Dim blackmailgroups = doc.SelectNodes("/configuration/globalSettings/mailGroups/mailGroup")

@@ -42,6 +42,22 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
+    Public Sub ASaveThatFailsSaysSoInTheLog()
+        Dim doc As XmlDocument = DefaultSettings()
+        Dim user As XmlNode = doc.SelectSingleNode("/configuration/globalSettings/mailUser")
+        user.ParentNode.RemoveChild(user)
+        Dim svc As TestService = Start(doc)
+        Dim memory As New log4net.Appender.MemoryAppender
+        log4net.Config.BasicConfigurator.Configure(memory)
+        Try
+            svc.SaveSettings()
+            Assert.Contains(memory.GetEvents(), Function(e) e.RenderedMessage.StartsWith("Settings not saved"))
+        Finally
+            StopService(svc)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub UnitChangedOverTcpComesBackAfterReloadAndRestart()
         Dim doc As XmlDocument = DefaultSettings()
         Dim unit As XmlElement = AddUnit(doc, 1)
