@@ -10,6 +10,7 @@ Public Class BuildAfterDumpType
         End Get
         Set(value As BUILDAFTERDUMP)
             _buildafterdump = value
+            RaiseEvent BuildAfterDumpModeChanged(_buildafterdump)
         End Set
     End Property
     ''' <summary>

@@ -40,7 +40,7 @@ Partial Public Class Http
                     SendText(e.Response, 200, buildJsonArray_delaytime(), "application/json")
                 Case "/api/settings"
                     Dim json As String = buildJsonArray_settings()
-                    SendText(e.Response, If(json = "", 500, 200), json, "application/json")
+                    SendText(e.Response, 200, json, "application/json")
                 Case "/api/logs"
                     SendText(e.Response, 200, buildJsonArray_Logs(), "application/json")
                 Case "/api/licence"

@@ -176,15 +176,8 @@ Partial Public Class Http
                     Dim s As String = ""
                     For i3 = 0 To DelayUnit(i2).dataPortList(i7).senders.Count - 1
                         If DelayUnit(i2).dataPortList(i7).senders(i3).enabled Then
-                            If DelayUnit(i2).dataPortList(i7).senders.Count = 1 Then
-                                s += DelayUnit(i2).dataPortList(i7).senders(i3).name
-                            Else
-                                If i3 = DelayUnit(i2).dataPortList(i7).senders.Count - 1 Then
-                                    s += DelayUnit(i2).dataPortList(i7).senders(i3).name
-                                Else
-                                    s += DelayUnit(i2).dataPortList(i7).senders(i3).name & ", "
-                                End If
-                            End If
+                            If s <> "" Then s += ", "
+                            s += DelayUnit(i2).dataPortList(i7).senders(i3).name
                         End If
                     Next
 
@@ -367,7 +360,7 @@ Partial Public Class Http
             Return q
 
         Catch ex As Exception
-            Return ""
+            Throw
         End Try
     End Function
 

@@ -92,11 +92,11 @@ Partial Public Class Http
     End Function
 
     Public Sub SendOptionsHeader(ByVal sw As StreamWriter)
-        Dim version As String = " Http/ 1.1 204 No Content"
+        Dim version As String = "HTTP/1.1 204 No Content"
         sw.WriteLine(version)
         sw.WriteLine("Allow:  OPTIONS, GET, DELETE, POST")
 
-        sw.WriteLine("x-ec - custom -error: 1")
+        sw.WriteLine("x-ec-custom-error: 1")
         ' The blank line ends the header block; a 204 carries no body.
         sw.WriteLine()
     End Sub
@@ -125,7 +125,7 @@ Partial Public Class Http
 
         sw.WriteLine("HTTP/1.0 200 OK")
 
-        sw.WriteLine("Content-Type: text/xml")
+        sw.WriteLine("Content-Type: text/plain; charset=utf-16le")
 
         sw.WriteLine("Content-Disposition: attachment; filename=""debug.txt""")
         sw.WriteLine("Connection: close")
