@@ -54,7 +54,7 @@ Public Class ccMixerInput
             If Not Double.IsNaN(e.MaxSampleValues(0)) Then
                 ' MinDb and MaxDb are truncated to Integer here, so -50.7 would act as -50.
                 outLeftDB = CInt(Helpers.GetMeterValue(e.MaxSampleValues(0), CInt(MinDb), CInt(MaxDb)))
-                outRightDB = CInt(Helpers.GetMeterValue(e.MaxSampleValues(1), CInt(MinDb), CInt(MaxDb)))
+                outRightDB = CInt(Helpers.GetMeterValue(e.MaxSampleValues(e.MaxSampleValues.Length - 1), CInt(MinDb), CInt(MaxDb)))
             End If
         End If
     End Sub
@@ -150,9 +150,8 @@ Public Class ccMixingSampleProvider
     Public Sub New(sources As IEnumerable(Of ccMixerInput))
         Me.sources = New List(Of ccMixerInput)()
         For Each source In sources
-            ' The AddMixerInput overload used here wraps each given input in a new ccMixerInput
-            ' with its own meter. The list holds those wrappers, not the passed objects.
-            AddMixerInput(source, source.ChannelActive, source.friendlyname, source.readwhenoff)
+            ' The list holds the passed objects themselves, so RemoveMixerInput finds them.
+            AddMixerInput(source)
         Next
 
         ' Checked after adding, so a format mismatch in AddMixerInput throws before this does.
@@ -210,10 +209,12 @@ Public Class ccMixingSampleProvider
     Public Sub RemoveInputByName(name As String)
         ' Find returns the first match. Names are not required to be unique, so only the first
         ' input with this name is affected. The same holds for the turn-on and turn-off methods.
-        Dim temp As ccMixerInput = sources.Find(Function(x As ccMixerInput) x.friendlyname = name)
-        If temp IsNot Nothing Then
-            sources.Remove(temp)
-        End If
+        SyncLock sources
+            Dim temp As ccMixerInput = sources.Find(Function(x As ccMixerInput) x.friendlyname = name)
+            If temp IsNot Nothing Then
+                sources.Remove(temp)
+            End If
+        End SyncLock
     End Sub
 
     Public Sub TurnOnMixerInput(name As String)
