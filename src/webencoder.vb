@@ -112,10 +112,10 @@ Public Class webencoder
     Private Sub OnTimerStream()
         Try
             If (Not m_IsTimerStreamRunning) Then Return
-            ' Each tick reads up to 1920 bytes. At 10 ms ticks that is 192000 bytes per second,
-            ' the rate of 48 kHz stereo 16-bit. Only the ret bytes returned are written.
-            Dim buf = New Byte(1919) {}
-            Dim ret = audiobuffer.Read(buf, 0, 1920)
+            ' Each tick reads one tick's worth of the input format, whole frames (1920 bytes for
+            ' 48 kHz stereo 16-bit at 10 ms ticks). Only the ret bytes returned are written.
+            Dim buf = New Byte(inputFormat.ConvertLatencyToByteSize(m_Milliseconds) - 1) {}
+            Dim ret = audiobuffer.Read(buf, 0, buf.Length)
             Write(buf, 0, ret)
 
         Catch ex As Exception
@@ -140,16 +140,17 @@ Public Class webencoder
     End Sub
 
     Public Sub UpdateEncoderBitrate(quality As Integer)
-        _lame.BitRate = 8
+        _lame.BitRate = quality
         _lame.InitParams()
     End Sub
 
 #Region "Dispose"
     ''' <summary>
-    ''' Signals exitevent if one was given, then releases LAME. After this CanWrite is False and
-    ''' Encode throws.
+    ''' Stops the stream timer, so no tick is encoding when LAME is released, signals exitevent if
+    ''' one was given, then releases LAME. After this CanWrite is False and Encode throws.
     ''' </summary>
     Protected Overrides Sub Dispose(final As Boolean)
+        StopTimerStream()
         If exitevent IsNot Nothing Then
             exitevent.Set()
         End If
@@ -167,17 +168,20 @@ Public Class webencoder
         If _lame Is Nothing Then
             Throw New InvalidOperationException("Output Stream closed.")
         End If
-        ' Needs at least one sample per channel (channels * 2 bytes). inPosition / 2 is the number
-        ' of 16-bit values given to LAME.
-        If inPosition >= inputFormat.Channels * 2 Then
-            Dim ret = _lame.Write(inBuffer.shorts, CInt(inPosition / 2), outBuffer, outBuffer.Length, False)
+        ' Needs at least one sample per channel (one frame). LAME is given inPosition / 2 16-bit
+        ' values, or inPosition / 4 floats for float input.
+        If inPosition >= inputFormat.BlockAlign Then
+            Dim ret = If(inputFormat.Encoding = WaveFormatEncoding.IeeeFloat,
+                         _lame.Write(inBuffer.floats, CInt(inPosition / 4), outBuffer, outBuffer.Length, False),
+                         _lame.Write(inBuffer.shorts, CInt(inPosition / 2), outBuffer, outBuffer.Length, False))
 
             If ret > 0 Then
                 Dim obj As Object = Nothing
 
                 ' Every registered stream gets the same MP3 bytes. A stream whose write throws is
-                ' removed from encodelist.
-                For index = 0 To encodelist.Count - 1
+                ' removed from encodelist. The list is walked from its end, so a removal skips no
+                ' other stream.
+                For index = encodelist.Count - 1 To 0 Step -1
                     Try
                         obj = encodelist.Item(index)
                         obj.Write(outBuffer, 0, ret)
@@ -336,10 +340,10 @@ Public Class webencoder
         If ret > 0 Then
             Dim obj As Object = Nothing
 
-            For index = 0 To encodelist.Count - 1
+            For index = encodelist.Count - 1 To 0 Step -1
                 Try
                     obj = encodelist.Item(index)
-                    obj.WriteMp3Stream(outBuffer, 0, ret)
+                    obj.Write(outBuffer, 0, ret)
                 Catch ex As Exception
                     encodelist.Remove(obj)
                 End Try

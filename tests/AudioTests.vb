@@ -1,3 +1,4 @@
+Imports System.Runtime.InteropServices
 Imports System.Xml
 Imports NAudio.Wave
 Imports ProfanityDelayService
@@ -210,6 +211,64 @@ Public Class AudioTests
         End Try
     End Sub
 
+    ''' <summary>A stream whose every write fails.</summary>
+    Private Class Broken
+        Inherits MemoryStream
+        Public Overrides Sub Write(buffer() As Byte, offset As Integer, count As Integer)
+            Throw New IOException("closed")
+        End Sub
+    End Class
+
+    <DllImport("libmp3lame.so.0")> Private Shared Function hip_decode_init() As IntPtr
+    End Function
+    <DllImport("libmp3lame.so.0")> Private Shared Function hip_decode(hip As IntPtr, mp3 As Byte(), len As UIntPtr, left As Short(), right As Short()) As Integer
+    End Function
+    <DllImport("libmp3lame.so.0")> Private Shared Function hip_decode_exit(hip As IntPtr) As Integer
+    End Function
+
+    <Fact>
+    Public Sub WebEncoderTakesFloatAtItsOwnRateAndKeepsTheStreamsThatWrite()
+        ' One second of 1 kHz at half scale, 16 kHz mono float: 64000 bytes a second
+        Dim tone(15999) As Single
+        For i As Integer = 0 To 15999
+            tone(i) = CSng(0.5 * Math.Sin(2 * Math.PI * (i + 0.5) / 16))
+        Next
+        Dim bytes As Byte() = ToBytes(tone)
+        Dim enc As New webencoder(WaveFormat.CreateIeeeFloatWaveFormat(16000, 1), LameDLLWrap.LAMEPreset.STANDARD)
+        Dim good1 As New MemoryStream, good2 As New MemoryStream
+        enc.AddStream(New Broken)
+        enc.AddStream(good1)
+        enc.AddStream(good2)
+        Try
+            enc.AddSamples(Nothing, New WaveInEventArgs(bytes, bytes.Length))
+            Thread.Sleep(500)
+            ' about half is left after half a second
+            Assert.InRange(enc.audiobuffer.BufferedBytes, 1, 48000)
+            Dim until As Date = Date.Now.AddSeconds(5)
+            While good1.Length = 0 AndAlso Date.Now < until
+                Thread.Sleep(50)
+            End While
+            Thread.Sleep(100)
+            Assert.Equal({good1, good2}, enc.encodelist)
+            Assert.Equal(good1.ToArray(), good2.ToArray())
+            Dim pcm(99999) As Short
+            Dim hip As IntPtr = hip_decode_init()
+            ' the first call reads LAME's first frame only
+            hip_decode(hip, good1.ToArray(), New UIntPtr(CUInt(good1.Length)), pcm, New Short(99999) {})
+            Assert.InRange(hip_decode(hip, Nothing, UIntPtr.Zero, pcm, New Short(99999) {}), 9000, 16000)
+            hip_decode_exit(hip)
+            ' 1 kHz crosses zero 500 times in 4000 samples
+            Dim first As Integer = Array.FindIndex(pcm, Function(v) Math.Abs(v) > 8000)
+            Dim crossings As Integer = 0
+            For k As Integer = first + 200 To first + 4199
+                If (pcm(k) >= 0) <> (pcm(k - 1) >= 0) Then crossings += 1
+            Next
+            Assert.InRange(crossings, 498, 502)
+        Finally
+            enc.Dispose()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub CircularBufferDropsNewestOnAdvanceWriteAndKeepsOrder()
         Dim c As New DordaTroCircularBuffer(8)
@@ -228,6 +287,43 @@ Public Class AudioTests
         Assert.Equal(11, c.Write(New Byte(10) {}, 0, 11))
         Assert.Equal(5, c.Read(out, 0, 5))
         Assert.Equal(New Byte() {1, 2, 3, 4, 5}, out.Take(5))
+    End Sub
+
+    ''' <summary>A mono source of one value; with a gate, its reads wait until the gate opens.</summary>
+    Private Class Level
+        Implements ISampleProvider
+        Public value As Single
+        Public gate As ManualResetEventSlim
+        Public ReadOnly entered As New ManualResetEventSlim
+        Public ReadOnly Property WaveFormat As WaveFormat = NAudio.Wave.WaveFormat.CreateIeeeFloatWaveFormat(48000, 1) Implements ISampleProvider.WaveFormat
+        Public Function Read(buffer() As Single, offset As Integer, count As Integer) As Integer Implements ISampleProvider.Read
+            entered.Set()
+            If gate IsNot Nothing Then gate.Wait()
+            For i As Integer = offset To offset + count - 1
+                buffer(i) = value
+            Next
+            Return count
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub MixerSumsMonoInputsAndRemovesOneByNameOnlyBetweenReads()
+        Dim mixer As New ccMixingSampleProvider(WaveFormat.CreateIeeeFloatWaveFormat(48000, 1))
+        Dim held As New Level With {.value = 2, .gate = New ManualResetEventSlim}
+        mixer.AddMixerInput(New Level With {.value = 1}, True, "a", True)
+        mixer.AddMixerInput(held, True, "b", True)
+        ' 4800 samples: one meter reading
+        Dim out(4799) As Single
+        Dim reader = Tasks.Task.Run(Function() mixer.Read(out, 0, 4800))
+        held.entered.Wait()
+        Dim remover = Tasks.Task.Run(Sub() mixer.RemoveInputByName("a"))
+        remover.Wait(300)
+        held.gate.Set()
+        Assert.Equal(4800, reader.Result)
+        Assert.True(out.All(Function(s) s = 3), out(0).ToString)
+        remover.Wait()
+        mixer.Read(out, 0, 4800)
+        Assert.True(out.All(Function(s) s = 2), out(0).ToString)
     End Sub
 
     ''' <summary>A stereo ramp source that counts what is read from it.</summary>
