@@ -25,6 +25,8 @@ Public Class ccAsioOut
     Public globalcounter As Integer = 0
     Public log As ILog
     Private stoppedHandler As EventHandler(Of StoppedEventArgs)
+    Private startHandler As EventHandler
+    Private pausedHandler As EventHandler
 
     Public Sub New(ByRef delayunits As List(Of DelayUnit), ByRef AsioClear As Queue(Of AsioClearObject), log As ILog, Optional asioDriver As String = "")
 
@@ -43,6 +45,7 @@ Public Class ccAsioOut
             asiodrivers = ccsAsio.ccsAsioOutDriver.GetDriverNames
         Catch ex As Exception
             log.Info("Error Getting Asio Driver ~ Error " & ex.Message)
+            Throw
         End Try
         log.Info("Found Asio Drivers")
         For i As Integer = 0 To asiodrivers.Count - 1
@@ -82,8 +85,10 @@ Public Class ccAsioOut
                              End If
                          End Sub
         AddHandler _asioout.PlaybackStopped, stoppedHandler
-        AddHandler _asioout.PlaybackStart, Sub(sender, e) UpdateAsioPlayBackState(PlaybackState.Playing)
-        AddHandler _asioout.PlaybackPaused, Sub(sender, e) UpdateAsioPlayBackState(PlaybackState.Paused)
+        startHandler = Sub(sender, e) UpdateAsioPlayBackState(PlaybackState.Playing)
+        pausedHandler = Sub(sender, e) UpdateAsioPlayBackState(PlaybackState.Paused)
+        AddHandler _asioout.PlaybackStart, startHandler
+        AddHandler _asioout.PlaybackPaused, pausedHandler
         _asioout.Play()
 
     End Sub
@@ -104,12 +109,8 @@ Public Class ccAsioOut
     Public Sub StopAsio()
         RemoveHandler _asioout.AudioAvailable, AddressOf AsioDataAvailable
         RemoveHandler _asioout.PlaybackStopped, stoppedHandler
-        RemoveHandler _asioout.PlaybackStart, Sub(sender, e)
-
-                                              End Sub
-        RemoveHandler _asioout.PlaybackPaused, Sub(sender, e)
-
-                                               End Sub
+        RemoveHandler _asioout.PlaybackStart, startHandler
+        RemoveHandler _asioout.PlaybackPaused, pausedHandler
         _asioout.Stop()
         _asioout.Dispose()
     End Sub
