@@ -48,7 +48,7 @@ Public Class DelayBuffer2
                 End If
                 Dim addmore As Integer = Me._msoffset - value
                 addmore = CInt(Me.waveFormat.AverageBytesPerSecond / 1000 * addmore)
-                Me.circularBuffer.AdvanceRead(addmore)
+                Me.circularBuffer.AdvanceRead(addmore - addmore Mod Me.waveFormat.BlockAlign)
                 Me._msoffset = value
             Else
                 Me._msoffset = value
