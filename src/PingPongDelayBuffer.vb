@@ -850,7 +850,7 @@ Public Class PingPongDelayBuffer
         pongspeedcontroller.Clear()
     End Sub
     ''' <summary>
-    ''' Controllers other than rollout's are released without Dispose.
+    ''' Disposes the rollout, ping and pong speed controllers and drops the buffers.
     ''' </summary>
     Public Sub Dispose()
         If rolloutwaveout IsNot Nothing Then
@@ -876,11 +876,13 @@ Public Class PingPongDelayBuffer
             ping.ClearBuffer()
             ping = Nothing
             pinginput = Nothing
+            pingspeedcontroller.Dispose()
         End If
         If pong IsNot Nothing Then
             pong.ClearBuffer()
             pong = Nothing
             ponginput = Nothing
+            pongspeedcontroller.Dispose()
         End If
         If pingpongmixer IsNot Nothing Then
 
