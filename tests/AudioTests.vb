@@ -249,6 +249,7 @@ Public Class AudioTests
                 Thread.Sleep(50)
             End While
             Thread.Sleep(100)
+            ' the failing stream, first in the list, is dropped; the two after it keep the MP3
             Assert.Equal({good1, good2}, enc.encodelist)
             Assert.Equal(good1.ToArray(), good2.ToArray())
             Dim pcm(99999) As Short
@@ -316,6 +317,7 @@ Public Class AudioTests
         Dim out(4799) As Single
         Dim reader = Tasks.Task.Run(Function() mixer.Read(out, 0, 4800))
         held.entered.Wait()
+        ' removed while the audio thread is inside Read: the removal waits for the read to end
         Dim remover = Tasks.Task.Run(Sub() mixer.RemoveInputByName("a"))
         remover.Wait(300)
         held.gate.Set()
