@@ -22,9 +22,8 @@ Public Class tcpClientServer
     Public id As String = Guid.NewGuid().ToString()
     Private _clientIP As String
     ''' <summary>
-    ''' The constructors and CloseClient take this mutex around every change to
-    ''' AllConnectedClientList, because instances on different threads add and remove
-    ''' themselves.
+    ''' Every change to and walk of AllConnectedClientList takes this mutex, because instances
+    ''' on different threads add and remove themselves.
     ''' </summary>
     Shared AllClientsMutex As New Mutex
     Public Shared AllConnectedClientList As New List(Of tcpClientServer)
@@ -51,8 +50,8 @@ Public Class tcpClientServer
         Me._client.GetStream().BeginRead(Me.data, 0, _client.ReceiveBufferSize, AddressOf ReceiveMessage, Nothing)
     End Sub
     ''' <summary>
-    ''' This overload sets no log, so every log line is skipped for this client. Any failure
-    ''' during setup is swallowed and leaves the object unregistered or half started.
+    ''' This overload sets no log, so every log line is skipped for this client. A failure during
+    ''' setup closes the client and takes it off the list.
     ''' </summary>
     Public Sub New(ByVal client As TcpClient, ByVal port As Integer)   'Constructor 
         Try
@@ -73,31 +72,33 @@ Public Class tcpClientServer
             ReDim data(Me._client.ReceiveBufferSize - 1)
             Me._client.GetStream().BeginRead(Me.data, 0, _client.ReceiveBufferSize, AddressOf ReceiveMessage, Nothing)
         Catch ex As Exception
+            CloseClient()
         End Try
 
     End Sub
     Private Sub CloseClient()
-        ' _client is set to Nothing, so a second call does nothing and Disconnected is raised
-        ' at most once.
-        If Not _client Is Nothing Then
-            _client.Close()
-            _client = Nothing
-            _clientIP = Nothing
-            'Remove from list
-            AllClientsMutex.WaitOne()
-            Try
+        ' _client is set to Nothing under the mutex, so a second call, even from another thread,
+        ' does nothing and Disconnected is raised at most once.
+        AllClientsMutex.WaitOne()
+        Try
+            If Not _client Is Nothing Then
+                _client.Close()
+                _client = Nothing
+                _clientIP = Nothing
+                'Remove from list
                 AllConnectedClientList.Remove(Me)
-            Finally
-                AllClientsMutex.ReleaseMutex()
-            End Try
-            RaiseEvent Disconnected(Me)
-        End If
+                RaiseEvent Disconnected(Me)
+            End If
+        Finally
+            AllClientsMutex.ReleaseMutex()
+        End Try
     End Sub
 
     'This function is the CallBack function. Its what gets called when we have a bite (packet sent to us from the client)
     Public Sub ReceiveMessage(ByVal ar As System.IAsyncResult)
         Try
             If Not _client.Connected Then
+                CloseClient()
                 Exit Sub
             End If
 
@@ -170,23 +171,35 @@ Public Class tcpClientServer
     End Sub
 
     Public Sub purgeConnectedClients()
-        For i As Integer = 0 To AllConnectedClientList.Count - 1
-            Dim Client As tcpClientServer = AllConnectedClientList(i)
-            Try
-                Client._client.Close()
-            Catch ex As Exception
-                Continue For
-            End Try
-        Next
+        ' The walk holds the mutex, so read callbacks that take their clients off the list wait
+        ' until it ends.
+        AllClientsMutex.WaitOne()
+        Try
+            For i As Integer = 0 To AllConnectedClientList.Count - 1
+                Dim Client As tcpClientServer = AllConnectedClientList(i)
+                Try
+                    Client._client.Close()
+                Catch ex As Exception
+                    Continue For
+                End Try
+            Next
+        Finally
+            AllClientsMutex.ReleaseMutex()
+        End Try
     End Sub
 
     Public Sub disconnectConnectedClient(ip As String, port As String)
-        ' Walks backwards so RemoveAt does not shift entries that have not been visited yet.
-        For i As Integer = AllConnectedClientList.Count - 1 To 0 Step -1
-            Dim Client As tcpClientServer = AllConnectedClientList(i)
-            Client._client.Close()
-            AllConnectedClientList.RemoveAt(i)
-        Next
+        AllClientsMutex.WaitOne()
+        Try
+            ' Walks backwards so CloseClient's removal does not shift entries that have not been
+            ' visited yet.
+            For i As Integer = AllConnectedClientList.Count - 1 To 0 Step -1
+                Dim Client As tcpClientServer = AllConnectedClientList(i)
+                If Client._clientIP = ip & ":" & port Then Client.CloseClient()
+            Next
+        Finally
+            AllClientsMutex.ReleaseMutex()
+        End Try
     End Sub
 
     Sub stop_server()

@@ -275,19 +275,24 @@ Public Class tcpControlData
 
     Private _clientIP As String
 
+    ''' <summary>
+    ''' The check runs under the list mutex, so of two threads closing the same client only the
+    ''' first closes it and raises whodiscon with its address.
+    ''' </summary>
     Private Sub CloseClient()
-        If _client IsNot Nothing Then
-            _client.Close()
-            _client = Nothing
-            _clientIP = Nothing
-            AllClientsMutex.WaitOne()
-            Try
+        AllClientsMutex.WaitOne()
+        Try
+            If _client IsNot Nothing Then
+                _client.Close()
+                _client = Nothing
+                Me.whoDisconnected = _clientIP
+                _clientIP = Nothing
                 AllConnectedClientList.Remove(Me)
-            Finally
-                AllClientsMutex.ReleaseMutex()
-            End Try
-            RaiseEvent whodiscon(Me.whoDisconnected)
-        End If
+                RaiseEvent whodiscon(Me.whoDisconnected)
+            End If
+        Finally
+            AllClientsMutex.ReleaseMutex()
+        End Try
     End Sub
     ''' <summary>
     ''' The client joins the shared list before the first read, so broadcasts can reach it at once.
@@ -358,7 +363,8 @@ Public Class tcpControlData
                 End SyncLock
             End If
         Catch ex As Exception
-
+            ' A failed read, such as a reset by the peer, ends the client.
+            CloseClient()
         End Try
 
     End Sub
@@ -383,37 +389,39 @@ Public Class tcpControlData
     Public Sub purgeConnected4010Client()
 
         ' No port filter is applied: every client in the shared list is closed, including this
-        ' one. Entries stay in the list.
-        For index = 0 To AllConnectedClientList.Count - 1
-            Dim aclient = AllConnectedClientList.Item(index)
-            Try
-                aclient._client.Close()
+        ' one, and taken off the list. The walk holds the mutex and goes backwards, so the
+        ' removals shift no entry that has not been visited yet.
+        AllClientsMutex.WaitOne()
+        Try
+            For index = AllConnectedClientList.Count - 1 To 0 Step -1
+                Dim aclient = AllConnectedClientList.Item(index)
+                Try
+                    aclient.CloseClient()
+                Catch ex As Exception
+                    log.Info("[TCP TX ERROR]:" & _client.Client.RemoteEndPoint.ToString() & " - " & ex.Message)
+                End Try
 
-
-                Me.whoDisconnected = _clientIP
-                RaiseEvent whodiscon(Me.whoDisconnected)
-            Catch ex As Exception
-                log.Info("[TCP TX ERROR]:" & _client.Client.RemoteEndPoint.ToString() & " - " & ex.Message)
-            End Try
-
-        Next
+            Next
+        Finally
+            AllClientsMutex.ReleaseMutex()
+        End Try
 
     End Sub
 
     Public Sub disconnectConnected4010Client(ip As String, port As String)
 
-        ' Walking backwards keeps indexes valid after RemoveAt.
-        For index = AllConnectedClientList.Count - 1 To 0 Step -1
-            Dim aclient = AllConnectedClientList.Item(index)
-            If aclient.whoConnected = ip & ":" & port Then
-                aclient._client.Close()
-
-
-                AllConnectedClientList.RemoveAt(index)
-                Me.whoDisconnected = _clientIP
-                RaiseEvent whodiscon(Me.whoDisconnected)
-            End If
-        Next
+        ' Walking backwards under the mutex keeps indexes valid after CloseClient's removal.
+        AllClientsMutex.WaitOne()
+        Try
+            For index = AllConnectedClientList.Count - 1 To 0 Step -1
+                Dim aclient = AllConnectedClientList.Item(index)
+                If aclient.whoConnected = ip & ":" & port Then
+                    aclient.CloseClient()
+                End If
+            Next
+        Finally
+            AllClientsMutex.ReleaseMutex()
+        End Try
 
     End Sub
 
@@ -428,9 +436,18 @@ Public Class tcpControlData
     ''' to all other clients.
     ''' </summary>
     Shared Sub broadcastmessage(msg As Byte(), sender As String, Optional subclass As String = "")
-        For index = 0 To AllConnectedClientList.Count - 1
+        ' The list is copied under its mutex, so clients that connect or leave on other threads
+        ' during the sends skip or shift no entry.
+        Dim clients As tcpControlData()
+        AllClientsMutex.WaitOne()
+        Try
+            clients = AllConnectedClientList.ToArray()
+        Finally
+            AllClientsMutex.ReleaseMutex()
+        End Try
+        For index = 0 To clients.Length - 1
             Try
-                Dim aclient = AllConnectedClientList.Item(index)
+                Dim aclient = clients(index)
                 Dim server As String = aclient.whoConnected
                 If server <> sender Then
                     If subclass <> "" And (Not aclient.GetType().GetProperty(subclass) Is Nothing) Then
@@ -439,21 +456,25 @@ Public Class tcpControlData
                             Dim NetStream = aclient._client.GetStream()
                             aclient.log.Info("[TCP TX] - " & aclient._client.Client.RemoteEndPoint.ToString() & " - " & System.Text.Encoding.UTF8.GetString(Helpers.ConvertNonAscii(msg), 0, msg.Length))
 
-                            NetStream.Write(msg, 0, msg.Length)
-                            NetStream.Flush()
+                            SyncLock NetStream
+                                NetStream.Write(msg, 0, msg.Length)
+                                NetStream.Flush()
+                            End SyncLock
                         End If
                     Else
                         Dim NetStream = aclient._client.GetStream()
                         aclient.log.Info("[TCP TX] - " & aclient._client.Client.RemoteEndPoint.ToString() & " - " & System.Text.Encoding.UTF8.GetString(Helpers.ConvertNonAscii(msg), 0, msg.Length))
-                        NetStream.Write(msg, 0, msg.Length)
-                        NetStream.Flush()
+                        SyncLock NetStream
+                            NetStream.Write(msg, 0, msg.Length)
+                            NetStream.Flush()
+                        End SyncLock
                     End If
 
                 End If
             Catch ex2 As System.IO.IOException
 
                 Try
-                    AllConnectedClientList.Item(index)._client.Close()
+                    clients(index).CloseClient()
 
                 Catch ex As Exception
                 End Try

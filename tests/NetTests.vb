@@ -223,6 +223,65 @@ Public Class NetTests
     End Sub
 
     <Fact>
+    Public Sub ADataClientDisconnectedByAddressIsTheOnlyOneClosed()
+        Using a As TcpClient = Connect(f.tcpRx), b As TcpClient = Connect(f.tcpRx)
+            Thread.Sleep(300)
+            Dim ep As IPEndPoint = CType(a.Client.LocalEndPoint, IPEndPoint)
+            tcpClientServer.AllConnectedClientList(0).disconnectConnectedClient(ep.Address.ToString, ep.Port.ToString)
+            a.ReceiveTimeout = 3000
+            Assert.Equal(0, a.GetStream.Read(New Byte(0) {}, 0, 1))
+            Assert.False(b.Client.Poll(300000, SelectMode.SelectRead))
+        End Using
+    End Sub
+
+    ''' <summary>Relay clients as the server lists them and as its whodiscon event reports them.</summary>
+    Private Shared Function Listed(who As String) As Boolean
+        Return tcpControlData.AllConnectedClientList.ToArray.Any(Function(c) c IsNot Nothing AndAlso c.whoConnected = who)
+    End Function
+
+    Private Shared Sub WithDisconnects(body As Action(Of Concurrent.ConcurrentQueue(Of String)))
+        Dim gone As New Concurrent.ConcurrentQueue(Of String)
+        Dim h As tcpControlData.whodisconEventHandler = Sub(w) gone.Enqueue(w)
+        AddHandler tcpControlData.whodiscon, h
+        Try
+            body(gone)
+        Finally
+            RemoveHandler tcpControlData.whodiscon, h
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub RelayClientsThatCloseOrDropAreUnlistedAndReportedByTheirAddress()
+        WithDisconnects(Sub(gone)
+                            Dim a As TcpClient = Connect(f.relayPort), b As TcpClient = Connect(f.relayPort)
+                            Dim aw As String = a.Client.LocalEndPoint.ToString, bw As String = b.Client.LocalEndPoint.ToString
+                            WaitFor(Function() Listed(aw) AndAlso Listed(bw), 3000)
+                            a.Close()
+                            b.LingerState = New LingerOption(True, 0)
+                            b.Client.Close()
+                            WaitFor(Function() gone.Contains(aw) AndAlso gone.Contains(bw) AndAlso Not Listed(aw) AndAlso Not Listed(bw), 3000)
+                        End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub RelayClientsDisconnectedByAddressOrPurgedAreUnlistedAndReportedByTheirAddress()
+        WithDisconnects(Sub(gone)
+                            Using a As TcpClient = Connect(f.relayPort), b As TcpClient = Connect(f.relayPort), c As TcpClient = Connect(f.relayPort)
+                                Dim aw As String = a.Client.LocalEndPoint.ToString, bw As String = b.Client.LocalEndPoint.ToString, cw As String = c.Client.LocalEndPoint.ToString
+                                WaitFor(Function() Listed(aw) AndAlso Listed(bw) AndAlso Listed(cw), 3000)
+                                Dim ca As tcpControlData = tcpControlData.AllConnectedClientList.Find(Function(x) x.whoConnected = aw)
+                                ca.disconnectConnected4010Client("127.0.0.1", CType(b.Client.LocalEndPoint, IPEndPoint).Port)
+                                WaitFor(Function() gone.Contains(bw) AndAlso Not Listed(bw), 3000)
+                                Assert.DoesNotContain(aw, gone)
+                                ca.purgeConnected4010Client()
+                                WaitFor(Function() gone.Contains(cw) AndAlso Not Listed(aw) AndAlso Not Listed(cw), 3000)
+                                Thread.Sleep(300)
+                                Assert.Equal(1, gone.Where(Function(w) w = aw).Count)
+                            End Using
+                        End Sub)
+    End Sub
+
+    <Fact>
     Public Sub DelClosesTheControlPortAndTheServiceOpensItAgain()
         Dim old As tcpServer = f.svc.new_server
         Assert.Equal("USER LOGGED IN" & vbCrLf & "STATUS TCPCONTROLPORT " & f.tcpControlPort & " DELETED" & vbCrLf & "STATUS TCPCONTROLPORT 1 DEL FAILED" & vbCrLf,
