@@ -144,6 +144,7 @@ Public Class bdssocket
 
     Protected Overrides Sub OnClose(e As CloseEventArgs)
         metertimer.Stop()
+        metertimer.Dispose()
     End Sub
 
     Protected Overrides Sub OnError(e As ErrorEventArgs)

@@ -62,11 +62,12 @@ Public Class websocketControl
                     _client.Close()
                     AllConnectedClients.Remove(_clientIP)
                     whoDisconnected = _clientIP
-
+                    AllConnectedClientList.Remove(Me)
                     _clientIP = Nothing
+                    RaiseEvent whodiscon(whoDisconnected)
                     Return
                 End If
-                Dim received As String = Encoding.UTF8.GetString(data).Substring(0, i)
+                Dim received As String = Encoding.UTF8.GetString(data, 0, i)
                 If received.Contains("HTTP/1.1") Then
                     Dim parsedstring As String = received.Replace("ey:", "`").Split("`")(1).Replace(vbCr, "").Split(vbLf)(0).Trim()
 
@@ -86,6 +87,11 @@ Public Class websocketControl
                 End SyncLock
             End If
         Catch ex As Exception
+            ' A failed read or a request without a key ends the client as a close does.
+            whoDisconnected = _clientIP
+            stop_server()
+            AllConnectedClientList.Remove(Me)
+            RaiseEvent whodiscon(whoDisconnected)
         End Try
     End Sub
 

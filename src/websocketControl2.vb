@@ -82,7 +82,7 @@ Public Class websocketControl2
                     RaiseEvent whodiscon(whoDisconnected)
                     Return
                 End If
-                Dim received As String = Encoding.UTF8.GetString(data).Substring(0, i)
+                Dim received As String = Encoding.UTF8.GetString(data, 0, i)
                 If received.Contains("HTTP/1.1") Then
                     Dim parsedstring As String = received.Replace("ey:", "`").Split("`")(1).Replace(vbCr, "").Split(vbLf)(0).Trim()
 
@@ -102,6 +102,11 @@ Public Class websocketControl2
                 End SyncLock
             End If
         Catch ex As Exception
+            ' A failed read or a request without a key ends the client as a close does.
+            whoDisconnected = _clientIP
+            stop_server()
+            AllConnectedClientList.Remove(Me)
+            RaiseEvent whodiscon(whoDisconnected)
         End Try
     End Sub
 
@@ -134,14 +139,16 @@ Public Class websocketControl2
 
     End Sub
     Public Sub purgeConnected4010Client()
-        For i As Integer = 0 To websocketControl2.AllConnectedClientList.Count - 1
+        ' Walks backwards so RemoveAt does not shift entries that have not been visited yet.
+        For i As Integer = websocketControl2.AllConnectedClientList.Count - 1 To 0 Step -1
             Dim x As websocketControl2 = websocketControl2.AllConnectedClientList.Item(i)
             Try
                 With x
                     ._client.Close()
                     AllConnectedClients.Remove(._clientIP)
-                    whoDisconnected = _clientIP
-                    RaiseEvent whodiscon(whoDisconnected)
+                    AllConnectedClientList.RemoveAt(i)
+                    .whoDisconnected = ._clientIP
+                    RaiseEvent whodiscon(.whoDisconnected)
 
                 End With
             Catch ex As Exception
@@ -159,8 +166,8 @@ Public Class websocketControl2
                 x._client.Close()
                 AllConnectedClients.Remove(ip & ":" & port)
                 AllConnectedClientList.RemoveAt(i)
-                whoDisconnected = _clientIP
-                RaiseEvent whodiscon(whoDisconnected)
+                x.whoDisconnected = x._clientIP
+                RaiseEvent whodiscon(x.whoDisconnected)
                 Exit For
             End If
         Next

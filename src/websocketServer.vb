@@ -29,6 +29,7 @@ Public Class websocketServer
             listener.Start()
         Catch ex As Exception
             RaiseEvent RaiseFailure(port)
+            Return
         End Try
 
         Try
@@ -42,9 +43,10 @@ Public Class websocketServer
             RaiseEvent RaiseFailure(port)
         End Try
 
-        ' StopListening sets listener to Nothing, so it may already be gone here.
-        If listener IsNot Nothing Then
-            listener.Stop()
+        ' Read into a local because StopListening on another thread sets the field to Nothing.
+        Dim currentListener = listener
+        If currentListener IsNot Nothing Then
+            currentListener.Stop()
         End If
     End Sub
 

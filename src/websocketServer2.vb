@@ -34,6 +34,7 @@ Public Class websocketServer2
             listener.Start()
         Catch ex As Exception
             RaiseEvent RaiseFailure(port)
+            Return
         End Try
 
         Try
