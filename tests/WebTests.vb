@@ -276,6 +276,11 @@ Public Class WebTests
             Dim frame As Byte() = frames.Last()
             Assert.Equal(38, frame.Length)
             Assert.Equal({CByte(&H3C), CByte(&H26), CByte(38), CByte(1), CByte(1)}, frame.Take(5).ToArray)
+            ' An offset of more than a byte still streams, as its low byte
+            Post(Base(svc) & "/settings/save", "guid=" & guid & "&offset=300", Login(svc))
+            Dim n As Integer = frames.Count
+            WaitUntil(Function() frames.Count >= n + 2)
+            Assert.Equal(CByte(300 And 255), frames.Last()(9))
 
             ' A debug session gets a broadcast once and the debug messages; a plain one only the broadcast.
             Dim plain As New Concurrent.ConcurrentQueue(Of String)
