@@ -193,7 +193,7 @@ Public Class tcpControl
             Me.CloseClient()
         End Try
     End Sub
-    Private Sub CloseClient()
+    Friend Sub CloseClient()
         Try
             If _client IsNot Nothing Then
                 _client.Close()

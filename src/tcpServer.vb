@@ -77,10 +77,17 @@ Public Class tcpServer
         Try
             Do While listenbool
                 ' AcceptTcpClient blocks here. Stopping the listener makes it throw, and that
-                ' exception is how the loop ends.
-                Dim client As New tcpControl(listener.AcceptTcpClient, Me.DelayUnits, Me.port, Me.log)
-                AddHandler client.WebsocketSend, Sub(str As String) RaiseEvent WebsocketSend(str)
-                client.Start()
+                ' exception is how the loop ends. A client that is gone before it is read ends only
+                ' itself.
+                Dim accepted As TcpClient = listener.AcceptTcpClient
+                Dim client As tcpControl = Nothing
+                Try
+                    client = New tcpControl(accepted, Me.DelayUnits, Me.port, Me.log)
+                    AddHandler client.WebsocketSend, Sub(str As String) RaiseEvent WebsocketSend(str)
+                    client.Start()
+                Catch ex As Exception
+                    If client Is Nothing Then accepted.Close() Else client.CloseClient()
+                End Try
             Loop
         Catch x As ThreadAbortException
             RaiseEvent RaiseFailure(Me.port)

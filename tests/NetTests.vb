@@ -322,4 +322,17 @@ Public Class NetTests
         Assert.Contains(f.svc.new_server, tcpServer.all_servers)
     End Sub
 
+    <Fact>
+    Public Sub ClientsResetBeforeTheyAreReadLeaveTheControlServerListening()
+        Dim server As tcpServer = f.svc.new_server
+        For i = 1 To 20
+            Dim c As TcpClient = Connect(f.tcpControlPort)
+            c.LingerState = New LingerOption(True, 0)
+            c.Client.Close()
+        Next
+        Thread.Sleep(500)
+        WaitForControlPort(f.tcpControlPort)
+        Assert.Same(server, f.svc.new_server)
+    End Sub
+
 End Class
