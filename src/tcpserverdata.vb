@@ -57,7 +57,13 @@ Public Class tcpServerData
             While (True)
                 ' AcceptTcpClient blocks, so this loop holds the calling thread until the
                 ' listener is stopped and the accept throws.
-                connectedclients.Add(New tcpControlData(listener.AcceptTcpClient(), form, port, log))
+                Dim client As TcpClient = listener.AcceptTcpClient()
+                ' A client reset before it is set up fails alone; the loop goes on accepting.
+                Try
+                    connectedclients.Add(New tcpControlData(client, form, port, log))
+                Catch ex As Exception
+                    client.Close()
+                End Try
             End While
         Catch ex As Exception
 

@@ -158,6 +158,22 @@ Public Class NetTests
     End Sub
 
     <Fact>
+    Public Sub ARelayPortGoesOnAfterAClientResetsAtOnce()
+        ' Connections reset as soon as they are made: one reset before the server reads its address.
+        For i As Integer = 1 To 10
+            Using reset As TcpClient = Connect(f.relayPort)
+                reset.Client.LingerState = New LingerOption(True, 0)
+            End Using
+        Next
+        Thread.Sleep(300)
+        Using relayA As TcpClient = Connect(f.relayPort), relayB As TcpClient = Connect(f.relayPort)
+            Thread.Sleep(200)
+            Send(relayA, "after-reset")
+            Assert.Equal("after-reset", Receive(relayB, 3000, "after-reset"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SubscribersGetPushesOfTheirUnitOnly()
         Using sub12 As TcpClient = Connect(f.tcpControlPort), sub1 As TcpClient = Connect(f.tcpControlPort)
             Send(sub1, "LOGIN" & vbCrLf & "SUB DELAY_1.BUILD,DELAYTIME" & vbCrLf)
