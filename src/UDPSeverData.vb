@@ -47,7 +47,7 @@ Public Class UDPSeverData
         ' Here id is the constructor argument, not Me.id. When no id is passed, the logger
         ' name has no GUID in it.
         log = log4net.LogManager.GetLogger("UDPAppender" + id)
-        log4net.Config.BasicConfigurator.Configure()
+        If Not log4net.LogManager.GetRepository().Configured Then log4net.Config.BasicConfigurator.Configure()
         Logger4net.SetLevel("UDPAppender" + id, "INFO")
         Dim appender As log4net.Appender.IAppender
 
@@ -109,8 +109,8 @@ Public Class UDPSeverData
 
 
         Catch ex As Exception
-            ' A failed start closes both clients and is not rethrown. The caller only sees the
-            ' "Disposing" log line.
+            ' A failed start is logged and closes both clients; it is not rethrown.
+            log.Error("[Start]:" + ex.Message)
             Me.Dispose()
 
         End Try

@@ -76,7 +76,7 @@ Public Class dataChannel
         Me.controlid = controlid
         Me.dt = dt
         Me.log = LogManager.GetLogger("DataPortAppender" & Me.id)
-        BasicConfigurator.Configure()
+        If Not LogManager.GetRepository().Configured Then BasicConfigurator.Configure()
         Logger4net.SetLevel("DataPortAppender" & Me.id, "INFO")
         Dim DataPortAppender = Logger4net.CreateFileAppender("DataPortAppender_" & Me.id, AppDomain.CurrentDomain.BaseDirectory & "\logs\dataports\Delay_" & (delayunit.playerid) & "\rxdataserver.log")
         Logger4net.AddAppender2(Me.log, DataPortAppender)

@@ -335,9 +335,9 @@ Public Class udpDataClientSend
         Set(value As Boolean)
             _enabled = value
             Try
-                log.Info("[UDP TX] - " & _address & ":" & port & " - Port has been " & If(value, "Enabled", "Disabled"))
+                log?.Info("[UDP TX] - " & _address & ":" & port & " - Port has been " & If(value, "Enabled", "Disabled"))
             Catch ex As Exception
-                log.Error("An unexpected error occurred: " & ex.Message)
+                log?.Error("An unexpected error occurred: " & ex.Message)
             End Try
 
         End Set
@@ -442,7 +442,7 @@ Public Class udpDataClientSend
         End Get
         Set(value As Boolean)
             _loggingEnabled = value
-            log.Info("[UDP TX] - " & address & ":" & port & " - Port Logging has been " & If(value, "Enabled", "Disabled"))
+            log?.Info("[UDP TX] - " & address & ":" & port & " - Port Logging has been " & If(value, "Enabled", "Disabled"))
         End Set
     End Property
 

@@ -25,7 +25,7 @@ Public Class tcpServerData
         ' The logger is named from the generated id before the guid argument is applied, so
         ' its name never uses the passed guid.
         log = log4net.LogManager.GetLogger("TCPAppender" + id)
-        log4net.Config.BasicConfigurator.Configure()
+        If Not log4net.LogManager.GetRepository().Configured Then log4net.Config.BasicConfigurator.Configure()
         Logger4net.SetLevel("TCPAppender" + id, "INFO")
         Dim appender As log4net.Appender.IAppender
 
