@@ -159,9 +159,6 @@ Public Class UDPSeverData
                 If Me.DelayUnit.UsePostCensorOffset = True Then
                     totalsamps = totalsamps + Me.DelayUnit.postcensordelayoffset
                 End If
-                If Me.DelayUnit.UsePostCensorOffset = True Then
-                    totalsamps = totalsamps + Me.DelayUnit._postcensordelayoffset
-                End If
 
 
                 If Delay = True Then
@@ -184,6 +181,11 @@ Public Class UDPSeverData
 
         Catch ex As Exception
             log.Error("[OnUdpData]:" + ex.Message)
+            ' The next receive is still started; on a closed listener it throws and receiving ends.
+            Try
+                CType(result.AsyncState, UdpClient).BeginReceive(New AsyncCallback(AddressOf OnUdpData), result.AsyncState)
+            Catch
+            End Try
         End Try
 
     End Sub

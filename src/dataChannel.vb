@@ -182,7 +182,6 @@ Public Class dataChannel
                 End If
 
                 If delayunit.UsePostCensorOffset = True Then scheduletime = (scheduletime + delayunit.postcensordelayoffset)
-                If delayunit.UsePostCensorOffset = True Then scheduletime = (scheduletime + delayunit._postcensordelayoffset)
 
                 If beep = True Then
                     ' If the delay works out to zero, the data is sent inline instead of
@@ -214,15 +213,14 @@ Public Class dataChannel
     End Sub
 
     Public Sub sendMsg(data As Byte())
-        ' One Try covers the whole loop. The first sender that throws ends delivery of this
-        ' message to the senders after it, which run from the end of the list toward the start.
-        Try
-            For index = senders.Count - 1 To 0 Step -1
+        ' Each sender has its own Try, so one that throws does not stop delivery to the rest.
+        For index = senders.Count - 1 To 0 Step -1
+            Try
                 senders(index).send(data)
-            Next
-        Catch ex As Exception
-            log.Info("[" & "DELAY_" & (delayunit.playerid) & " DATA PORT: " & IIf(receiver.type = dataType.udp, "UDP", "TCP") & " PORT: " & receiver.port & " RX] sendMsg: " & ex.Message)
-        End Try
+            Catch ex As Exception
+                log.Error("[" & "DELAY_" & (delayunit.playerid) & " DATA PORT: " & IIf(receiver.type = dataType.udp, "UDP", "TCP") & " PORT: " & receiver.port & " RX] sendMsg: " & ex.Message)
+            End Try
+        Next
     End Sub
 
     ''' <summary>

@@ -34,6 +34,15 @@ Public Class tcpDataReceive
         closeDown = True
         listener.Stop()
         listener = Nothing
+        _connectedclientsMutex.WaitOne()
+        Try
+            For i As Integer = 0 To connectedclients.Count - 1
+                connectedclients(i).stop_server()
+            Next
+            connectedclients.Clear()
+        Finally
+            _connectedclientsMutex.ReleaseMutex()
+        End Try
 
     End Sub
 
@@ -45,13 +54,22 @@ Public Class tcpDataReceive
             If Value <> _rxport Then
                 _rxport = Value
                 'stop all connected clients and shutdown listener
-                For i As Integer = 0 To connectedclients.Count - 1
-                    connectedclients(i).stop_server()
-                Next
-                listener.Stop()
-                listener = Nothing
-                listener = New System.Net.Sockets.TcpListener(Net.IPAddress.Any, port)
-                Me.ListenStart()
+                _connectedclientsMutex.WaitOne()
+                Try
+                    For i As Integer = 0 To connectedclients.Count - 1
+                        connectedclients(i).stop_server()
+                    Next
+                    connectedclients.Clear()
+                Finally
+                    _connectedclientsMutex.ReleaseMutex()
+                End Try
+                ' After closeConnection there is no listener to move, so only the port changes.
+                If Not listener Is Nothing Then
+                    listener.Stop()
+                    listener = Nothing
+                    listener = New System.Net.Sockets.TcpListener(Net.IPAddress.Any, port)
+                    Call New Threading.Thread(AddressOf ListenStart).Start()
+                End If
             Else
                 _rxport = Value
             End If
@@ -106,6 +124,8 @@ Public Class tcpDataReceive
 
     Private _connectedclientsMutex As New System.Threading.Mutex
     Public Sub ListenStart()
+        ' A port change replaces the field, so this loop keeps to the listener it started with.
+        Dim listener As System.Net.Sockets.TcpListener = Me.listener
         Try
 
             listener.Start()
@@ -113,6 +133,14 @@ Public Class tcpDataReceive
                 Dim co As New tcpClientServer(listener.AcceptTcpClient(), port)
                 AddHandler co.dataReceived, Sub(data As Byte(), length As Integer)
                                                 RaiseEvent dataReceived(data, length)
+                                            End Sub
+                AddHandler co.Disconnected, Sub(c As tcpClientServer)
+                                                _connectedclientsMutex.WaitOne()
+                                                Try
+                                                    connectedclients.Remove(c)
+                                                Finally
+                                                    _connectedclientsMutex.ReleaseMutex()
+                                                End Try
                                             End Sub
 
                 _connectedclientsMutex.WaitOne()
@@ -175,6 +203,7 @@ Public Class udpDataReceive
         End If
 
         _rxport = rxport
+        Me.log = log
     End Sub
 
     Sub OnUdpData(result As System.IAsyncResult)
@@ -193,8 +222,15 @@ Public Class udpDataReceive
             ' schedule the next receive operation once reading is done:
             socket.BeginReceive(AddressOf OnUdpData, socket)
 
+        Catch ex As ObjectDisposedException
+            ' The socket was closed by disconnect or a port change, which ends receiving.
         Catch ex As Exception
-
+            log.Error(ex.Message)
+            ' The next receive is still started; on a closed socket it throws and receiving ends.
+            Try
+                CType(result.AsyncState, UdpClient).BeginReceive(AddressOf OnUdpData, result.AsyncState)
+            Catch
+            End Try
         End Try
 
     End Sub
@@ -215,9 +251,12 @@ Public Class udpDataReceive
         Set
             If Value <> _rxport Then
                 _rxport = Value
-                receivingUdpClient.Close()
-                receivingUdpClient = Nothing
-                connect()
+                ' Before connect or after disconnect there is no client, so only the port changes.
+                If Not receivingUdpClient Is Nothing Then
+                    receivingUdpClient.Close()
+                    receivingUdpClient = Nothing
+                    connect()
+                End If
             Else
                 _rxport = Value
             End If

@@ -239,6 +239,58 @@ Public Class NetTests
     End Sub
 
     <Fact>
+    Public Sub ThePostCensorOffsetDelaysDataOnce()
+        Dim du As DelayUnit = f.Unit(1)
+        du.postcensordelayoffset = 3000 : du.UsePostCensorOffset = True
+        Try
+            Using sender As New UdpClient
+                Dim delay As Integer = du.GetDelayTime(), started As Date = Date.Now, from As New IPEndPoint(IPAddress.Any, 0)
+                sender.Send(Encoding.ASCII.GetBytes("offset"), 6, New IPEndPoint(IPAddress.Loopback, f.udpRx))
+                f.udpPeer.Client.ReceiveTimeout = 9000
+                Assert.Equal("offset", Encoding.ASCII.GetString(f.udpPeer.Receive(from)))
+                ' The delay held (at most the 2000 ms delay size) plus the offset, not twice the offset.
+                Assert.InRange((Date.Now - started).TotalMilliseconds, delay + 2700, 5500)
+            End Using
+        Finally
+            du.UsePostCensorOffset = False : du.postcensordelayoffset = 0
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ReceivePortsMoveWhenSetAndCloseEndsTheirConnections()
+        Using peer As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0)), sender As New UdpClient
+            Dim from As New IPEndPoint(IPAddress.Any, 0), p1 As Integer = FreePort(), p2 As Integer = FreePort()
+            Dim received As Func(Of String) = Function() If(peer.Client.Poll(5000000, SelectMode.SelectRead), Encoding.ASCII.GetString(peer.Receive(from)), "")
+            Dim udp As New dataChannel(dataType.udp, p1, f.Unit(12), Nothing, 8), tcp As New dataChannel(dataType.tcp, p1, f.Unit(12), Nothing, 9)
+            For Each dc As dataChannel In {udp, tcp}
+                dc.addSend(New udpDataClientSend("127.0.0.1", CType(peer.Client.LocalEndPoint, IPEndPoint).Port, "", "out", 1, dc.log, True, "t"))
+            Next
+            ' Set before connect, the UDP port is the one connect opens.
+            udp.receiver.port = p2
+            udp.connect()
+            udp.rxThread.Join(2000)
+            sender.Send(Encoding.ASCII.GetBytes("udp"), 3, New IPEndPoint(IPAddress.Loopback, p2))
+            Assert.Equal("udp", received())
+            udp.close()
+            ' A TCP port set while listening returns and listens on the new port; a client that left is no obstacle.
+            tcp.connect()
+            WaitForPort(p1)
+            Thread.Sleep(200)
+            Dim mover As New Thread(Sub() tcp.receiver.port = p2) With {.IsBackground = True}
+            mover.Start()
+            Assert.True(mover.Join(3000))
+            Thread.Sleep(500)
+            Using c As TcpClient = Connect(p2)
+                Send(c, "tcp")
+                Assert.Equal("tcp", received())
+                tcp.close()
+                Assert.True(c.Client.Poll(3000000, SelectMode.SelectRead))
+                Assert.Equal(0, c.Client.Receive(New Byte(0) {}))
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DelClosesTheControlPortAndTheServiceOpensItAgain()
         Dim old As tcpServer = f.svc.new_server
         Assert.Equal("USER LOGGED IN" & vbCrLf & "STATUS TCPCONTROLPORT " & f.tcpControlPort & " DELETED" & vbCrLf & "STATUS TCPCONTROLPORT 1 DEL FAILED" & vbCrLf,
