@@ -37,7 +37,10 @@ Public Class tcpDataReceive
         _connectedclientsMutex.WaitOne()
         Try
             For i As Integer = 0 To connectedclients.Count - 1
-                connectedclients(i).stop_server()
+                Try
+                    connectedclients(i).stop_server()
+                Catch ex As Exception
+                End Try
             Next
             connectedclients.Clear()
         Finally
@@ -57,7 +60,10 @@ Public Class tcpDataReceive
                 _connectedclientsMutex.WaitOne()
                 Try
                     For i As Integer = 0 To connectedclients.Count - 1
-                        connectedclients(i).stop_server()
+                        Try
+                            connectedclients(i).stop_server()
+                        Catch ex As Exception
+                        End Try
                     Next
                     connectedclients.Clear()
                 Finally
