@@ -25,7 +25,7 @@ Public Class tcpServerData
         ' The logger is named from the generated id before the guid argument is applied, so
         ' its name never uses the passed guid.
         log = log4net.LogManager.GetLogger("TCPAppender" + id)
-        log4net.Config.BasicConfigurator.Configure()
+        If Not log4net.LogManager.GetRepository().Configured Then log4net.Config.BasicConfigurator.Configure()
         Logger4net.SetLevel("TCPAppender" + id, "INFO")
         Dim appender As log4net.Appender.IAppender
 
@@ -57,7 +57,13 @@ Public Class tcpServerData
             While (True)
                 ' AcceptTcpClient blocks, so this loop holds the calling thread until the
                 ' listener is stopped and the accept throws.
-                connectedclients.Add(New tcpControlData(listener.AcceptTcpClient(), form, port, log))
+                Dim client As TcpClient = listener.AcceptTcpClient()
+                ' A client reset before it is set up fails alone; the loop goes on accepting.
+                Try
+                    connectedclients.Add(New tcpControlData(client, form, port, log))
+                Catch ex As Exception
+                    client.Close()
+                End Try
             End While
         Catch ex As Exception
 
