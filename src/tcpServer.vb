@@ -34,7 +34,7 @@ Public Class tcpServer
             ' The per-instance GUID gives every server its own logger, so appenders added here
             ' never reach another server's logger.
             Me.log = LogManager.GetLogger("TCPControlAppender" & id)
-            BasicConfigurator.Configure()
+            If Not LogManager.GetRepository().Configured Then BasicConfigurator.Configure()
             Logger4net.SetLevel("TCPControlAppender" & id, "INFO")
             ' The file name holds the port and start time. Each server start opens a new file even
             ' on the same port.
@@ -524,13 +524,10 @@ Public Class tcpControlData
                 ' totalSamples is used as the delay value unchanged.
                 delays = Me.DelayUnit.PingPongDelayBuffer.totalSamples
             End If
-            ' When the offset is enabled, both offset members are added. With totalSamples 2000
-            ' and each reading 150, the message waits 2300.
+            ' When the offset is enabled it is added once. With totalSamples 2000 and an offset of
+            ' 150, the message waits 2150.
             If Me.DelayUnit.UsePostCensorOffset Then
                 delays += Me.DelayUnit.postcensordelayoffset
-            End If
-            If (Me.DelayUnit.UsePostCensorOffset) Then
-                delays += Me.DelayUnit._postcensordelayoffset
             End If
             ' A total below 1, for example from a negative offset, is sent immediately instead of
             ' scheduled.

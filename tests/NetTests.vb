@@ -300,12 +300,16 @@ Public Class NetTests
         Dim du As DelayUnit = f.Unit(1)
         du.postcensordelayoffset = 3000 : du.UsePostCensorOffset = True
         Try
-            Using sender As New UdpClient
+            Using sender As New UdpClient, relayA As TcpClient = Connect(f.relayPort), relayB As TcpClient = Connect(f.relayPort)
+                Thread.Sleep(200)
                 Dim delay As Integer = du.GetDelayTime(), started As Date = Date.Now, from As New IPEndPoint(IPAddress.Any, 0)
                 sender.Send(Encoding.ASCII.GetBytes("offset"), 6, New IPEndPoint(IPAddress.Loopback, f.udpRx))
+                Send(relayA, "relay-offset")
                 f.udpPeer.Client.ReceiveTimeout = 9000
                 Assert.Equal("offset", Encoding.ASCII.GetString(f.udpPeer.Receive(from)))
                 ' The delay held (at most the 2000 ms delay size) plus the offset, not twice the offset.
+                Assert.InRange((Date.Now - started).TotalMilliseconds, delay + 2700, 5500)
+                Assert.Equal("relay-offset", Receive(relayB, 3000, "relay-offset"))
                 Assert.InRange((Date.Now - started).TotalMilliseconds, delay + 2700, 5500)
             End Using
         Finally
