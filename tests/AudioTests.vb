@@ -1,4 +1,3 @@
-Imports System.Runtime.InteropServices
 Imports System.Xml
 Imports NAudio.Wave
 Imports ProfanityDelayService
@@ -218,13 +217,6 @@ Public Class AudioTests
             Throw New IOException("closed")
         End Sub
     End Class
-
-    <DllImport("libmp3lame.so.0")> Private Shared Function hip_decode_init() As IntPtr
-    End Function
-    <DllImport("libmp3lame.so.0")> Private Shared Function hip_decode(hip As IntPtr, mp3 As Byte(), len As UIntPtr, left As Short(), right As Short()) As Integer
-    End Function
-    <DllImport("libmp3lame.so.0")> Private Shared Function hip_decode_exit(hip As IntPtr) As Integer
-    End Function
 
     <Fact>
     Public Sub WebEncoderTakesFloatAtItsOwnRateAndKeepsTheStreamsThatWrite()

@@ -1,4 +1,3 @@
-Imports System.Runtime.InteropServices
 Imports log4net
 Imports MimeKit
 Imports NAudio.Wave
@@ -319,13 +318,6 @@ Public Class ControlTests
             mt.Dispose()
         End Try
     End Sub
-
-    <DllImport("libmp3lame.so.0")> Private Shared Function hip_decode_init() As IntPtr
-    End Function
-    <DllImport("libmp3lame.so.0")> Private Shared Function hip_decode(hip As IntPtr, mp3 As Byte(), len As UIntPtr, left As Short(), right As Short()) As Integer
-    End Function
-    <DllImport("libmp3lame.so.0")> Private Shared Function hip_decode_exit(hip As IntPtr) As Integer
-    End Function
 
     ''' <summary>Decodes an MP3 file with LAME's decoder; returns the samples per channel.</summary>
     Private Shared Function DecodedSamples(file As String) As Integer

@@ -1,3 +1,4 @@
+Imports System.Runtime.InteropServices
 Imports System.Xml
 Imports ProfanityDelayService
 
@@ -168,4 +169,11 @@ Public Module TestHost
         Return File.ReadAllBytes(Path.Combine(dir, "cert.pfx"))
     End Function
 
+    ' LAME's MP3 decoder, to read back what the encoder and the dump recordings wrote.
+    <DllImport("libmp3lame.so.0")> Friend Function hip_decode_init() As IntPtr
+    End Function
+    <DllImport("libmp3lame.so.0")> Friend Function hip_decode(hip As IntPtr, mp3 As Byte(), len As UIntPtr, left As Short(), right As Short()) As Integer
+    End Function
+    <DllImport("libmp3lame.so.0")> Friend Function hip_decode_exit(hip As IntPtr) As Integer
+    End Function
 End Module
