@@ -34,6 +34,12 @@ Public Class tcpDataReceive
         closeDown = True
         listener.Stop()
         listener = Nothing
+        StopClients()
+
+    End Sub
+
+    ''' <summary>Stops and forgets every accepted client, each in its own Try, under the list mutex.</summary>
+    Private Sub StopClients()
         _connectedclientsMutex.WaitOne()
         Try
             For i As Integer = 0 To connectedclients.Count - 1
@@ -57,18 +63,7 @@ Public Class tcpDataReceive
             If Value <> _rxport Then
                 _rxport = Value
                 'stop all connected clients and shutdown listener
-                _connectedclientsMutex.WaitOne()
-                Try
-                    For i As Integer = 0 To connectedclients.Count - 1
-                        Try
-                            connectedclients(i).stop_server()
-                        Catch ex As Exception
-                        End Try
-                    Next
-                    connectedclients.Clear()
-                Finally
-                    _connectedclientsMutex.ReleaseMutex()
-                End Try
+                StopClients()
                 ' After closeConnection there is no listener to move, so only the port changes.
                 If Not listener Is Nothing Then
                     listener.Stop()
