@@ -337,7 +337,7 @@ Partial Public Class Http
                      New JProperty("dumpFilePurge", sortingoptions.keepsDumpFilesForDays)
                  ))
             root.Add(New JObject(
-                     New JProperty("bdsControl", "{""port"":""" & sortingoptions.new_server.port & """, ""guid"":""" & "4a4afd61-c991-4beb-a18c-c6fdec3117f0" & """,""connectedclients"":" & sortingoptions.new_server.ListenerCount & "}")
+                     New JProperty("bdsControl", "{""port"":""" & sortingoptions.controlServer.port & """, ""guid"":""" & "4a4afd61-c991-4beb-a18c-c6fdec3117f0" & """,""connectedclients"":" & sortingoptions.controlServer.ListenerCount & "}")
                  ))
             root.Add(New JObject(
                      New JProperty("cssTheme", cssTheme)

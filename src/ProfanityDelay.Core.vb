@@ -10,7 +10,7 @@ Partial Public Class ProfanityDelay
         AxiaGpioObj = New AxiaGPIO
         mailGroups = New List(Of EmailGroup)
         wheatstoneblades = New Dictionary(Of WSServerGroup, TCPConnection)
-        wsServerGroup = New List(Of WSServerGroup)
+        wsServerGroups = New List(Of WSServerGroup)
         gpilist = New Dictionary(Of Integer, String)
         gpolist = New Dictionary(Of Integer, String)
         logpurge = New Timers.Timer

@@ -155,14 +155,14 @@ Partial Public Class ProfanityDelay
         wslogger.Info("Wheatstone Receieve - " & sender.address & " - " & Data)
         ' Splitting on vbCr first turns each CRLF into two entries with an empty one between them.
         ' Empty entries are kept, but they match no marker below, so they are skipped.
-        Dim DoubleBuffer As String() = Data.Split({vbCr, vbCrLf, vbLf}, StringSplitOptions.None)
+        Dim lines As String() = Data.Split({vbCr, vbCrLf, vbLf}, StringSplitOptions.None)
 
-        For i As Integer = 0 To DoubleBuffer.Count - 1
+        For i As Integer = 0 To lines.Count - 1
             'process buffer
-            If DoubleBuffer(i).Contains("<SLIOEVENT") Then
-                ProcessSLIOEvent(DoubleBuffer(i), Helpers.GetWSServerGUID(wheatstoneblades, sender))
+            If lines(i).Contains("<SLIOEVENT") Then
+                ProcessSLIOEvent(lines(i), Helpers.GetWSServerGUID(wheatstoneblades, sender))
 
-            ElseIf DoubleBuffer(i).Contains("SYS|SLIO:") Then
+            ElseIf lines(i).Contains("SYS|SLIO:") Then
                 'check server
                 Dim server = Helpers.GetWSServerGroup(wheatstoneblades, sender)
                 ' When Key is Nothing the sender has no server group, so the line is dropped and
@@ -171,7 +171,7 @@ Partial Public Class ProfanityDelay
                     ' The prefix and closing bracket are stripped before conversion, so
                     ' "<SYS|SLIO:64>" gives 64. Text that is not a number makes CInt throw and
                     ' ends processing of the rest of this buffer.
-                    server.Key.sliocount = CInt(DoubleBuffer(i).Replace("<SYS|SLIO:", "").Replace(">", ""))
+                    server.Key.sliocount = CInt(lines(i).Replace("<SYS|SLIO:", "").Replace(">", ""))
 
                     Dim g As New JArray
                     g.Add(
@@ -184,11 +184,11 @@ Partial Public Class ProfanityDelay
                     End If
                 End If
 
-            ElseIf DoubleBuffer(i).Contains("SYS|MODEL:") Then
+            ElseIf lines(i).Contains("SYS|MODEL:") Then
                 'check server
                 Dim server = Helpers.GetWSServerGroup(wheatstoneblades, sender)
                 If server.Key IsNot Nothing Then
-                    server.Key.model = DoubleBuffer(i).Replace("<SYS|MODEL:", "").Replace(">", "")
+                    server.Key.model = lines(i).Replace("<SYS|MODEL:", "").Replace(">", "")
                     Dim g As New JArray
                     g.Add(
                            New JObject(
@@ -200,11 +200,11 @@ Partial Public Class ProfanityDelay
                     End If
                 End If
 
-            ElseIf DoubleBuffer(i).Contains("SYS|VERSION:") Then
+            ElseIf lines(i).Contains("SYS|VERSION:") Then
                 'check server
                 Dim server = Helpers.GetWSServerGroup(wheatstoneblades, sender)
                 If server.Key IsNot Nothing Then
-                    server.Key.version = DoubleBuffer(i).Replace("<SYS|VERSION:", "").Replace(">", "")
+                    server.Key.version = lines(i).Replace("<SYS|VERSION:", "").Replace(">", "")
                     Dim g As New JArray
                     g.Add(
                            New JObject(
@@ -285,12 +285,12 @@ Partial Public Class ProfanityDelay
     End Sub
 
 
-    Public Sub AxiaGpioSocketError(sender As String, sen As TCPConnection)
+    Public Sub AxiaGpioSocketError(errormsg As String, sender As TCPConnection)
         ' Unlike a disconnect, this path leaves AxiaConnected and the statuses as they are,
         ' broadcasts nothing, and retries with 5000 instead of 10000.
         AxiaGpioObj.connectCounter += 1
 
-        axialogger.Error("Axia Socket Error - " & sender)
+        axialogger.Error("Axia Socket Error - " & errormsg)
         gpilist.Clear()
         gpolist.Clear()
 
@@ -298,31 +298,27 @@ Partial Public Class ProfanityDelay
     End Sub
 
     Public Sub AxiaGpioDataReceived(sender As TCPConnection, Data As String, BytesReceived As Long)
-        Dim send As Boolean = False
         axialogger.Info("AXIA Receieve - " & Data)
-        Dim DoubleBuffer As String() = Data.Split({vbCr, vbCrLf, vbLf}, StringSplitOptions.None)
+        Dim lines As String() = Data.Split({vbCr, vbCrLf, vbLf}, StringSplitOptions.None)
 
-        For i As Integer = 0 To DoubleBuffer.Count - 1
+        For i As Integer = 0 To lines.Count - 1
 
             ' Every split entry is forwarded, including empty ones. SendAxiaWebSocket drops the
             ' empty ones.
-            SendAxiaWebSocket(DoubleBuffer(i))
+            SendAxiaWebSocket(lines(i))
 
             ' The order of these checks matters. A "CFG GPO" line also contains "GPO", so it must
             ' be caught before the plain GPO branch.
-            If DoubleBuffer(i).Contains("VER LWRP") Then
+            If lines(i).Contains("VER LWRP") Then
                 ' NGPO and NGPI are converted with CInt. A missing or non-numeric value throws
                 ' here, after the earlier lines of this buffer have already been handled.
-                AxiaGpioObj.ngpo = CInt(Helpers.get_lwrpval(DoubleBuffer(i), "NGPO"))
-                AxiaGpioObj.ngpi = CInt(Helpers.get_lwrpval(DoubleBuffer(i), "NGPI"))
-                AxiaGpioObj.nsrc = Helpers.get_lwrpval(DoubleBuffer(i), "NSRC")
-                AxiaGpioObj.ndst = Helpers.get_lwrpval(DoubleBuffer(i), "NDST")
-                AxiaGpioObj.lwrp = Helpers.get_lwrpval(DoubleBuffer(i), "LWRP")
-                AxiaGpioObj.devn = Helpers.get_lwrpval(DoubleBuffer(i), "DEVN")
-                AxiaGpioObj.sysv = Helpers.get_lwrpval(DoubleBuffer(i), "SYSV")
-
-                'gpo
-                Dim s() As String = {AxiaGpioObj.ngpo, AxiaGpioObj.ngpi, AxiaGpioObj.nsrc, AxiaGpioObj.ndst, AxiaGpioObj.lwrp, AxiaGpioObj.devn, AxiaGpioObj.sysv}
+                AxiaGpioObj.ngpo = CInt(Helpers.get_lwrpval(lines(i), "NGPO"))
+                AxiaGpioObj.ngpi = CInt(Helpers.get_lwrpval(lines(i), "NGPI"))
+                AxiaGpioObj.nsrc = Helpers.get_lwrpval(lines(i), "NSRC")
+                AxiaGpioObj.ndst = Helpers.get_lwrpval(lines(i), "NDST")
+                AxiaGpioObj.lwrp = Helpers.get_lwrpval(lines(i), "LWRP")
+                AxiaGpioObj.devn = Helpers.get_lwrpval(lines(i), "DEVN")
+                AxiaGpioObj.sysv = Helpers.get_lwrpval(lines(i), "SYSV")
 
                 'send axia status to client
                 Dim g As New JArray
@@ -334,15 +330,15 @@ Partial Public Class ProfanityDelay
                     http.BroadcastAxiaMessage(g.ToString)
                 End If
 
-            ElseIf DoubleBuffer(i).Contains("CFG GPO") Then
+            ElseIf lines(i).Contains("CFG GPO") Then
                 'Update GPO Window
-                ProcessCFGGPO(DoubleBuffer(i))
+                ProcessCFGGPO(lines(i))
 
                 Dim j As New JArray
                 Dim k As New JArray
                 k.Add(
                     New JObject(
-                        New JProperty("axiamsg", DoubleBuffer(i))))
+                        New JProperty("axiamsg", lines(i))))
 
                 j.Add(
                     New JObject(
@@ -352,15 +348,13 @@ Partial Public Class ProfanityDelay
                     http.BroadcastMessage(j.ToString)
                 End If
 
-                send = True
-
-            ElseIf DoubleBuffer(i).Contains("GPI") Then
+            ElseIf lines(i).Contains("GPI") Then
                 'update all delay units
-                ProcessGPIMessage(DoubleBuffer(i))
-                UpdateGlobalGPI(DoubleBuffer(i))
+                ProcessGPIMessage(lines(i))
+                UpdateGlobalGPI(lines(i))
 
-            ElseIf DoubleBuffer(i).Contains("GPO") Then
-                ProcessGPOMessage(DoubleBuffer(i))
+            ElseIf lines(i).Contains("GPO") Then
+                ProcessGPOMessage(lines(i))
 
             End If
 

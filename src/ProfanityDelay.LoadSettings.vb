@@ -240,14 +240,14 @@ Partial Public Class ProfanityDelay
     End Function
 
     Public Sub UpdateAxia(msg As String)
-        If msg <> "" And axiagpio IsNot Nothing Then
+        If msg <> "" And axiaConnection IsNot Nothing Then
             Dim bytes As Byte() = System.Text.UTF8Encoding.UTF8.GetBytes(msg)
             ' A message already ending in CR LF (bytes 13, 10) is sent unchanged. Any other
             ' message gets vbCrLf appended, so each one goes out with a single line ending.
             If bytes(bytes.Length - 2) = 13 AndAlso bytes(bytes.Length - 1) = 10 Then
-                axiagpio.SendData(msg)
+                axiaConnection.SendData(msg)
             Else
-                axiagpio.SendData(msg & vbCrLf)
+                axiaConnection.SendData(msg & vbCrLf)
             End If
         End If
 
@@ -344,19 +344,19 @@ Partial Public Class ProfanityDelay
 
     Public Sub SendMail(subject As String, Optional msgbody As String = "")
 
-        Dim addies As New List(Of EmailAddress)
+        Dim recipients As New List(Of EmailAddress)
         If mailsettings IsNot Nothing Then
             ' Addresses from every mail group go into one list, and an address in two groups is
             ' kept twice. With no settings or no addresses, nothing is sent and no thread is
             ' started.
             For i As Integer = 0 To mailsettings.emailGroups.Count - 1
                 For o As Integer = 0 To mailsettings.emailGroups(i).address.Count - 1
-                    addies.Add(mailsettings.emailGroups(i).address(o))
+                    recipients.Add(mailsettings.emailGroups(i).address(o))
                 Next
             Next
 
-            If addies.Count > 0 Then
-                Dim email As New EmailMessage(mailsettings.Server.server, mailsettings.Server.port, addies, mailsettings.Server.mailfrom, msgbody, subject) With {
+            If recipients.Count > 0 Then
+                Dim email As New EmailMessage(mailsettings.Server.server, mailsettings.Server.port, recipients, mailsettings.Server.mailfrom, msgbody, subject) With {
                     .auth = mailsettings.Server.auth, .username = mailsettings.Server.user, .password = mailsettings.Server.pass}
                 ' Sending runs on its own thread so a slow SMTP server does not hold up the
                 ' caller. mailSend only ever refers to the most recent send.
@@ -395,7 +395,6 @@ Partial Public Class ProfanityDelay
         Try
             Dim LogPath = My.Application.Info.DirectoryPath + "\logs"
             Dim DumpPath = My.Application.Info.DirectoryPath + "\DumpFiles"
-            Dim datenow As Date = Now()
             Dim subFolders As String() = IO.Directory.GetDirectories(LogPath)
 
             ' Dump files are purged in the top folder only. Logs are purged in the top folder and
@@ -415,10 +414,10 @@ Partial Public Class ProfanityDelay
         logpurge.Start()
     End Sub
 
-    Public Sub CheckLogPurgeDirectory(direct As String, keepForDays As Integer, str As String)
+    Public Sub CheckLogPurgeDirectory(folderPath As String, keepForDays As Integer, logPrefix As String)
         Try
 
-            Dim di As New IO.DirectoryInfo(direct)
+            Dim di As New IO.DirectoryInfo(folderPath)
             Dim aryFi As IO.FileInfo() = di.GetFiles()
             Dim fi As IO.FileInfo
 
@@ -429,11 +428,11 @@ Partial Public Class ProfanityDelay
                 ' delete is logged and the loop moves on to the next file.
                 If (Now - fi.CreationTime).TotalDays > keepForDays Then
 
-                    logger.Info(str & " - Deleting " & fi.Name)
+                    logger.Info(logPrefix & " - Deleting " & fi.Name)
                     Try
                         fi.Delete()
                     Catch ex As Exception
-                        logger.Info(str & " - Deleting " & fi.Name & " error " & ex.ToString())
+                        logger.Info(logPrefix & " - Deleting " & fi.Name & " error " & ex.ToString())
                     End Try
                 End If
             Next fi
@@ -596,7 +595,7 @@ Partial Public Class ProfanityDelay
 
             ' These listeners start only on first load. Changing useAxia or useEmberPlus and then
             ' reloading the players does not start or stop them.
-            AxiaGpioObj.AddConnection(axiagpio)
+            AxiaGpioObj.AddConnection(axiaConnection)
             WSThread = New Thread(AddressOf StartWS)
             WSThread.Start()
             If AxiaGpioObj.useAxia Then

@@ -5,8 +5,8 @@ Partial Public Class ProfanityDelay
     ''' again.
     ''' </summary>
     Public Sub StopBdsControlServer()
-        If Not new_server Is Nothing Then
-            new_server.StopListening()
+        If Not controlServer Is Nothing Then
+            controlServer.StopListening()
         End If
     End Sub
 

@@ -224,7 +224,7 @@ Partial Public Class ProfanityDelay
 
         For x As Integer = 0 To portNodes.Count - 1
             Dim pid As Integer = 0
-            Dim pIdConfigured As Boolean = False
+            Dim portEnabled As Boolean = False
             If portNodes(x).SelectSingleNode("controlID") Is Nothing Then
                 ' With no controlID, an ID is taken from the ports already added to dataPortList.
                 ' Each port is added at the end of its iteration, so later automatic IDs take
@@ -234,14 +234,14 @@ Partial Public Class ProfanityDelay
                 pid = CInt(portNodes(x).SelectSingleNode("controlID").InnerText)
             End If
             If Not portNodes(x).SelectSingleNode("enable") Is Nothing Then
-                pIdConfigured = CBool(portNodes(x).SelectSingleNode("enable").InnerText)
+                portEnabled = CBool(portNodes(x).SelectSingleNode("enable").InnerText)
             End If
             Dim port As New dataChannel(CInt(portNodes(x).SelectSingleNode("datatype").InnerText), CInt(portNodes(x).SelectSingleNode("receivePort").InnerText), newDelay, ProfanityDelay.logger, pid, portNodes(x).SelectSingleNode("id").InnerText)
 
             port.name = portNodes(x).SelectSingleNode("name").InnerText
-            ' A port with no enable element stays disabled, because pIdConfigured defaults to
+            ' A port with no enable element stays disabled, because portEnabled defaults to
             ' False.
-            port.enabled = pIdConfigured
+            port.enabled = portEnabled
 
 
             If Not portNodes(x).SelectSingleNode("loggingEnabled") Is Nothing Then
@@ -254,7 +254,7 @@ Partial Public Class ProfanityDelay
                 ' datatype 0 builds a TCP sender and 1 builds a UDP sender. Any other value skips
                 ' the entry without an error. The TCP sender takes its port as text, while the UDP
                 ' sender's port goes through CInt.
-                If CInt(txNodes(y).SelectSingleNode("datatype").InnerText) = 0 Then
+                If CInt(txNodes(y).SelectSingleNode("datatype").InnerText) = dataType.tcp Then
                     Dim sendingTCPPort As New tcpDataClientSend(txNodes(y).SelectSingleNode("address").InnerText, txNodes(y).SelectSingleNode("port").InnerText, txNodes(y).SelectSingleNode("init").InnerText, txNodes(y).SelectSingleNode("name").InnerText, CInt(txNodes(y).SelectSingleNode("ctlid").InnerText), port.log, CBool(txNodes(y).SelectSingleNode("enabled").InnerText), txNodes(y).SelectSingleNode("id").InnerText)
 
 
@@ -264,7 +264,7 @@ Partial Public Class ProfanityDelay
                         sendingTCPPort.loggingEnabled = CBool(txNodes(y).SelectSingleNode("enabledlog").InnerText)
                     End If
                     port.addSend(sendingTCPPort)
-                ElseIf CInt(txNodes(y).SelectSingleNode("datatype").InnerText) = 1 Then
+                ElseIf CInt(txNodes(y).SelectSingleNode("datatype").InnerText) = dataType.udp Then
                     Dim sendingUDPPort As New udpDataClientSend(txNodes(y).SelectSingleNode("address").InnerText, CInt(txNodes(y).SelectSingleNode("port").InnerText), txNodes(y).SelectSingleNode("init").InnerText, txNodes(y).SelectSingleNode("name").InnerText, CInt(txNodes(y).SelectSingleNode("ctlid").InnerText), port.log, CBool(txNodes(y).SelectSingleNode("enabled").InnerText), txNodes(y).SelectSingleNode("id").InnerText)
                     If Not txNodes(y).SelectSingleNode("enabledlog") Is Nothing Then
                         sendingUDPPort.loggingEnabled = CBool(txNodes(y).SelectSingleNode("enabledlog").InnerText)

@@ -163,7 +163,7 @@ Partial Public Class ProfanityDelay
             ' The mail group list and its parent are read here and cleared further down. If
             ' the mailGroups element is absent, the parent is Nothing, RemoveChild or
             ' AppendChild throws, and nothing is saved.
-            Dim mailgroups1 As XmlNodeList = doc.SelectNodes("configuration/globalSettings/mailGroups/mailGroup")
+            Dim mailGroupNodes As XmlNodeList = doc.SelectNodes("configuration/globalSettings/mailGroups/mailGroup")
             Dim mailgroupsparent As XmlNode = doc.SelectSingleNode("configuration/globalSettings/mailGroups")
 
             Dim bladeselementlist As XmlNodeList = doc.SelectNodes("configuration/globalSettings/wheatstoneBlade/blade")
@@ -171,12 +171,12 @@ Partial Public Class ProfanityDelay
             ' is created, so blades are not saved to a file that lacks it.
             If Not doc.SelectSingleNode("configuration/globalSettings/wheatstoneBlade") Is Nothing Then
                 'remove all elements first
-                Dim bbladeparent As XmlNode
-                bbladeparent = doc.SelectSingleNode("configuration/globalSettings/wheatstoneBlade")
+                Dim bladeParent As XmlNode
+                bladeParent = doc.SelectSingleNode("configuration/globalSettings/wheatstoneBlade")
                 ' The For bound is evaluated once, before any child is removed. Each index
                 ' then still points at a node captured by the earlier SelectNodes.
                 For i As Integer = 0 To bladeselementlist.Count - 1
-                    bbladeparent.RemoveChild(bladeselementlist(i))
+                    bladeParent.RemoveChild(bladeselementlist(i))
                 Next
                 'now add back all entries
                 For Each sw In wheatstoneblades
@@ -185,22 +185,22 @@ Partial Public Class ProfanityDelay
                     bladenode.AppendChild(CreateSetting("address", sw.Value.address, doc))
                     bladenode.AppendChild(CreateSetting("guid", sw.Key._guid, doc))
                     bladenode.AppendChild(CreateSetting("name", sw.Key.name, doc))
-                    bbladeparent.AppendChild(bladenode)
+                    bladeParent.AppendChild(bladenode)
 
                 Next
             End If
 
-            For i As Integer = 0 To mailgroups1.Count - 1
-                mailgroupsparent.RemoveChild(mailgroups1(i))
+            For i As Integer = 0 To mailGroupNodes.Count - 1
+                mailgroupsparent.RemoveChild(mailGroupNodes(i))
             Next
             ' Each group is written fresh after the old ones were removed, in the order of
             ' mailGroups.
             For i As Integer = 0 To mailGroups.Count - 1
                 'Create a new node.
-                Dim rootzzz As XmlElement = doc.CreateElement("mailGroup")
+                Dim mailGroupNode As XmlElement = doc.CreateElement("mailGroup")
 
-                rootzzz.AppendChild(CreateSetting("name", mailGroups(i).groupname, doc))
-                rootzzz.AppendChild(CreateSetting("guid", mailGroups(i)._guid, doc))
+                mailGroupNode.AppendChild(CreateSetting("name", mailGroups(i).groupname, doc))
+                mailGroupNode.AppendChild(CreateSetting("guid", mailGroups(i)._guid, doc))
 
                 ' The element name "addresss" is part of the file format. Renaming it changes
                 ' what is written for every group.
@@ -216,30 +216,28 @@ Partial Public Class ProfanityDelay
 
                     addresses.AppendChild(address)
                 Next
-                rootzzz.AppendChild(addresses)
+                mailGroupNode.AppendChild(addresses)
 
-                mailgroupsparent.AppendChild(rootzzz)
+                mailgroupsparent.AppendChild(mailGroupNode)
 
             Next
 
 
             '------------------------------------------
             'delayunitnodes
-            Dim DelayUnits1 As XmlNodeList = doc.SelectNodes("configuration/ProfanityDelay/DelayUnit")
+            Dim delayUnitNodes As XmlNodeList = doc.SelectNodes("configuration/ProfanityDelay/DelayUnit")
             ' Every DelayUnit under ProfanityDelay is removed, then one is rebuilt per entry
             ' in DelayUnits. The file order therefore follows the list order. If
             ' ProfanityDelay is missing and DelayUnits is not empty, the append throws and
             ' nothing is saved.
-            Dim BladeUnitNodes As XmlNode = doc.SelectSingleNode("configuration/ProfanityDelay")
+            Dim profanityDelayNode As XmlNode = doc.SelectSingleNode("configuration/ProfanityDelay")
 
-            For i As Integer = 0 To DelayUnits1.Count - 1
-                BladeUnitNodes.RemoveChild(DelayUnits1(i))
+            For i As Integer = 0 To delayUnitNodes.Count - 1
+                profanityDelayNode.RemoveChild(delayUnitNodes(i))
             Next
 
 
             For XX = 0 To DelayUnits.Count - 1
-
-                Dim watchNodeDoc As New XmlDocument()
 
                 '<DelayUnit>
                 Dim DelayUnitnode As XmlNode = doc.CreateNode(XmlNodeType.Element, "DelayUnit", "")
@@ -335,25 +333,25 @@ Partial Public Class ProfanityDelay
                 ' empty FillScheduler or CensorScheduler element.
                 For xx1 As Integer = 0 To DelayUnits(XX).FillSchedule.Count - 1
 
-                    Dim xyzzx As XmlNode = doc.CreateNode(XmlNodeType.Element, "schedule", "")
-                    xyzzx.AppendChild(CreateSetting("name", DelayUnits(XX).FillSchedule(xx1).name, doc))
-                    xyzzx.AppendChild(CreateSetting("filename", DelayUnits(XX).FillSchedule(xx1).filename, doc))
-                    xyzzx.AppendChild(CreateSetting("daysofweek", DelayUnits(XX).FillSchedule(xx1).DaysofWeek, doc))
-                    xyzzx.AppendChild(CreateSetting("starttime", DelayUnits(XX).FillSchedule(xx1).starttime, doc))
-                    xyzzx.AppendChild(CreateSetting("endtime", DelayUnits(XX).FillSchedule(xx1).endtime, doc))
-                    FillSchedule.AppendChild(xyzzx)
+                    Dim scheduleNode As XmlNode = doc.CreateNode(XmlNodeType.Element, "schedule", "")
+                    scheduleNode.AppendChild(CreateSetting("name", DelayUnits(XX).FillSchedule(xx1).name, doc))
+                    scheduleNode.AppendChild(CreateSetting("filename", DelayUnits(XX).FillSchedule(xx1).filename, doc))
+                    scheduleNode.AppendChild(CreateSetting("daysofweek", DelayUnits(XX).FillSchedule(xx1).DaysofWeek, doc))
+                    scheduleNode.AppendChild(CreateSetting("starttime", DelayUnits(XX).FillSchedule(xx1).starttime, doc))
+                    scheduleNode.AppendChild(CreateSetting("endtime", DelayUnits(XX).FillSchedule(xx1).endtime, doc))
+                    FillSchedule.AppendChild(scheduleNode)
 
                 Next
 
                 For xx1 As Integer = 0 To DelayUnits(XX).CensorSchedule.Count - 1
 
-                    Dim xyzzx As XmlNode = doc.CreateNode(XmlNodeType.Element, "schedule", "")
-                    xyzzx.AppendChild(CreateSetting("name", DelayUnits(XX).CensorSchedule(xx1).name, doc))
-                    xyzzx.AppendChild(CreateSetting("filename", DelayUnits(XX).CensorSchedule(xx1).filename, doc))
-                    xyzzx.AppendChild(CreateSetting("daysofweek", DelayUnits(XX).CensorSchedule(xx1).DaysofWeek, doc))
-                    xyzzx.AppendChild(CreateSetting("starttime", DelayUnits(XX).CensorSchedule(xx1).starttime, doc))
-                    xyzzx.AppendChild(CreateSetting("endtime", DelayUnits(XX).CensorSchedule(xx1).endtime, doc))
-                    CensorSchedule.AppendChild(xyzzx)
+                    Dim scheduleNode As XmlNode = doc.CreateNode(XmlNodeType.Element, "schedule", "")
+                    scheduleNode.AppendChild(CreateSetting("name", DelayUnits(XX).CensorSchedule(xx1).name, doc))
+                    scheduleNode.AppendChild(CreateSetting("filename", DelayUnits(XX).CensorSchedule(xx1).filename, doc))
+                    scheduleNode.AppendChild(CreateSetting("daysofweek", DelayUnits(XX).CensorSchedule(xx1).DaysofWeek, doc))
+                    scheduleNode.AppendChild(CreateSetting("starttime", DelayUnits(XX).CensorSchedule(xx1).starttime, doc))
+                    scheduleNode.AppendChild(CreateSetting("endtime", DelayUnits(XX).CensorSchedule(xx1).endtime, doc))
+                    CensorSchedule.AppendChild(scheduleNode)
 
                 Next
 
@@ -429,14 +427,14 @@ Partial Public Class ProfanityDelay
                 ' txPort per sender. A port with no senders still gets an empty txPorts
                 ' element.
                 For XY = 0 To DelayUnits(XX).dataPortList.Count - 1
-                    Dim dataPorts As XmlNode = doc.CreateNode(XmlNodeType.Element, "port", "")
-                    dataPorts.AppendChild(CreateSetting("datatype", DelayUnits(XX).dataPortList(XY).receiver.type, doc))
-                    dataPorts.AppendChild(CreateSetting("id", DelayUnits(XX).dataPortList(XY).id, doc))
-                    dataPorts.AppendChild(CreateSetting("name", DelayUnits(XX).dataPortList(XY).name, doc))
-                    dataPorts.AppendChild(CreateSetting("receivePort", DelayUnits(XX).dataPortList(XY).receiver.port, doc))
-                    dataPorts.AppendChild(CreateSetting("controlID", DelayUnits(XX).dataPortList(XY).controlid, doc))
-                    dataPorts.AppendChild(CreateSetting("enable", DelayUnits(XX).dataPortList(XY).enabled, doc))
-                    dataPorts.AppendChild(CreateSetting("loggingEnabled", DelayUnits(XX).dataPortList(XY).loggingEnabled, doc))
+                    Dim portNode As XmlNode = doc.CreateNode(XmlNodeType.Element, "port", "")
+                    portNode.AppendChild(CreateSetting("datatype", DelayUnits(XX).dataPortList(XY).receiver.type, doc))
+                    portNode.AppendChild(CreateSetting("id", DelayUnits(XX).dataPortList(XY).id, doc))
+                    portNode.AppendChild(CreateSetting("name", DelayUnits(XX).dataPortList(XY).name, doc))
+                    portNode.AppendChild(CreateSetting("receivePort", DelayUnits(XX).dataPortList(XY).receiver.port, doc))
+                    portNode.AppendChild(CreateSetting("controlID", DelayUnits(XX).dataPortList(XY).controlid, doc))
+                    portNode.AppendChild(CreateSetting("enable", DelayUnits(XX).dataPortList(XY).enabled, doc))
+                    portNode.AppendChild(CreateSetting("loggingEnabled", DelayUnits(XX).dataPortList(XY).loggingEnabled, doc))
 
                     'udp, multicast, tcpclient
                     Dim txports As XmlNode = doc.CreateNode(XmlNodeType.Element, "txPorts", "")
@@ -456,9 +454,9 @@ Partial Public Class ProfanityDelay
 
                         txports.AppendChild(txport)
                     Next
-                    dataPorts.AppendChild(txports)
+                    portNode.AppendChild(txports)
 
-                    dataPortList.AppendChild(dataPorts)
+                    dataPortList.AppendChild(portNode)
                 Next
 
                 ' The children of DelayUnit are appended in a fixed order: the name and device
@@ -481,7 +479,7 @@ Partial Public Class ProfanityDelay
                 ' The unit is attached only once fully built, so a failure part-way never
                 ' reaches the saved file. Because the single save at the end is skipped on any
                 ' exception, the file on disk either gets the whole update or stays as it was.
-                BladeUnitNodes.AppendChild(DelayUnitnode)
+                profanityDelayNode.AppendChild(DelayUnitnode)
 
             Next
             '---------------------------------------------------------

@@ -34,7 +34,7 @@ Partial Public Class ProfanityDelay
 
     Friend WithEvents ProfanityDelayService As System.ServiceProcess.ServiceController
 
-    Public axiagpio As TCPConnection
+    Public axiaConnection As TCPConnection
     Public AxiaGpioObj As AxiaGPIO
 
     Public DelayUnitThread As Thread
@@ -50,7 +50,7 @@ Partial Public Class ProfanityDelay
     Public asioDriver As String
     Public WebPort As Integer
     Public WebSocketPort As Integer
-    Public new_server As tcpServer
+    Public controlServer As tcpServer
 
     Public mailGroups As List(Of EmailGroup)
     Public mailServer As String
@@ -66,7 +66,7 @@ Partial Public Class ProfanityDelay
     Public sortingoptions As Sorting
     Public Shared EPLicence As Licence
     Public wheatstoneblades As Dictionary(Of WSServerGroup, TCPConnection)
-    Public wsServerGroup As List(Of WSServerGroup)
+    Public wsServerGroups As List(Of WSServerGroup)
 
     Public waveMode As DelayUnit.WaveOutputMode
 
@@ -100,13 +100,13 @@ Partial Public Class ProfanityDelay
 
         Logger4net.SetLevel("DelayLogger", "ALL")
 
-        Dim _ThreadholdAppender As log4net.Appender.IAppender = Logger4net.CreateFileAppender("DelayLogger", AppDomain.CurrentDomain.BaseDirectory + "\logs\BroadcastDelayService.log")
+        Dim _fileAppender As log4net.Appender.IAppender = Logger4net.CreateFileAppender("DelayLogger", AppDomain.CurrentDomain.BaseDirectory + "\logs\BroadcastDelayService.log")
 
         Dim hierarchy As log4net.Repository.Hierarchy.Hierarchy = log4net.LogManager.GetRepository
 
         hierarchy.Root.AddAppender(_appender)
 
-        hierarchy.Root.AddAppender(_ThreadholdAppender)
+        hierarchy.Root.AddAppender(_fileAppender)
 
         ' Appenders added to the root take effect once the hierarchy is marked configured.
         hierarchy.Configured = True
@@ -202,7 +202,7 @@ Partial Public Class ProfanityDelay
     End Sub
 
     Private Sub OnSpecificLogMessageReceived(sender As Object, message As String, loggername As String)
-        logger.Error("Hashtable Message Detected from Logger - " + loggername + JsonConvert.SerializeObject(sender).ToString())
+        logger.Error("Hashtable Message Detected from Logger - " + loggername + JsonConvert.SerializeObject(sender))
 
         SendMail("Hashtable Error Detected", "Hashtable Error Detected")
     End Sub
@@ -245,17 +245,17 @@ Partial Public Class ProfanityDelay
     Public Sub LoadDatabase()
         db = New LiteDatabase(AppDomain.CurrentDomain.BaseDirectory + "\bdsserver.db")
 
-        Dim col2 = db.GetCollection(Of bdsuser)("users")
-        col2.EnsureIndex(Function(x) x.Username, False)
-        Dim result2 As IEnumerable(Of bdsuser) = col2.Find(Function(x) x.Username.Equals("admin"))
+        Dim users = db.GetCollection(Of bdsuser)("users")
+        users.EnsureIndex(Function(x) x.Username, False)
+        Dim admins As IEnumerable(Of bdsuser) = users.Find(Function(x) x.Username.Equals("admin"))
 
-        If result2.Count() < 1 Then
+        If admins.Count() < 1 Then
             Dim newuser As New bdsuser With {
                 .isAdmin = True,
                 .Username = "admin",
                 .Password = PasswordHash.Encode("password")
             }
-            col2.Insert(newuser)
+            users.Insert(newuser)
 
         End If
 
@@ -275,11 +275,11 @@ Partial Public Class ProfanityDelay
     Public Sub BeginTcpServer(port As Integer)
         Try
 
-            new_server = New tcpServer(port, Me.DelayUnits) With {.EPLicence = EPLicence}
+            controlServer = New tcpServer(port, Me.DelayUnits) With {.EPLicence = EPLicence}
             tcpControl.db = db
             ' Messages from the control server reach web clients only once http is set; before
             ' that they are dropped.
-            AddHandler new_server.WebsocketSend, New tcpServer.WebsocketSendEventHandler(Sub(str)
+            AddHandler controlServer.WebsocketSend, New tcpServer.WebsocketSendEventHandler(Sub(str)
                                                                                              If Not http Is Nothing Then
                                                                                                  http.BroadcastMessage(str)
                                                                                              End If
@@ -288,7 +288,7 @@ Partial Public Class ProfanityDelay
             ' Each restart request adds to tcpControlFail, and a restart happens only while it is
             ' below 6. That allows five restarts unless the counter is reset; from the sixth
             ' request on, no restart is made.
-            AddHandler new_server.RestartService, New tcpServer.RestartServiceEventHandler(Sub()
+            AddHandler controlServer.RestartService, New tcpServer.RestartServiceEventHandler(Sub()
                                                                                                tcpControlFail += 1
                                                                                                If tcpControlFail < 6 Then
                                                                                                    StopBdsControlServer()
@@ -296,7 +296,7 @@ Partial Public Class ProfanityDelay
                                                                                                    LoadTcpControlPorts()
                                                                                                End If
                                                                                            End Sub)
-            new_server.Listen()
+            controlServer.Listen()
 
 
         Catch ex As ThreadAbortException
@@ -323,13 +323,13 @@ Partial Public Class ProfanityDelay
             mailFrom = If(doc.SelectSingleNode("/configuration/globalSettings/mailFrom")?.InnerText, "")
 
 
-            Dim blackmailgroups = doc.SelectNodes("/configuration/globalSettings/mailGroups/mailGroup")
+            Dim mailGroupNodes = doc.SelectNodes("/configuration/globalSettings/mailGroups/mailGroup")
             Dim mailName As XmlNode
             Dim mailGuid As XmlNode
 
-            For i = 0 To blackmailgroups.Count - 1
-                mailName = blackmailgroups(i).SelectSingleNode("name")
-                mailGuid = blackmailgroups(i).SelectSingleNode("guid")
+            For i = 0 To mailGroupNodes.Count - 1
+                mailName = mailGroupNodes(i).SelectSingleNode("name")
+                mailGuid = mailGroupNodes(i).SelectSingleNode("guid")
 
                 ' A group lacking either name or guid is skipped.
                 If Not mailName Is Nothing AndAlso Not mailGuid Is Nothing Then
@@ -338,8 +338,8 @@ Partial Public Class ProfanityDelay
 
                     ' The path uses "addresss" with three s, and settings files must match that
                     ' spelling.
-                    Dim ips = blackmailgroups(i).SelectNodes("addresss/address")
-                    For Each address As XmlNode In ips
+                    Dim addressNodes = mailGroupNodes(i).SelectNodes("addresss/address")
+                    For Each address As XmlNode In addressNodes
                         Dim sendTo = address.SelectSingleNode("sendTo")
                         Dim sendPre = address.SelectSingleNode("sendPreAudio")
                         Dim sendPost = address.SelectSingleNode("sendPostAudio")
@@ -376,7 +376,7 @@ Partial Public Class ProfanityDelay
     Public Sub AddWS(name As String, address As String)
 
         Dim tmp As New WSServerGroup(address, Guid.NewGuid.ToString, name)
-        wsServerGroup.Add(tmp)
+        wsServerGroups.Add(tmp)
 
         ' Blades listen on 55776, or on 5010 when a debugger is attached.
         Dim portnum As Integer = 55776
@@ -405,18 +405,17 @@ Partial Public Class ProfanityDelay
     ''' </summary>
     Private Sub GetWSBlades(doc As XmlDocument)
         Try
-            Dim wheatstoneblade = doc.SelectNodes("/configuration/globalSettings/wheatstoneBlade/blade")
+            Dim bladeNodes = doc.SelectNodes("/configuration/globalSettings/wheatstoneBlade/blade")
             Dim ipAddress As XmlNode
             Dim groupGuid As XmlNode
             Dim groupName As XmlNode
 
-            For i = 0 To wheatstoneblade.Count - 1
-                ipAddress = wheatstoneblade(i).SelectSingleNode("address")
-                groupGuid = wheatstoneblade(i).SelectSingleNode("guid")
-                groupName = wheatstoneblade(i).SelectSingleNode("name")
+            For i = 0 To bladeNodes.Count - 1
+                ipAddress = bladeNodes(i).SelectSingleNode("address")
+                groupGuid = bladeNodes(i).SelectSingleNode("guid")
+                groupName = bladeNodes(i).SelectSingleNode("name")
 
-                Dim tmp As New WSServerGroup(ipAddress.InnerText, groupGuid.InnerText, groupName.InnerText)
-                wsServerGroup.Add(tmp)
+                wsServerGroups.Add(New WSServerGroup(ipAddress.InnerText, groupGuid.InnerText, groupName.InnerText))
             Next
 
         Catch ex As Exception
@@ -427,20 +426,20 @@ Partial Public Class ProfanityDelay
 
     Public Sub StartAxiaGPIO()
         If AxiaGpioObj.useAxia Then
-            If Not axiagpio Is Nothing Then
-                axiagpio.Disconnect()
+            If Not axiaConnection Is Nothing Then
+                axiaConnection.Disconnect()
 
-                axiagpio = Nothing
+                axiaConnection = Nothing
             End If
-            axiagpio = New TCPConnection("127.0.0.1", 93)
-            AddHandler axiagpio.Connected, New TCPConnection.ConnectedEventHandler(AddressOf AxiaGpioConnected)
-            AddHandler axiagpio.Disconnected, New TCPConnection.DisconnectedEventHandler(AddressOf AxiaGpioDisconnected)
-            AddHandler axiagpio.SockError, New TCPConnection.SockErrorEventHandler(AddressOf AxiaGpioSocketError)
-            AddHandler axiagpio.DataReceived, New TCPConnection.DataReceivedEventHandler(AddressOf AxiaGpioDataReceived)
-            AddHandler axiagpio.connectFailed, New TCPConnection.connectFailedEventHandler(Sub()
+            axiaConnection = New TCPConnection("127.0.0.1", 93)
+            AddHandler axiaConnection.Connected, New TCPConnection.ConnectedEventHandler(AddressOf AxiaGpioConnected)
+            AddHandler axiaConnection.Disconnected, New TCPConnection.DisconnectedEventHandler(AddressOf AxiaGpioDisconnected)
+            AddHandler axiaConnection.SockError, New TCPConnection.SockErrorEventHandler(AddressOf AxiaGpioSocketError)
+            AddHandler axiaConnection.DataReceived, New TCPConnection.DataReceivedEventHandler(AddressOf AxiaGpioDataReceived)
+            AddHandler axiaConnection.connectFailed, New TCPConnection.connectFailedEventHandler(Sub()
                                                                                                AxiaGpioObj.useAxia = False
                                                                                            End Sub)
-            axiagpio.Connect()
+            axiaConnection.Connect()
         End If
     End Sub
 
@@ -449,13 +448,13 @@ Partial Public Class ProfanityDelay
     ''' for a closed link.
     ''' </summary>
     Public Sub StopAxiaGPIO()
-        If Not axiagpio Is Nothing Then
+        If Not axiaConnection Is Nothing Then
             AxiaGpioObj.ClearStatus()
             AxiaGpioObj.AxiaConnected = False
             AxiaGpioObj.useAxia = False
-            axiagpio.Disconnect()
-            axiagpio.Dispose()
-            axiagpio = Nothing
+            axiaConnection.Disconnect()
+            axiaConnection.Dispose()
+            axiaConnection = Nothing
         End If
 
     End Sub
@@ -465,20 +464,20 @@ Partial Public Class ProfanityDelay
     ''' </summary>
     Public Sub StartWS()
 
-        For i = 0 To wsServerGroup.Count - 1
+        For i = 0 To wsServerGroups.Count - 1
 
-            If wheatstoneblades.ContainsKey(wsServerGroup(i)) Then
-                If wheatstoneblades(wsServerGroup(i)).IsConnected = False Then
-                    wheatstoneblades(wsServerGroup(i)).Connect()
+            If wheatstoneblades.ContainsKey(wsServerGroups(i)) Then
+                If wheatstoneblades(wsServerGroups(i)).IsConnected = False Then
+                    wheatstoneblades(wsServerGroups(i)).Connect()
                 End If
             Else
 
-                Dim newconn As New TCPConnection(wsServerGroup(i).groupname, If(Debugger.IsAttached, 5010, 55776))
+                Dim newconn As New TCPConnection(wsServerGroups(i).groupname, If(Debugger.IsAttached, 5010, 55776))
                 AddHandler newconn.Connected, New TCPConnection.ConnectedEventHandler(AddressOf WSConnected)
                 AddHandler newconn.Disconnected, New TCPConnection.DisconnectedEventHandler(AddressOf WSDisconnected)
                 AddHandler newconn.SockError, New TCPConnection.SockErrorEventHandler(AddressOf WSSocketError)
                 AddHandler newconn.DataReceived, New TCPConnection.DataReceivedEventHandler(AddressOf WSDataReceived)
-                wheatstoneblades.Add(wsServerGroup(i), newconn)
+                wheatstoneblades.Add(wsServerGroups(i), newconn)
                 newconn.Connect()
             End If
         Next
@@ -492,12 +491,12 @@ Partial Public Class ProfanityDelay
     Public Sub AxiaGpioConnected(ByVal sender As TCPConnection)
         AxiaGpioObj.connectCounter = 0
         AxiaGpioObj.AxiaConnected = True
-        AxiaGpioObj.connection = axiagpio
+        AxiaGpioObj.connection = axiaConnection
         axialogger.Info("Axia GPIO Connected")
 
         ' The commands are CRLF-separated, and the leading CRLF ends any partial line left on the
         ' link.
-        axiagpio.SendData(vbCrLf & "LOGIN user" & vbCrLf & "VER" & vbCrLf & "ADD GPI" & vbCrLf & "ADD GPO" & vbCrLf & "CFG GPO" & vbCrLf)
+        axiaConnection.SendData(vbCrLf & "LOGIN user" & vbCrLf & "VER" & vbCrLf & "ADD GPI" & vbCrLf & "ADD GPO" & vbCrLf & "CFG GPO" & vbCrLf)
 
         SendStatusUpdate()
 
@@ -524,10 +523,10 @@ Partial Public Class ProfanityDelay
         SendWSStatusUpdate(sender, Nothing)
         Dim jsonarray As New Newtonsoft.Json.Linq.JArray
 
-        Dim guid1 As String = Helpers.GetWSServerGUID(wheatstoneblades, sender)
+        Dim wsguid As String = Helpers.GetWSServerGUID(wheatstoneblades, sender)
 
         ' This JSON is built by concatenation, so a guid containing a quote would break it.
-        jsonarray.Add(New Newtonsoft.Json.Linq.JObject(New Newtonsoft.Json.Linq.JProperty("wsmsg", "{""guid"": """ & guid1 & """, ""status"":""connected""}")))
+        jsonarray.Add(New Newtonsoft.Json.Linq.JObject(New Newtonsoft.Json.Linq.JProperty("wsmsg", "{""guid"": """ & wsguid & """, ""status"":""connected""}")))
 
         If Not http Is Nothing Then
             http.BroadcastMessage(jsonarray.ToString)

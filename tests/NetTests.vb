@@ -384,19 +384,19 @@ Public Class NetTests
 
     <Fact>
     Public Sub DelClosesTheControlPortAndTheServiceOpensItAgain()
-        Dim old As tcpServer = f.svc.new_server
+        Dim old As tcpServer = f.svc.controlServer
         Assert.Equal("USER LOGGED IN" & vbCrLf & "STATUS TCPCONTROLPORT " & f.tcpControlPort & " DELETED" & vbCrLf & "STATUS TCPCONTROLPORT 1 DEL FAILED" & vbCrLf,
                      TcpControl(f.tcpControlPort, "LOGIN admin password" & vbCrLf & "DEL DELAY_1.TCPCONTROLPORT=" & f.tcpControlPort & ",1" & vbCrLf))
         ' The closed listener's accept fails; the service then starts another server on the port.
-        WaitFor(Function() f.svc.new_server IsNot old, 5000)
+        WaitFor(Function() f.svc.controlServer IsNot old, 5000)
         WaitForControlPort(f.tcpControlPort)
         Assert.DoesNotContain(old, tcpServer.all_servers)
-        Assert.Contains(f.svc.new_server, tcpServer.all_servers)
+        Assert.Contains(f.svc.controlServer, tcpServer.all_servers)
     End Sub
 
     <Fact>
     Public Sub ClientsResetBeforeTheyAreReadLeaveTheControlServerListening()
-        Dim server As tcpServer = f.svc.new_server
+        Dim server As tcpServer = f.svc.controlServer
         For i = 1 To 20
             Dim c As TcpClient = Connect(f.tcpControlPort)
             c.LingerState = New LingerOption(True, 0)
@@ -404,7 +404,7 @@ Public Class NetTests
         Next
         Thread.Sleep(500)
         WaitForControlPort(f.tcpControlPort)
-        Assert.Same(server, f.svc.new_server)
+        Assert.Same(server, f.svc.controlServer)
     End Sub
 
 End Class

@@ -351,7 +351,7 @@ Public Class WebTests
 
                 Assert.Equal(200, Post(Base(svc) & "/settings/save", "syslogEnabled=False&useAxia=False&useEmberPlus=False", jar).Status)
                 Assert.Null(svc.emberplus)
-                Assert.Null(svc.axiagpio)
+                Assert.Null(svc.axiaConnection)
                 Assert.Equal("False", GlobalSetting("syslogEnabled"))
                 peer.Result.Close()
             Finally
