@@ -117,14 +117,14 @@ Partial Public Class ProfanityDelay
         Logger4net.SetLevel("AxiaLogger", "INFO")
         Dim _axiaappender As log4net.Appender.IAppender = Logger4net.CreateFileAppender("AxiaLogger", AppDomain.CurrentDomain.BaseDirectory + "\logs\externalcontrol\axia.log")
         ' Axia traffic gets its own file under logs\externalcontrol rather than only the main log.
-        Logger4net.AddAppender2(axialogger, _axiaappender)
+        Logger4net.AddAppender(axialogger, _axiaappender)
 
         wslogger = log4net.LogManager.GetLogger("WheatstoneLogger")
         ' Configure the default BasicConfiguration
         log4net.Config.BasicConfigurator.Configure()
         Logger4net.SetLevel("WheatstoneLogger", "INFO")
         Dim _wsappender As log4net.Appender.IAppender = Logger4net.CreateFileAppender("WheatstoneLogger", AppDomain.CurrentDomain.BaseDirectory + "\logs\externalcontrol\wheatstone.log")
-        Logger4net.AddAppender2(wslogger, _wsappender)
+        Logger4net.AddAppender(wslogger, _wsappender)
 
         logger.Info("Starting Broadcast Delay Service")
         logger.Info(Reflection.Assembly.GetExecutingAssembly().GetName().Version)
@@ -220,13 +220,13 @@ Partial Public Class ProfanityDelay
             logger.Debug("Unable to Resolve DNS Name")
             Exit Sub
         End If
-        Logger4net.AddAppender2(logger, udpAppender)
+        Logger4net.AddAppender(logger, udpAppender)
         logger.Debug("External Syslog Enabled")
     End Sub
 
     Public Sub disableUDPAppender()
         If Not udpAppender Is Nothing Then
-            Logger4net.RemoveAppender2(logger, udpAppender)
+            Logger4net.RemoveAppender(logger, udpAppender)
             udpAppender.Close()
         End If
     End Sub

@@ -9,7 +9,7 @@ Public Class tcpControl
     ' Clients add and remove themselves on callback threads, so each change and walk of the list
     ' holds its lock.
     Public Shared AllConnectedClientList As New List(Of tcpControl)()
-    Public Shared wait_aSec As String = ""
+    Public Shared messageLock As String = ""
     Public Shared db As LiteDB.LiteDatabase
     Public Shared Event whocon(whoConnected As String)
     Public Shared Event whodiscon(whoDisconnected As String)
@@ -89,9 +89,9 @@ Public Class tcpControl
         End Set
     End Property
     Public Event raiseWebRefresh()
-    Public Sub New(ByVal client As TcpClient, ByVal form As List(Of DelayUnit), ByVal port As Integer, ByVal log As log4net.ILog)
+    Public Sub New(ByVal client As TcpClient, ByVal delayUnits As List(Of DelayUnit), ByVal port As Integer, ByVal log As log4net.ILog)
         Me.port = port
-        DelayUnits = form
+        Me.DelayUnits = delayUnits
         Me.log = log
         _client = client
         _client.SendTimeout = TCPConnection.DefaultSendTimeoutMs
@@ -147,17 +147,17 @@ Public Class tcpControl
                 Return
             End If
             log.Info("[TCP CONTROL RX]:" & System.Text.Encoding.UTF8.GetString(data, 0, bytesRead))
-            Dim lines1 As String() = Split(System.Text.Encoding.UTF8.GetString(data, 0, bytesRead), vbCrLf)
-            For Each e As String In lines1
-                e = e.Replace(vbCr, "")
-                e = e.Replace(vbLf, "")
-                If e <> "" Then
+            Dim lines As String() = Split(System.Text.Encoding.UTF8.GetString(data, 0, bytesRead), vbCrLf)
+            For Each line As String In lines
+                line = line.Replace(vbCr, "")
+                line = line.Replace(vbLf, "")
+                If line <> "" Then
                     is_crlf = True
                 End If
                 Dim ip As System.Net.IPAddress
                 Try
-                    ip = Net.IPAddress.Parse(CType(_client.Client.LocalEndPoint, System.Net.IPEndPoint).Address.ToString)
-                    ProcessMessage(e, _clientIP, ip.ToString)
+                    ip = CType(_client.Client.LocalEndPoint, System.Net.IPEndPoint).Address
+                    ProcessMessage(line, _clientIP, ip.ToString)
                 Catch ex As Exception
                 End Try
             Next
@@ -205,7 +205,7 @@ Public Class tcpControl
         End SyncLock
     End Sub
 
-    Public Sub purgeConnected4010Client()
+    Public Sub purgeConnectedClients()
         SyncLock AllConnectedClientList
             For i = 0 To AllConnectedClientList.Count - 1
                 Dim c As tcpControl = AllConnectedClientList(i)
@@ -219,7 +219,7 @@ Public Class tcpControl
             AllConnectedClientList.Clear()
         End SyncLock
     End Sub
-    Public Sub disconnectConnected4010Client(ip As String, port As String)
+    Public Sub disconnectConnectedClient(ip As String, port As String)
         SyncLock AllConnectedClientList
             For i = 0 To AllConnectedClientList.Count - 1
                 Dim c As tcpControl = AllConnectedClientList(i)
@@ -302,7 +302,7 @@ Public Class tcpControl
         Try
             Dim a = Split(str, " ")
 
-            SyncLock wait_aSec
+            SyncLock messageLock
                 If a(0) <> "" Then
                     If a(0) = "LOGIN" Then
                         ' LOGIN <user> <password>, checked against the users of bdsserver.db as the web
@@ -377,15 +377,9 @@ Public Class tcpControl
         _client.Close()
     End Sub
     Private Function GetDelayUnit(ByVal str As String) As DelayUnit
-        Dim du As DelayUnit
         Dim playerid As String = Mid(str, str.IndexOf("DELAY_") + 7, str.IndexOf(".") - (str.IndexOf("DELAY_") + 6))
         Try
-            du = DelayUnits.Find(Function(x) x.playerid = playerid)
-            If du Is Nothing Then
-                Return Nothing
-            Else
-                Return du
-            End If
+            Return DelayUnits.Find(Function(x) x.playerid = playerid)
         Catch ex As Exception
             Return Nothing
         End Try
@@ -402,7 +396,7 @@ Public Class tcpControl
         End If
         Select Case tlabel
             Case "TCPCONTROLPORT"
-                Dim ports As String = CStr(Helpers.GetSetState(tstr, "TCPCONTROLPORT"))
+                Dim ports As String = Helpers.GetSetState(tstr, "TCPCONTROLPORT")
                 Dim args As String() = Split(ports, ",")
                 For i = 0 To args.Count - 1
                     If du.DeleteTcpControlPort(CInt(args(i).Trim)) Then
@@ -413,7 +407,7 @@ Public Class tcpControl
                 Next
                 found = True
             Case "TCPDATAPORT"
-                Dim ports As String = CStr(Helpers.GetSetState(tstr, "TCPDATAPORT"))
+                Dim ports As String = Helpers.GetSetState(tstr, "TCPDATAPORT")
                 Dim args As String() = Split(ports, ",")
                 For i = 0 To args.Count - 1
                     If du.DeleteTcpDataPort(args(i).Trim) Then
@@ -447,7 +441,7 @@ Public Class tcpControl
             End If
             Select Case tlabel
                 Case "TCPDATAPORT"
-                    Dim ports As String = CStr(Helpers.GetSetState(tstr, "TCPDATAPORT"))
+                    Dim ports As String = Helpers.GetSetState(tstr, "TCPDATAPORT")
                     Dim args As String() = Split(ports, ",")
                     For i = 0 To args.Count - 1
                         If du.AddTcpDataPort(CInt(args(i).Trim), Nothing) Then
@@ -476,7 +470,6 @@ Public Class tcpControl
         Else
             Dim sargs As String = str.Replace("SET DELAY_" & CStr(du.playerid) & ".", "").Trim
             Dim args As String() = Split(sargs, ",")
-            Dim labels(Split(sargs, ",").Count) As String
             For x = 0 To args.Count - 1
                 Dim tlabel As String
                 If args(x).Contains("=") Then
@@ -523,30 +516,30 @@ Public Class tcpControl
                             If args(x).Contains(".TX.") Then
                                 Dim dp() As String = args(x).Split(".")
                                 Dim en As String = Helpers.GetSetState(args(x), "ENABLE")
-                                Dim dpl As dataChannel = du.dataPortList.Find(Function(item) item.controlid = CInt(dp(1)))
-                                If Not dpl Is Nothing Then
+                                Dim channel As dataChannel = du.dataPortList.Find(Function(item) item.controlid = CInt(dp(1)))
+                                If Not channel Is Nothing Then
                                     If en.Contains("&") Then
-                                        For i = 0 To dpl.senders.Count - 1
+                                        For i = 0 To channel.senders.Count - 1
                                             If en.Contains("TRUE") Then
-                                                If dpl.senders(i).ctlid = CInt(dp(3)) Then
-                                                    dpl.senders(i).enabled = True
+                                                If channel.senders(i).ctlid = CInt(dp(3)) Then
+                                                    channel.senders(i).enabled = True
                                                 Else
-                                                    dpl.senders(i).enabled = False
+                                                    channel.senders(i).enabled = False
                                                 End If
                                                 found = True
                                             ElseIf en.Contains("FALSE") Then
-                                                If dpl.senders(i).ctlid = CInt(dp(3)) Then
-                                                    dpl.senders(i).enabled = False
+                                                If channel.senders(i).ctlid = CInt(dp(3)) Then
+                                                    channel.senders(i).enabled = False
                                                 Else
-                                                    dpl.senders(i).enabled = True
+                                                    channel.senders(i).enabled = True
                                                 End If
                                                 found = True
                                             End If
                                         Next
                                     Else
-                                        Dim snd = dpl.senders.FindAll(Function(item) item.ctlid = CInt(dp(3)))
-                                        If Not snd Is Nothing Then
-                                            snd.ForEach(Sub(item) item.enabled = en)
+                                        Dim senders = channel.senders.FindAll(Function(item) item.ctlid = CInt(dp(3)))
+                                        If Not senders Is Nothing Then
+                                            senders.ForEach(Sub(item) item.enabled = en)
                                             found = True
                                         End If
                                     End If
@@ -574,9 +567,9 @@ Public Class tcpControl
                                         End If
                                     Next
                                 Else
-                                    Dim snd = du.dataPortList.FindAll(Function(item) item.controlid = CInt(dp(1)))
-                                    If Not snd Is Nothing Then
-                                        snd.ForEach(Sub(item) item.enabled = en)
+                                    Dim channels = du.dataPortList.FindAll(Function(item) item.controlid = CInt(dp(1)))
+                                    If Not channels Is Nothing Then
+                                        channels.ForEach(Sub(item) item.enabled = en)
                                         found = True
                                     End If
                                 End If
@@ -659,7 +652,7 @@ Public Class tcpControl
                         values(x) = ("DELAYTIME=" & CStr(du._totalSamplesDelayTime))
                         found = True
                     Case "DELAYTIMESECONDS"
-                        values(x) = ("DELAYTIMESECONDS=" & CStr(Math.Round((CInt(du.totalSamples) / 1000))))
+                        values(x) = ("DELAYTIMESECONDS=" & CStr(Math.Round((du.totalSamples / 1000))))
                         found = True
                     Case "AVGDELAYTIME"
                         values(x) = ("AVGDELAYTIME=" & CStr(du.AverageDelayTime))
@@ -680,10 +673,10 @@ Public Class tcpControl
                         values(x) = ("DUMPWRITEWAITTIME=" & CStr(du.DumpWriteWaitTime))
                         found = True
                     Case "DELAYBUILDMODE"
-                        values(x) = ("DELAYBUILDMODE=" & CStr(du.BuildMode.ToString))
+                        values(x) = ("DELAYBUILDMODE=" & du.BuildMode.ToString)
                         found = True
                     Case "DELAYEXITMODE"
-                        values(x) = ("DELAYEXITMODE=" & CStr(du.ExitMode.ToString))
+                        values(x) = ("DELAYEXITMODE=" & du.ExitMode.ToString)
                         found = True
                     Case "DUMPSIZE"
                         values(x) = ("DUMPSIZE=" & CStr(du.DumpSize))
@@ -787,7 +780,7 @@ Public Class tcpControl
                     Case "DELAYTIMESECONDS"
                         subtoDelayTimeSeconds = True
                         subtoDelayTimeSecondsList.Add(du.playerid)
-                        values(x) = ("DELAYTIMESECONDS=TRUE" & vbCrLf & "STATUS" & " DELAY_" & CStr(du.playerid) & ".DELAYTIMESECONDS=" & CStr(Math.Round((CInt(du.totalSamples) / 1000))))
+                        values(x) = ("DELAYTIMESECONDS=TRUE" & vbCrLf & "STATUS" & " DELAY_" & CStr(du.playerid) & ".DELAYTIMESECONDS=" & CStr(Math.Round((du.totalSamples / 1000))))
                         found = True
                 End Select
             Next

@@ -79,7 +79,7 @@ Public Class dataChannel
         If Not LogManager.GetRepository().Configured Then BasicConfigurator.Configure()
         Logger4net.SetLevel("DataPortAppender" & Me.id, "INFO")
         Dim DataPortAppender = Logger4net.CreateFileAppender("DataPortAppender_" & Me.id, AppDomain.CurrentDomain.BaseDirectory & "\logs\dataports\Delay_" & (delayunit.playerid) & "\rxdataserver.log")
-        Logger4net.AddAppender2(Me.log, DataPortAppender)
+        Logger4net.AddAppender(Me.log, DataPortAppender)
         Me.buildPort()
     End Sub
 
@@ -147,7 +147,7 @@ Public Class dataChannel
     Public Sub dataReceived(data As Byte(), length As Integer)
         ' Stays True except in a rollout exit with rollout inactive. There the message is dropped
         ' and never sent.
-        Dim beep As Boolean = True
+        Dim deliver As Boolean = True
 
         ' Data is logged only when both the port and its logging are enabled.
         If enabled = True Then
@@ -169,11 +169,11 @@ Public Class dataChannel
                     scheduletime = delayunit.DelaySize
                 ElseIf delayunit._delayState.aff = DelayState.State.EXITING And delayunit.ExitMode.ExitMode = ExitModeType.DELAYEXITMODE.ROLLOUT Then
                     If delayunit.PingPongDelayBuffer.rolloutactive = True Then
-                        beep = True
+                        deliver = True
                         ' During an active rollout the data waits for what the buffer still holds.
                         scheduletime = delayunit.PingPongDelayBuffer.totalSamples
                     Else
-                        beep = False
+                        deliver = False
                     End If
                 Else ' playing
                     ' Uses the amount held in the delay buffer now, so the data lines up with the
@@ -183,7 +183,7 @@ Public Class dataChannel
 
                 If delayunit.UsePostCensorOffset = True Then scheduletime = (scheduletime + delayunit.postcensordelayoffset)
 
-                If beep = True Then
+                If deliver = True Then
                     ' If the delay works out to zero, the data is sent inline instead of
                     ' scheduled.
                     If scheduletime = 0 Then

@@ -131,11 +131,11 @@ Public Class tcpDataReceive
 
             listener.Start()
             Do
-                Dim co As New tcpClientServer(listener.AcceptTcpClient(), port)
-                AddHandler co.dataReceived, Sub(data As Byte(), length As Integer)
+                Dim client As New tcpClientServer(listener.AcceptTcpClient(), port)
+                AddHandler client.dataReceived, Sub(data As Byte(), length As Integer)
                                                 RaiseEvent dataReceived(data, length)
                                             End Sub
-                AddHandler co.Disconnected, Sub(c As tcpClientServer)
+                AddHandler client.Disconnected, Sub(c As tcpClientServer)
                                                 _connectedclientsMutex.WaitOne()
                                                 Try
                                                     connectedclients.Remove(c)
@@ -146,7 +146,7 @@ Public Class tcpDataReceive
 
                 _connectedclientsMutex.WaitOne()
                 Try
-                    connectedclients.Add(co)
+                    connectedclients.Add(client)
                 Finally
                     _connectedclientsMutex.ReleaseMutex()
                 End Try
@@ -696,9 +696,9 @@ Public Class tcpDataClientSend
         End If
     End Sub
 
-    Public Sub SocketError(sender As String, sen As TCPConnection)
+    Public Sub SocketError(errormsg As String, sender As TCPConnection)
         log.Error("[TCP TX ERROR] - " & address & ":" & port)
-        log.Error(sender)
+        log.Error(errormsg)
         isConnected = False
         If closeDown = False Then
             Execute(AddressOf StartConnect, 15000)

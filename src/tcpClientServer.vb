@@ -149,16 +149,16 @@ Public Class tcpClientServer
     Public Sub SendMessage(ByVal message As String)
         'Code to send data. 
         Try
-            Dim writer As Byte()
+            Dim packet As Byte()
             SyncLock _client.GetStream
                 Dim nstream As NetworkStream = _client.GetStream
                 ' ASCII encoding turns any non-ASCII character into '?'.
-                writer = ASCIIEncoding.ASCII.GetBytes(message)
+                packet = ASCIIEncoding.ASCII.GetBytes(message)
                 If _client.Connected Then
                     If log IsNot Nothing Then
-                        log.Info("[TCP TX] - " + _client.Client.RemoteEndPoint.ToString() + " - " + System.Text.Encoding.UTF8.GetString(Helpers.ConvertNonAscii(writer), 0, writer.Length))
+                        log.Info("[TCP TX] - " + _client.Client.RemoteEndPoint.ToString() + " - " + System.Text.Encoding.UTF8.GetString(Helpers.ConvertNonAscii(packet), 0, packet.Length))
                     End If
-                    nstream.Write(writer, 0, writer.Length)
+                    nstream.Write(packet, 0, packet.Length)
                     nstream.Flush()
                 End If
             End SyncLock
@@ -206,5 +206,5 @@ Public Class tcpClientServer
         Me._client.Close()
     End Sub
 
-    Public Shared wait_aSec As String = ""
+    Public Shared messageLock As String = ""
 End Class

@@ -27,10 +27,10 @@ Public Class tcpServer
     ''' If any step fails, the exception is swallowed and listener stays Nothing, so a later Listen
     ''' fails and raises RaiseFailure.
     ''' </summary>
-    Sub New(port As Integer, form As List(Of DelayUnit))
+    Sub New(port As Integer, delayUnits As List(Of DelayUnit))
         Try
             Me.port = port
-            Me.DelayUnits = form
+            Me.DelayUnits = delayUnits
             ' The per-instance GUID gives every server its own logger, so appenders added here
             ' never reach another server's logger.
             Me.log = LogManager.GetLogger("TCPControlAppender" & id)
@@ -39,7 +39,7 @@ Public Class tcpServer
             ' The file name holds the port and start time. Each server start opens a new file even
             ' on the same port.
             Dim log_appender As log4net.Appender.IAppender = Logger4net.CreateFileAppender("TCPControlAppender_" & id, AppDomain.CurrentDomain.BaseDirectory & "\logs\tcpcontrol\tcpcontrolserver_" & port & "_" & DateTime.Now.ToString("yyyy-MM-dd_HH-mm-ss") & ".log")
-            Logger4net.AddAppender2(log, log_appender)
+            Logger4net.AddAppender(log, log_appender)
             listener = New TcpListener(IPAddress.Any, port)
             all_servers.Add(Me)
         Catch ex As Exception
@@ -143,12 +143,12 @@ Public Class Logger4net
 
     End Sub
     Sub AddAppender(loggerName As String, appender As log4net.Appender.IAppender)
-        CType(CType(LogManager.GetLogger(loggerName).Logger, log4net.Repository.Hierarchy.Logger), log4net.Repository.Hierarchy.Logger).AddAppender(appender)
+        CType(LogManager.GetLogger(loggerName).Logger, log4net.Repository.Hierarchy.Logger).AddAppender(appender)
     End Sub
-    Public Shared Sub AddAppender2(log As log4net.ILog, appender As log4net.Appender.IAppender)
+    Public Shared Sub AddAppender(log As log4net.ILog, appender As log4net.Appender.IAppender)
         CType(log.Logger, log4net.Repository.Hierarchy.Logger).AddAppender(appender)
     End Sub
-    Public Shared Sub RemoveAppender2(log As log4net.ILog, appender As log4net.Appender.IAppender)
+    Public Shared Sub RemoveAppender(log As log4net.ILog, appender As log4net.Appender.IAppender)
         CType(log.Logger, log4net.Repository.Hierarchy.Logger).RemoveAppender(appender)
     End Sub
 
@@ -239,7 +239,7 @@ Public Class tcpControlData
     ''' All instances share this object as the lock in ProcessMessage, so messages from every port
     ''' are scheduled one at a time.
     ''' </summary>
-    Public Shared wait_aSec As String = ""
+    Public Shared messageLock As String = ""
     Public messageReceived As String
     Public whoDisconnected As String
     Public whoConnected As String
@@ -306,9 +306,9 @@ Public Class tcpControlData
     ''' whoConnected holds the remote "ip:port", which is the key for sender exclusion and
     ''' disconnect matching.
     ''' </summary>
-    Sub New(client As TcpClient, form As DelayUnit, port As Integer, log As ILog)
+    Sub New(client As TcpClient, delayUnit As DelayUnit, port As Integer, log As ILog)
         Me.log = log
-        Me.DelayUnit = form
+        Me.DelayUnit = delayUnit
         _client = client
         _client.SendTimeout = TCPConnection.DefaultSendTimeoutMs
         _client.ReceiveTimeout = TCPConnection.DefaultReceiveTimeoutMs
@@ -339,7 +339,6 @@ Public Class tcpControlData
         Try
             If _client.Connected Then
                 Dim bytesRead As Integer
-                Dim ipaddress As Net.IPAddress
                 SyncLock _client.GetStream()
                     bytesRead = _client.GetStream().EndRead(ar)
                 End SyncLock
@@ -354,9 +353,8 @@ Public Class tcpControlData
                     Dim ReceivedBytes As Byte() = New Byte(bytesRead - 1) {}
                     Array.Copy(data, ReceivedBytes, bytesRead)
 
-                    ipaddress = Net.IPAddress.Parse(CType(_client.Client.LocalEndPoint, IPEndPoint).Address.ToString)
                     log.Info("[TCP RX]:" & _client.Client.RemoteEndPoint.ToString() & " - " & System.Text.Encoding.UTF8.GetString(Helpers.ConvertNonAscii(ReceivedBytes), 0, bytesRead))
-                    ProcessMessage(ReceivedBytes, _clientIP, ipaddress.ToString)
+                    ProcessMessage(ReceivedBytes, _clientIP, CType(_client.Client.LocalEndPoint, IPEndPoint).Address.ToString)
                 Catch ex As Exception
 
                 End Try
@@ -392,8 +390,7 @@ Public Class tcpControlData
             CloseClient()
         End Try
     End Sub
-    'purges all connected port 4010 clients
-    Public Sub purgeConnected4010Client()
+    Public Sub purgeConnectedClients()
 
         ' No port filter is applied: every client in the shared list is closed, including this
         ' one, and taken off the list. The walk holds the mutex and goes backwards, so the
@@ -415,7 +412,7 @@ Public Class tcpControlData
 
     End Sub
 
-    Public Sub disconnectConnected4010Client(ip As String, port As String)
+    Public Sub disconnectConnectedClient(ip As String, port As String)
 
         ' Walking backwards under the mutex keeps indexes valid after CloseClient's removal.
         AllClientsMutex.WaitOne()
@@ -455,11 +452,11 @@ Public Class tcpControlData
         For index = 0 To clients.Length - 1
             Try
                 Dim aclient = clients(index)
-                Dim server As String = aclient.whoConnected
-                If server <> sender Then
+                Dim clientEndPoint As String = aclient.whoConnected
+                If clientEndPoint <> sender Then
                     If subclass <> "" And (Not aclient.GetType().GetProperty(subclass) Is Nothing) Then
-                        Dim objvalclient As Object = aclient.GetType().GetProperty(subclass).GetValue(aclient)
-                        If objvalclient Then
+                        Dim subscribed As Object = aclient.GetType().GetProperty(subclass).GetValue(aclient)
+                        If subscribed Then
                             Dim NetStream = aclient._client.GetStream()
                             aclient.log.Info("[TCP TX] - " & aclient._client.Client.RemoteEndPoint.ToString() & " - " & System.Text.Encoding.UTF8.GetString(Helpers.ConvertNonAscii(msg), 0, msg.Length))
 
@@ -501,12 +498,12 @@ Public Class tcpControlData
         broadcastmessage(tick.msg, tick.theip)
         tick.Dispose()
     End Sub
-    Public Sub ProcessMessage(str As Byte(), theIP As String, ip As String)
-        SyncLock wait_aSec
+    Public Sub ProcessMessage(msg As Byte(), sender As String, ip As String)
+        SyncLock messageLock
             ' With no delay and no offset, messages are relayed at once.
             If Me.DelayUnit.GetDelayTime = 0 And (Me.DelayUnit.UsePostCensorOffset = False) Then
 
-                broadcastmessage(str, theIP)
+                broadcastmessage(msg, sender)
                 Exit Sub
 
             End If
@@ -532,13 +529,13 @@ Public Class tcpControlData
             ' A total below 1, for example from a negative offset, is sent immediately instead of
             ' scheduled.
             If delays < 1 Then
-                broadcastmessage(str, theIP)
+                broadcastmessage(msg, sender)
                 Exit Sub
             End If
 
             ' Scheduling under the shared lock keeps messages queued in the order they arrived.
             Me.scheduler.Execute(Sub()
-                                     broadcastmessage(str, theIP)
+                                     broadcastmessage(msg, sender)
                                  End Sub, delays)
         End SyncLock
     End Sub

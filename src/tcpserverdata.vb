@@ -12,16 +12,16 @@ Public Class tcpServerData
     Private listener As TcpListener
     Public all_servers As New List(Of tcpServerData)
     Public stop_server As Boolean = False
-    Public form As DelayUnit
+    Public delayUnit As DelayUnit
     Public datalogger As ILog
     Public log As ILog
     Public id As String = Guid.NewGuid().ToString()
     Public connectedclients As New List(Of tcpControlData)
 
-    Sub New(ByVal port As Integer, form As DelayUnit, Optional guid As String = Nothing)
+    Sub New(ByVal port As Integer, delayUnit As DelayUnit, Optional guid As String = Nothing)
         MyBase.New()
         Me.port = port
-        Me.form = form
+        Me.delayUnit = delayUnit
         ' The logger is named from the generated id before the guid argument is applied, so
         ' its name never uses the passed guid.
         log = log4net.LogManager.GetLogger("TCPAppender" + id)
@@ -30,7 +30,7 @@ Public Class tcpServerData
         Dim appender As log4net.Appender.IAppender
 
         appender = Logger4net.CreateFileAppender("TCPAppender_" + id, System.AppDomain.CurrentDomain.BaseDirectory + "\logs\tcp\tcpdataserver.log")
-        Logger4net.AddAppender2(log, appender)
+        Logger4net.AddAppender(log, appender)
 
         If Not guid Is Nothing Then
             id = guid
@@ -60,7 +60,7 @@ Public Class tcpServerData
                 Dim client As TcpClient = listener.AcceptTcpClient()
                 ' A client reset before it is set up fails alone; the loop goes on accepting.
                 Try
-                    connectedclients.Add(New tcpControlData(client, form, port, log))
+                    connectedclients.Add(New tcpControlData(client, delayUnit, port, log))
                 Catch ex As Exception
                     client.Close()
                 End Try

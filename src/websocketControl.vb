@@ -14,7 +14,7 @@ Public Class websocketControl
     Public Shared AllConnectedClientList As List(Of websocketControl) = New List(Of websocketControl)
     Private _client As TcpClient
     Private data As Byte()
-    Public Shared wait_aSec As String = ""
+    Public Shared messageLock As String = ""
     Private Shared serverCertificate As X509Certificate2 = Nothing
 
 

@@ -14,7 +14,7 @@ Public Class websocketControl2
     Public Shared AllConnectedClientList As List(Of websocketControl2) = New List(Of websocketControl2)
     Private _client As TcpClient
     Private data As Byte()
-    Public Shared wait_aSec As String = ""
+    Public Shared messageLock As String = ""
 
 
     Public Shared Event whocon(whoConnected As String)
@@ -138,7 +138,7 @@ Public Class websocketControl2
 
 
     End Sub
-    Public Sub purgeConnected4010Client()
+    Public Sub purgeConnectedClients()
         ' Walks backwards so RemoveAt does not shift entries that have not been visited yet.
         For i As Integer = websocketControl2.AllConnectedClientList.Count - 1 To 0 Step -1
             Dim x As websocketControl2 = websocketControl2.AllConnectedClientList.Item(i)
@@ -159,7 +159,7 @@ Public Class websocketControl2
 
     End Sub
 
-    Public Sub disconnectConnected4010Client(ByVal ip As String, ByVal port As String)
+    Public Sub disconnectConnectedClient(ByVal ip As String, ByVal port As String)
         For i As Integer = 0 To websocketControl2.AllConnectedClientList.Count - 1
             Dim x As websocketControl2 = websocketControl2.AllConnectedClientList.Item(i)
             If x.whoConnected = ip & ":" & port Then

@@ -337,10 +337,10 @@ Public Class NetTests
                                 Dim aw As String = a.Client.LocalEndPoint.ToString, bw As String = b.Client.LocalEndPoint.ToString, cw As String = c.Client.LocalEndPoint.ToString
                                 WaitFor(Function() Listed(aw) AndAlso Listed(bw) AndAlso Listed(cw), 3000)
                                 Dim ca As tcpControlData = tcpControlData.AllConnectedClientList.Find(Function(x) x.whoConnected = aw)
-                                ca.disconnectConnected4010Client("127.0.0.1", CType(b.Client.LocalEndPoint, IPEndPoint).Port)
+                                ca.disconnectConnectedClient("127.0.0.1", CType(b.Client.LocalEndPoint, IPEndPoint).Port)
                                 WaitFor(Function() gone.Contains(bw) AndAlso Not Listed(bw), 3000)
                                 Assert.DoesNotContain(aw, gone)
-                                ca.purgeConnected4010Client()
+                                ca.purgeConnectedClients()
                                 WaitFor(Function() gone.Contains(cw) AndAlso Not Listed(aw) AndAlso Not Listed(cw), 3000)
                                 Thread.Sleep(300)
                                 Assert.Equal(1, gone.Where(Function(w) w = aw).Count)

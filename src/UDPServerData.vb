@@ -12,7 +12,7 @@ Imports System.Text
 ''' Listens on one UDP receive port and holds each datagram back by the current audio delay
 ''' before sending it on.
 ''' </summary>
-Public Class UDPSeverData
+Public Class UDPServerData
     Implements IDisposable
     Public receivingUdpClient As UdpClient
     Public RemoteIpEndPoint As New IPEndPoint(IPAddress.Any, 0)
@@ -32,7 +32,7 @@ Public Class UDPSeverData
     Public ControlID As Integer
     Public Enabled As Boolean = True
     Public Event SendWebsocketUpdate(ByVal str As String)
-    Public Sub New(ByVal rxport As Integer, ByVal txport As Integer, ByVal txaddress As String, Form As DelayUnit, controlid As Integer, enabled As Boolean, Optional id As String = Nothing)
+    Public Sub New(ByVal rxport As Integer, ByVal txport As Integer, ByVal txaddress As String, delayUnit As DelayUnit, controlid As Integer, enabled As Boolean, Optional id As String = Nothing)
         If id Is Nothing Then
             Me.id = Guid.NewGuid().ToString()
         Else
@@ -42,7 +42,7 @@ Public Class UDPSeverData
         Me._TXPORT = txport
         Me._SendAddress = txaddress
 
-        Me.DelayUnit = Form
+        Me.DelayUnit = delayUnit
         Me.ControlID = controlid
         ' Here id is the constructor argument, not Me.id. When no id is passed, the logger
         ' name has no GUID in it.
@@ -52,7 +52,7 @@ Public Class UDPSeverData
         Dim appender As log4net.Appender.IAppender
 
         appender = Logger4net.CreateFileAppender("UDPAppender_" + id, System.AppDomain.CurrentDomain.BaseDirectory + "\logs\udp\udpdataserver_" & rxport & "_" + txaddress.Replace(":", "_") + "_" & txport & ".log")
-        Logger4net.AddAppender2(log, appender)
+        Logger4net.AddAppender(log, appender)
 
         If Not id Is Nothing Then
             Me.id = id
@@ -89,7 +89,7 @@ Public Class UDPSeverData
         Try
 
 
-            Dim cgsrxendpoint = New IPEndPoint(IPAddress.Any, Me._RXPORT)
+            Dim rxEndPoint = New IPEndPoint(IPAddress.Any, Me._RXPORT)
             log.Info("Creating IP EndPoint - 0.0.0.0" + ":" & Me._RXPORT)
             receivingUdpClient = New UdpClient()
             log.Info("Creating UDPClient")
@@ -101,7 +101,7 @@ Public Class UDPSeverData
             receivingUdpClient.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ExclusiveAddressUse, False)
             log.Info("Set Socket Exclusive Use to False")
 
-            receivingUdpClient.Client.Bind(cgsrxendpoint)
+            receivingUdpClient.Client.Bind(rxEndPoint)
             ' The UdpClient is passed as state; OnUdpData reads the listener back from
             ' result.AsyncState.
             receivingUdpClient.BeginReceive(New AsyncCallback(AddressOf OnUdpData), receivingUdpClient)
@@ -133,42 +133,42 @@ Public Class UDPSeverData
             Dim groupEP As New IPEndPoint(0, 0)
 
             myMessage = listener.EndReceive(result, groupEP)
-            Dim Delay As Boolean = True
+            Dim deliver As Boolean = True
             log.Info("[UDP RX]:" + System.Text.Encoding.UTF8.GetString(myMessage))
             ' With no delay and no post-censor offset, the message goes out at once and skips
             ' the scheduler.
             If Me.DelayUnit.GetDelayTime() = 0 And Me.DelayUnit.UsePostCensorOffset = False Then
                 SendMsg(myMessage)
             Else
-                Dim totalsamps As Integer = 0
+                Dim scheduleTime As Integer = 0
                 ' While the delay is still building and playback speed is 0, the full target
                 ' DelaySize is used as the hold time.
                 If Me.DelayUnit._delayState.aff = DelayState.State.BUILDING AndAlso Me.DelayUnit.PingPongDelayBuffer.PlayBackSpeed = 0 Then
-                    totalsamps = Me.DelayUnit.DelaySize
+                    scheduleTime = Me.DelayUnit.DelaySize
                 ElseIf Me.DelayUnit._delayState.aff = DelayState.State.EXITING And Me.DelayUnit.ExitMode.ExitMode = ExitModeType.DELAYEXITMODE.ROLLOUT Then
                     If (Me.DelayUnit.PingPongDelayBuffer.rolloutactive = True) Then
-                        Delay = True
-                        totalsamps = Me.DelayUnit.PingPongDelayBuffer.totalSamples
+                        deliver = True
+                        scheduleTime = Me.DelayUnit.PingPongDelayBuffer.totalSamples
 
                     Else
-                        Delay = False
+                        deliver = False
                     End If
                 Else
-                    totalsamps = Me.DelayUnit.PingPongDelayBuffer.totalSamples
+                    scheduleTime = Me.DelayUnit.PingPongDelayBuffer.totalSamples
                 End If
                 If Me.DelayUnit.UsePostCensorOffset = True Then
-                    totalsamps = totalsamps + Me.DelayUnit.postcensordelayoffset
+                    scheduleTime = scheduleTime + Me.DelayUnit.postcensordelayoffset
                 End If
 
 
-                If Delay = True Then
+                If deliver = True Then
 
-                    If totalsamps = 0 Then
+                    If scheduleTime = 0 Then
                         SendMsg(myMessage)
                     Else
-                        ' totalsamps is the hold time given to the scheduler. The lambda
+                        ' scheduleTime is the hold time given to the scheduler. The lambda
                         ' captures this datagram's own array from EndReceive.
-                        scheduler.Execute(Sub() SendMsg(myMessage), totalsamps)
+                        scheduler.Execute(Sub() SendMsg(myMessage), scheduleTime)
 
                     End If
                 End If
