@@ -8,7 +8,7 @@ Imports System.Management
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Serialization
 
-Friend Class IgnoreGuidsResolver
+Friend Class IgnoreEventLogResolver
     Inherits DefaultContractResolver
 
     Protected Overrides Function CreateProperty(member As MemberInfo, memberSerialization As MemberSerialization) As JsonProperty

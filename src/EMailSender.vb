@@ -83,7 +83,7 @@ Public Class EmailMessagewithAttachment
             ' construction, so it must exist at this point.
             If (Not String.IsNullOrEmpty(dumpaudio)) Then
                 ' The attachment name is fixed, whatever the source file is called.
-                Dim attachment = New MimePart("audio", "mpeg") With {
+                Dim dumpAttachment = New MimePart("audio", "mpeg") With {
                    .Content = New MimeContent(File.OpenRead(dumpaudio)),
                    .ContentDisposition = New ContentDisposition(ContentDisposition.Attachment),
                    .ContentTransferEncoding = ContentEncoding.Base64,
@@ -91,10 +91,10 @@ Public Class EmailMessagewithAttachment
                }
 
                 ' now add the attachment to the multipart
-                multipart.Add(attachment)
+                multipart.Add(dumpAttachment)
             End If
             If (Not String.IsNullOrEmpty(onairaudio)) Then
-                Dim attachment2 = New MimePart("audio", "mpeg") With {
+                Dim onAirAttachment = New MimePart("audio", "mpeg") With {
                    .Content = New MimeContent(File.OpenRead(onairaudio)),
                    .ContentDisposition = New ContentDisposition(ContentDisposition.Attachment),
                    .ContentTransferEncoding = ContentEncoding.Base64,
@@ -102,7 +102,7 @@ Public Class EmailMessagewithAttachment
                }
 
                 ' now add the attachment to the multipart
-                multipart.Add(attachment2)
+                multipart.Add(onAirAttachment)
             End If
             ' now set the multipart as the message body
             msg.Body = multipart

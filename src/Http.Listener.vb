@@ -28,27 +28,27 @@ Partial Public Class Http
     Public Event SaveSettings As SaveSettingsEventHandler
     Public EmailServerSettings As EmailSettings
     Public EPLicence As Licence
-    Public sortingoptions As ProfanityDelay
+    Public service As ProfanityDelay
     Public axiagpio As AxiaGPIO
     Public Event AxiaUpdate As AxiaUpdateEventHandler
     Public useSsl As Boolean = False
     Private Shared serverCertificate As X509Certificate2 = Nothing
     Private httpsv As WebSocketSharp.Server.HttpServer = Nothing
     Public cssTheme As bootstrapTheme = bootstrapTheme.light
-    Public Sub New(ByVal DelayUnit As List(Of DelayUnit), ByVal logger As log4net.ILog, ByVal port As Integer, ByRef lamelist As List(Of PlayerLameClass), ByRef email As EmailSettings, ByRef sorting As ProfanityDelay, ByRef axiagpio As AxiaGPIO, ByVal useSSL As Boolean, Optional ByVal cert As X509Certificate2 = Nothing)
+    Public Sub New(ByVal DelayUnit As List(Of DelayUnit), ByVal logger As log4net.ILog, ByVal port As Integer, ByRef lamelist As List(Of PlayerLameClass), ByRef email As EmailSettings, ByRef service As ProfanityDelay, ByRef axiagpio As AxiaGPIO, ByVal useSSL As Boolean, Optional ByVal cert As X509Certificate2 = Nothing)
         Me.DelayUnit = DelayUnit
         Me.isLicenced = True
         Me.port = port
         Me.logger = logger
         Me.EmailServerSettings = email
         Me.LameList = lamelist
-        Me.sortingoptions = sorting
+        Me.service = service
         Me.axiagpio = axiagpio
         Me.useSsl = useSSL
         ' The server answers from Start() on, before the caller's initializer sets these again.
-        Me.db = sorting.db
+        Me.db = service.db
         Me.EPLicence = ProfanityDelay.EPLicence
-        Me.cssTheme = sorting.webTheme
+        Me.cssTheme = service.webTheme
         Http.serverCertificate = cert
 
         ' HTTPS is used only when the flag is set and a certificate was supplied; otherwise the
@@ -140,11 +140,11 @@ Partial Public Class Http
     ''' <summary>
     ''' Needs db to be set. Only the first record matching the request's JSESSIONID is deleted.
     ''' </summary>
-    Public Sub expireSession(header As ExtendedCookie)
+    Public Sub expireSession(session As ExtendedCookie)
         Dim collection = Me.db.GetCollection(Of RPCookie)("cookies")
         ' LiteDB builds the index on the first call; later calls leave it as it is.
         collection.EnsureIndex(Function(x) x.SessionID)
-        Dim sessionid As String = header.cookie("JSESSIONID").Value
+        Dim sessionid As String = session.cookie("JSESSIONID").Value
         Dim matched As IEnumerable(Of RPCookie) = collection.Find(Function(x) x.SessionID.Equals(sessionid))
         If matched IsNot Nothing And matched.Count > 0 Then
             collection.Delete(matched(0).Id)

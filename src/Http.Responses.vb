@@ -83,10 +83,8 @@ Partial Public Class Http
         New JProperty("rightdb", Me.DelayUnit(i).outRightDB)
         ))
         Next
-        Dim json As String = New JObject(
+        Return New JObject(
         New JProperty("delayunits", json_array)).ToString
-
-        Return json
 
 
     End Function

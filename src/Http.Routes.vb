@@ -39,8 +39,7 @@ Partial Public Class Http
                 Case "/api/status"
                     SendText(e.Response, 200, buildJsonArray_delaytime(), "application/json")
                 Case "/api/settings"
-                    Dim json As String = buildJsonArray_settings()
-                    SendText(e.Response, 200, json, "application/json")
+                    SendText(e.Response, 200, buildJsonArray_settings(), "application/json")
                 Case "/api/logs"
                     SendText(e.Response, 200, buildJsonArray_Logs(), "application/json")
                 Case "/api/licence"
@@ -113,10 +112,10 @@ Partial Public Class Http
                         SendText(e.Response, 200, "Player deleted")
                     End If
                 Case "/players/reload"
-                    sortingoptions.ReloadAllPlayers(EventArgs.Empty)
+                    service.ReloadAllPlayers(EventArgs.Empty)
                     SendText(e.Response, 200, "Players reloading")
                 Case "/blades/add"
-                    sortingoptions.AddWS(form("name"), form("address"))
+                    service.AddWS(form("name"), form("address"))
                     RaiseEvent SaveSettings()
                     SendText(e.Response, 200, "Blade added")
                 Case Else
@@ -187,7 +186,7 @@ Partial Public Class Http
     ''' SaveSettings, then starts or stops what the changed values switch.
     ''' </summary>
     Private Sub SaveSettingsForm(e As HttpRequestEventArgs, form As NameValueCollection)
-        Dim pd As ProfanityDelay = sortingoptions
+        Dim pd As ProfanityDelay = service
         Dim du As DelayUnit = Nothing
         If form("guid") IsNot Nothing Then
             du = DelayUnit.Find(Function(x) x.DelayUnitGuid.ToString = form("guid"))
@@ -318,10 +317,10 @@ Partial Public Class Http
                     .CommonName = cert.GetNameInfo(X509NameType.SimpleName, False), .Issuer = cert.Issuer, .IssueDate = cert.NotBefore,
                     .ExpirationDate = cert.NotAfter, .SerialNumber = cert.SerialNumber, .SignatureAlgorithm = cert.SignatureAlgorithm.FriendlyName,
                     .Status = If(cert.HasPrivateKey, "private key", "no private key")})
-                sortingoptions.useSSL = True
+                service.useSSL = True
                 RaiseEvent SaveSettings()
                 SendText(e.Response, 200, "Certificate " & name & " saved; the web server restarts")
-                sortingoptions.Execute(AddressOf sortingoptions.ReloadWebServer, 500)
+                service.Execute(AddressOf service.ReloadWebServer, 500)
             Case Else
                 SendText(e.Response, 404, "Not found")
         End Select

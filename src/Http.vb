@@ -23,9 +23,9 @@ Partial Public Class Http
 
             Dim emailGroupList As New JArray
             Dim WSBlades As New JArray
-            Dim EmailSettings As New JArray
+            Dim emailSettingsJson As New JArray
 
-            EmailSettings.Add(New JObject(
+            emailSettingsJson.Add(New JObject(
                  New JProperty("auth", EmailServerSettings.Server.auth),
                     New JProperty("mailfrom", EmailServerSettings.Server.mailfrom),
                     New JProperty("audioSend", EmailServerSettings.Server.sendAudio),
@@ -35,15 +35,13 @@ Partial Public Class Http
                     New JProperty("password", Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(EmailServerSettings.Server.pass)))))
 
 
-            Dim emailSettingsRef = EmailSettings
-
             For e = 0 To EmailServerSettings.emailGroups.Count - 1
                 emailGroupList.Add(New JObject(
                       New JProperty("ID", EmailServerSettings.emailGroups(e)._guid),
                       New JProperty("Name", EmailServerSettings.emailGroups(e).groupname)))
             Next
 
-            For Each kvp As KeyValuePair(Of WSServerGroup, TCPConnection) In sortingoptions.wheatstoneblades
+            For Each kvp As KeyValuePair(Of WSServerGroup, TCPConnection) In service.wheatstoneblades
                 WSBlades.Add(New JObject(
                       New JProperty("guid", kvp.Key._guid),
                       New JProperty("name", kvp.Key.name),
@@ -58,10 +56,10 @@ Partial Public Class Http
             Dim ins = Nothing
             Dim outs = Nothing
 
-            If sortingoptions.waveMode = Global.ProfanityDelayService.DelayUnit.WaveOutputMode.ASIO Then
-                If sortingoptions._asioout IsNot Nothing Then
-                    ins = sortingoptions._asioout.GetInputs()
-                    outs = sortingoptions._asioout.GetOutputs()
+            If service.waveMode = Global.ProfanityDelayService.DelayUnit.WaveOutputMode.ASIO Then
+                If service._asioout IsNot Nothing Then
+                    ins = service._asioout.GetInputs()
+                    outs = service._asioout.GetOutputs()
                 End If
             Else
                 ins = GetWaveInDevices()
@@ -110,17 +108,17 @@ Partial Public Class Http
             Dim fillfiles As New JArray
             Dim _files() As String = System.IO.Directory.GetFiles(System.AppDomain.CurrentDomain.BaseDirectory & "\fillfiles")
             For i As Integer = 0 To _files.Count - 1
-                Dim x = GetWavFileDuration(_files(i))
+                Dim wavInfo = GetWavFileDuration(_files(i))
                 fillfiles.Add(New JObject(
                               New JProperty("ID", i),
                               New JProperty("Name", Path.GetFileName(_files(i))),
-                              New JProperty("Length", x.length.TotalSeconds.ToString),
-                              New JProperty("SampleRate", x.samplerate))
+                              New JProperty("Length", wavInfo.length.TotalSeconds.ToString),
+                              New JProperty("SampleRate", wavInfo.samplerate))
                              )
             Next
 
             For i2 = 0 To DelayUnit.Count - 1
-                Dim du As New JArray
+                Dim unitJson As New JArray
                 Dim tcpcontrolports As New JArray
                 Dim tcpdataports As New JArray
                 Dim customdataports As New JArray
@@ -173,15 +171,15 @@ Partial Public Class Http
 
 
                 For i7 = 0 To DelayUnit(i2).dataPortList.Count - 1
-                    Dim s As String = ""
+                    Dim senderNames As String = ""
                     For i3 = 0 To DelayUnit(i2).dataPortList(i7).senders.Count - 1
                         If DelayUnit(i2).dataPortList(i7).senders(i3).enabled Then
-                            If s <> "" Then s += ", "
-                            s += DelayUnit(i2).dataPortList(i7).senders(i3).name
+                            If senderNames <> "" Then senderNames += ", "
+                            senderNames += DelayUnit(i2).dataPortList(i7).senders(i3).name
                         End If
                     Next
 
-                    Dim data = New JObject(
+                    customdataports.Add(New JObject(
                                       New JProperty("id", DelayUnit(i2).dataPortList(i7).id),
                                       New JProperty("controlid", DelayUnit(i2).dataPortList(i7).controlid),
                                       New JProperty("enable", DelayUnit(i2).dataPortList(i7).enabled),
@@ -189,8 +187,7 @@ Partial Public Class Http
                                       New JProperty("port", DelayUnit(i2).dataPortList(i7).port),
                                       New JProperty("datatype", DelayUnit(i2).dataPortList(i7).dataTypeString),
                                       New JProperty("loggingEnabled", DelayUnit(i2).dataPortList(i7).loggingEnabled),
-                                      New JProperty("address", s))
-                    customdataports.Add(data)
+                                      New JProperty("address", senderNames)))
                 Next
 
 
@@ -215,7 +212,7 @@ Partial Public Class Http
                     Return z.Port.CompareTo(y.Port)
                 End Function)
 
-                du.Add(New JObject(
+                unitJson.Add(New JObject(
                        New JProperty("waveinselected", DelayUnit(i2)._waveinDeviceString),
                        New JProperty("waveoutselected", DelayUnit(i2)._waveoutDeviceString),
                        New JProperty("waveinexternal", DelayUnit(i2)._ExtwaveinDeviceString),
@@ -248,10 +245,10 @@ Partial Public Class Http
                        New JProperty("FillFiles", fillfiles),
                        New JProperty("emailGroup", DelayUnit(i2).EmailGroup),
                        New JProperty("DefaultFillFile", DelayUnit(i2)._defaultfillfile),
-                       New JProperty("axiaControlPorts", JsonConvert.SerializeObject(DelayUnit(i2).ControlPorts).ToString),
-                       New JProperty("axiaStatusPorts", JsonConvert.SerializeObject(DelayUnit(i2).StatusPorts).ToString),
-                       New JProperty("wsControlPorts", JsonConvert.SerializeObject(DelayUnit(i2).WSControlPorts).ToString),
-                       New JProperty("wsStatusPorts", JsonConvert.SerializeObject(DelayUnit(i2).WSStatusPorts).ToString),
+                       New JProperty("axiaControlPorts", JsonConvert.SerializeObject(DelayUnit(i2).ControlPorts)),
+                       New JProperty("axiaStatusPorts", JsonConvert.SerializeObject(DelayUnit(i2).StatusPorts)),
+                       New JProperty("wsControlPorts", JsonConvert.SerializeObject(DelayUnit(i2).WSControlPorts)),
+                       New JProperty("wsStatusPorts", JsonConvert.SerializeObject(DelayUnit(i2).WSStatusPorts)),
                        New JProperty("rolloutoffset", DelayUnit(i2).exitoverlaptimeMS),
                        New JProperty("censorfrequency", DelayUnit(i2).censorFrequency),
                        New JProperty("DefaultCensorFile", Global.ProfanityDelayService.DelayUnit._defaultcensorfile),
@@ -260,7 +257,7 @@ Partial Public Class Http
                        ))
 
                 root.Add(New JObject(
-                         New JProperty("DelayUnit", du)
+                         New JProperty("DelayUnit", unitJson)
                      ))
 
             Next
@@ -268,22 +265,22 @@ Partial Public Class Http
             Dim Certificates = db.GetCollection(Of sslcertificates)("sslcertificates")
             Certificates.EnsureIndex(Function(x) x.Filename)
             Dim results As IEnumerable(Of sslcertificates) = Certificates.FindAll
-            Dim test As String = JsonConvert.SerializeObject(results, Formatting.Indented)
+            Dim certificatesJson As String = JsonConvert.SerializeObject(results, Formatting.Indented)
 
             root.Add(New JObject(
                      New JProperty("emailGroups", If(emailGroupList Is Nothing, "", emailGroupList))
                  ))
             root.Add(New JObject(
-                     New JProperty("sslCerts", test)
+                     New JProperty("sslCerts", certificatesJson)
                  ))
             root.Add(New JObject(
                      New JProperty("WSblades", If(WSBlades Is Nothing, "", WSBlades))
                  ))
             root.Add(New JObject(
-                     New JProperty("emailSettings", If(emailSettingsRef Is Nothing, "", emailSettingsRef))
+                     New JProperty("emailSettings", If(emailSettingsJson Is Nothing, "", emailSettingsJson))
                  ))
             root.Add(New JObject(
-                     New JProperty("audioMode", sortingoptions.waveMode)
+                     New JProperty("audioMode", service.waveMode)
                  ))
             root.Add(New JObject(
                      New JProperty("wavein", If(wavein Is Nothing, "", wavein))
@@ -318,46 +315,44 @@ Partial Public Class Http
                      New JProperty("WebsocketPort", "{""port"":""" & port & """,""useSSL"":""" & useSsl & """}")
                  ))
             root.Add(New JObject(
-                     New JProperty("syslog", "{""port"":""" & sortingoptions.syslogPort & """,""syslogEnabled"":""" & sortingoptions.syslogEnabled & """,""server"":""" & sortingoptions.syslogServer & """}")
+                     New JProperty("syslog", "{""port"":""" & service.syslogPort & """,""syslogEnabled"":""" & service.syslogEnabled & """,""server"":""" & service.syslogServer & """}")
                  ))
             root.Add(New JObject(
                      New JProperty("fileVersion", System.Reflection.Assembly.GetExecutingAssembly.GetName().Version.ToString)
                  ))
 
             root.Add(New JObject(
-                     New JProperty("sortingOptions", sortingoptions.sortingoptions)
+                     New JProperty("sortingOptions", service.sortingoptions)
                  ))
             root.Add(New JObject(
-                     New JProperty("logPurge", sortingoptions.keepsLogsForDays)
+                     New JProperty("logPurge", service.keepsLogsForDays)
                  ))
             root.Add(New JObject(
-                     New JProperty("defaultEncodingRate", sortingoptions.defaultEncodingRate)
+                     New JProperty("defaultEncodingRate", service.defaultEncodingRate)
                  ))
             root.Add(New JObject(
-                     New JProperty("dumpFilePurge", sortingoptions.keepsDumpFilesForDays)
+                     New JProperty("dumpFilePurge", service.keepsDumpFilesForDays)
                  ))
             root.Add(New JObject(
-                     New JProperty("bdsControl", "{""port"":""" & sortingoptions.controlServer.port & """, ""guid"":""" & "4a4afd61-c991-4beb-a18c-c6fdec3117f0" & """,""connectedclients"":" & sortingoptions.controlServer.ListenerCount & "}")
+                     New JProperty("bdsControl", "{""port"":""" & service.controlServer.port & """, ""guid"":""" & "4a4afd61-c991-4beb-a18c-c6fdec3117f0" & """,""connectedclients"":" & service.controlServer.ListenerCount & "}")
                  ))
             root.Add(New JObject(
                      New JProperty("cssTheme", cssTheme)
                  ))
             root.Add(New JObject(
-                     New JProperty("axiagpio", If(sortingoptions.AxiaGpioObj IsNot Nothing, JsonConvert.SerializeObject(sortingoptions.AxiaGpioObj), ""))
+                     New JProperty("axiagpio", If(service.AxiaGpioObj IsNot Nothing, JsonConvert.SerializeObject(service.AxiaGpioObj), ""))
                  ))
-            If sortingoptions.emberplus IsNot Nothing Then
+            If service.emberplus IsNot Nothing Then
                 root.Add(New JObject(
-                     New JProperty("emberplus", "{""enabled"":""" & sortingoptions.useEmberPlus & """, ""guid"":""" & "4a4afd61-c991-4beb-a18c-c6fdec3117f0" & """,""connectedclients"":" & sortingoptions.emberplus.ClientList.Count & "}")
+                     New JProperty("emberplus", "{""enabled"":""" & service.useEmberPlus & """, ""guid"":""" & "4a4afd61-c991-4beb-a18c-c6fdec3117f0" & """,""connectedclients"":" & service.emberplus.ClientList.Count & "}")
                  ))
             Else
                 root.Add(New JObject(
-                     New JProperty("emberplus", "{""enabled"":""" & sortingoptions.useEmberPlus & """, ""guid"":""4a4afd61-c991-4beb-a18c-c6fdec3117f0"",""connectedclients"":""0""}")
+                     New JProperty("emberplus", "{""enabled"":""" & service.useEmberPlus & """, ""guid"":""4a4afd61-c991-4beb-a18c-c6fdec3117f0"",""connectedclients"":""0""}")
                  ))
             End If
 
-            Dim q As String = root.ToString
-
-            Return q
+            Return root.ToString
 
         Catch ex As Exception
             Throw

@@ -38,8 +38,8 @@ Public Class bdssocket
         Try
             Dim databuffer As New List(Of Byte())
             For x As Integer = 0 To DelayUnits.Count - 1
-                Dim totalusedsamples As Integer = 0
-                Dim totalawaiererased As Integer = 0
+                Dim timeToBuildMs As Integer = 0
+                Dim timeToExitMs As Integer = 0
                 Dim totalremainingsamples As Integer = 0
                 If DelayUnits(x).PingPongDelayBuffer.rolloutactive And DelayUnits(x).PingPongDelayBuffer.rolloutactivebuffername = "ping" And DelayUnits(x)._delayState._state = DelayState.State.BUILDING Then
                     totalremainingsamples = DelayUnits(x).PingPongDelayBuffer.totalPongSamples
@@ -49,11 +49,11 @@ Public Class bdssocket
                     totalremainingsamples = DelayUnits(x).totalSamples
                 End If
 
-                totalusedsamples = DelayUnits(x).TimeToBuild
-                totalawaiererased = DelayUnits(x).TimeToExit
+                timeToBuildMs = DelayUnits(x).TimeToBuild
+                timeToExitMs = DelayUnits(x).TimeToExit
 
-                Dim data() As Byte = New Byte() {&H3C, &H26, 0, 1, DelayUnits(x).playerid, If(DelayUnits(x).outLeftDB < 0, DelayUnits(x).outLeftDB * -1 + 128, DelayUnits(x).outLeftDB), If(DelayUnits(x).outRightDB < 0, DelayUnits(x).outRightDB * -1 + 128, DelayUnits(x).outRightDB), If(DelayUnits(x).inLeftDB < 0, DelayUnits(x).inLeftDB * -1 + 128, DelayUnits(x).inLeftDB), If(DelayUnits(x).inRightDB < 0, DelayUnits(x).inRightDB * -1 + 128, DelayUnits(x).inRightDB), DelayUnits(x).InternalDelayOffsetMS And 255, DelayUnits(x).DelaySize >> 8, DelayUnits(x).DelaySize And 255, totalremainingsamples >> 8, totalremainingsamples And 255, CInt(DelayUnits(x).DelayStatus), If(DelayUnits(x).DelaySafe, CByte(1), CByte(0)), If(DelayUnits(x).Cough Or DelayUnits(x).PostCough, CByte(1), CByte(0)), If(DelayUnits(x).Censor, CByte(1), CByte(0)), CInt(DelayUnits(x).GetPingPongDelayBuffer), DelayUnits(x).GetPingBufferedDurationSamples >> 8, DelayUnits(x).GetPingBufferedDurationSamples And 255, DelayUnits(x).GetPongBufferedDurationSamples >> 8, DelayUnits(x).GetPongBufferedDurationSamples And 255, If(DelayUnits(x).dumptrigger, CByte(1), CByte(0)), totalusedsamples >> 8, totalusedsamples And 255, totalawaiererased >> 8, totalawaiererased And 255, If(DelayUnits(x).PingPongDelayBuffer.pinginput.outLeftDB < 0, DelayUnits(x).PingPongDelayBuffer.pinginput.outLeftDB * -1 + 128, DelayUnits(x).PingPongDelayBuffer.pinginput.outLeftDB), If(DelayUnits(x).PingPongDelayBuffer.pinginput.outRightDB < 0, DelayUnits(x).PingPongDelayBuffer.pinginput.outRightDB * -1 + 128, DelayUnits(x).PingPongDelayBuffer.pinginput.outRightDB), If(DelayUnits(x).PingPongDelayBuffer.ponginput.outLeftDB < 0, DelayUnits(x).PingPongDelayBuffer.ponginput.outLeftDB * -1 + 128, DelayUnits(x).PingPongDelayBuffer.ponginput.outLeftDB), If(DelayUnits(x).PingPongDelayBuffer.ponginput.outRightDB < 0, DelayUnits(x).PingPongDelayBuffer.ponginput.outRightDB * -1 + 128, DelayUnits(x).PingPongDelayBuffer.ponginput.outRightDB), If(DelayUnits(x).PingPongDelayBuffer.rolloutinput.outLeftDB < 0, DelayUnits(x).PingPongDelayBuffer.rolloutinput.outLeftDB * -1 + 128, DelayUnits(x).PingPongDelayBuffer.rolloutinput.outLeftDB), If(DelayUnits(x).PingPongDelayBuffer.rolloutinput.outRightDB < 0, DelayUnits(x).PingPongDelayBuffer.rolloutinput.outRightDB * -1 + 128, DelayUnits(x).PingPongDelayBuffer.rolloutinput.outRightDB), If(DelayUnits(x).postCensorOutLeftDB < 0, DelayUnits(x).postCensorOutLeftDB * -1 + 128, DelayUnits(x).postCensorOutLeftDB), If(DelayUnits(x).postCensorOutRightDB < 0, DelayUnits(x).postCensorOutRightDB * -1 + 128, DelayUnits(x).postCensorOutRightDB), &H26, &H3E}
-                data(2) = CInt(data.Length)
+                Dim data() As Byte = New Byte() {&H3C, &H26, 0, 1, DelayUnits(x).playerid, If(DelayUnits(x).outLeftDB < 0, DelayUnits(x).outLeftDB * -1 + 128, DelayUnits(x).outLeftDB), If(DelayUnits(x).outRightDB < 0, DelayUnits(x).outRightDB * -1 + 128, DelayUnits(x).outRightDB), If(DelayUnits(x).inLeftDB < 0, DelayUnits(x).inLeftDB * -1 + 128, DelayUnits(x).inLeftDB), If(DelayUnits(x).inRightDB < 0, DelayUnits(x).inRightDB * -1 + 128, DelayUnits(x).inRightDB), DelayUnits(x).InternalDelayOffsetMS And 255, DelayUnits(x).DelaySize >> 8, DelayUnits(x).DelaySize And 255, totalremainingsamples >> 8, totalremainingsamples And 255, CInt(DelayUnits(x).DelayStatus), If(DelayUnits(x).DelaySafe, CByte(1), CByte(0)), If(DelayUnits(x).Cough Or DelayUnits(x).PostCough, CByte(1), CByte(0)), If(DelayUnits(x).Censor, CByte(1), CByte(0)), CInt(DelayUnits(x).GetPingPongDelayBuffer), DelayUnits(x).GetPingBufferedDurationSamples >> 8, DelayUnits(x).GetPingBufferedDurationSamples And 255, DelayUnits(x).GetPongBufferedDurationSamples >> 8, DelayUnits(x).GetPongBufferedDurationSamples And 255, If(DelayUnits(x).dumptrigger, CByte(1), CByte(0)), timeToBuildMs >> 8, timeToBuildMs And 255, timeToExitMs >> 8, timeToExitMs And 255, If(DelayUnits(x).PingPongDelayBuffer.pinginput.outLeftDB < 0, DelayUnits(x).PingPongDelayBuffer.pinginput.outLeftDB * -1 + 128, DelayUnits(x).PingPongDelayBuffer.pinginput.outLeftDB), If(DelayUnits(x).PingPongDelayBuffer.pinginput.outRightDB < 0, DelayUnits(x).PingPongDelayBuffer.pinginput.outRightDB * -1 + 128, DelayUnits(x).PingPongDelayBuffer.pinginput.outRightDB), If(DelayUnits(x).PingPongDelayBuffer.ponginput.outLeftDB < 0, DelayUnits(x).PingPongDelayBuffer.ponginput.outLeftDB * -1 + 128, DelayUnits(x).PingPongDelayBuffer.ponginput.outLeftDB), If(DelayUnits(x).PingPongDelayBuffer.ponginput.outRightDB < 0, DelayUnits(x).PingPongDelayBuffer.ponginput.outRightDB * -1 + 128, DelayUnits(x).PingPongDelayBuffer.ponginput.outRightDB), If(DelayUnits(x).PingPongDelayBuffer.rolloutinput.outLeftDB < 0, DelayUnits(x).PingPongDelayBuffer.rolloutinput.outLeftDB * -1 + 128, DelayUnits(x).PingPongDelayBuffer.rolloutinput.outLeftDB), If(DelayUnits(x).PingPongDelayBuffer.rolloutinput.outRightDB < 0, DelayUnits(x).PingPongDelayBuffer.rolloutinput.outRightDB * -1 + 128, DelayUnits(x).PingPongDelayBuffer.rolloutinput.outRightDB), If(DelayUnits(x).postCensorOutLeftDB < 0, DelayUnits(x).postCensorOutLeftDB * -1 + 128, DelayUnits(x).postCensorOutLeftDB), If(DelayUnits(x).postCensorOutRightDB < 0, DelayUnits(x).postCensorOutRightDB * -1 + 128, DelayUnits(x).postCensorOutRightDB), &H26, &H3E}
+                data(2) = data.Length
                 databuffer.Add(data)
             Next
             Dim totallen As Integer = 0
@@ -79,11 +79,10 @@ Public Class bdssocket
         Try
             'The select statement handles incoming commands for web socket strings. Application specific commands are handled here
             If command.Trim.StartsWith("{") Then
-                Dim strjson As String = command
-                Dim jsonobj As Newtonsoft.Json.Linq.JObject = Newtonsoft.Json.Linq.JObject.Parse(strjson)
-                Dim tokenarray As Newtonsoft.Json.Linq.JToken = Nothing
+                Dim jsonobj As Newtonsoft.Json.Linq.JObject = Newtonsoft.Json.Linq.JObject.Parse(command)
+                Dim token As Newtonsoft.Json.Linq.JToken = Nothing
                 Dim delayunitguid As String = ""
-                If (jsonobj.TryGetValue("delayunit", tokenarray)) Then
+                If (jsonobj.TryGetValue("delayunit", token)) Then
                     delayunitguid = jsonobj.GetValue("delayunit").ToString
                 End If
                 Select Case jsonobj.GetValue("control").ToString

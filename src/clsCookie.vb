@@ -19,15 +19,15 @@ End Class
 ''' Wraps a listener response so it carries the same login and session fields as ExtendedCookie.
 ''' </summary>
 Public Class DordaTroHttpListnerResponse
-    Public httplisenter As HttpListenerResponse
+    Public response As HttpListenerResponse
     Public rpuser As CookieUser = Nothing
     Public user As bdsuser = Nothing
     Public isLoggedin As Boolean = False
     Public isAdmin As Boolean = False
     Public remoteEndPoint As String = ""
     Public sessionid As String = ""
-    Public Sub New(httplistener As HttpListenerResponse)
-        httplisenter = httplistener
+    Public Sub New(response As HttpListenerResponse)
+        Me.response = response
     End Sub
 End Class
 ''' <summary>

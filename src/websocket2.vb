@@ -10,7 +10,7 @@ Public Class websocket2
     Public usessl As Boolean = False
     Public sslpass As String = ""
     Public port As Integer = 8090
-    Public Sub New(ByVal port As Integer, ByVal usessl As Boolean, ByVal delayunit As List(Of DelayUnit), Optional ByVal cert As X509Certificate2 = Nothing)
+    Public Sub New(ByVal port As Integer, ByVal usessl As Boolean, ByVal delayUnits As List(Of DelayUnit), Optional ByVal cert As X509Certificate2 = Nothing)
         Me.sslcert = sslcert
         Me.sslpass = sslpass
         Me.usessl = usessl
@@ -22,10 +22,7 @@ Public Class websocket2
                 Me.server.SslConfiguration.ServerCertificate = cert
             End If
 
-            Me.server.AddWebSocketService(Of bdssocket)("/", Function()
-                                                                 Dim a = New bdssocket(delayunit)
-                                                                 Return a
-                                                             End Function)
+            Me.server.AddWebSocketService(Of bdssocket)("/", Function() New bdssocket(delayUnits))
         Catch ex As Exception
         End Try
     End Sub
