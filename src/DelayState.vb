@@ -12,7 +12,7 @@ Public Class DelayState
     Private __state As State = State.IDLE
     Private _delaysafe As Boolean = False
     ''' <summary>
-    ''' Sets the state without raising any event; use aff when listeners must hear about the change.
+    ''' Sets the state without raising any event; use CurrentState when listeners must hear about the change.
     ''' </summary>
     Property _state As State
         Get
@@ -47,7 +47,7 @@ Public Class DelayState
     ''' Raises DelayStateChanged on every assignment, even when the state is the same; entering IDLE
     ''' also raises DelayNotSafe without changing DelaySafe.
     ''' </summary>
-    Property aff As State
+    Property CurrentState As State
         Get
             Return _state
         End Get

@@ -328,8 +328,8 @@ Partial Public Class DelayUnit
             _extSampleChannel = New SampleChannel(_extbufferedWaveProvider)
 
             _mixer = New ccMixingSampleProvider(_globalWaveFormat) With {.ReadFully = True}
-            _mixer.AddMixerInput(CType(PingPongDelayBuffer, ISampleProvider), True, "delay", True)
-            _mixer.AddMixerInput(CType(_extSampleChannel, ISampleProvider), False, "external", True)
+            _mixer.AddMixerInput(PingPongDelayBuffer, True, "delay", True)
+            _mixer.AddMixerInput(_extSampleChannel, False, ExternalMixerInputName, True)
 
             poststreamingprovider = New PostStreamingProvider(_mixer)
             poststreamingprovider.CensorAmpltiude = _censorAmplitude

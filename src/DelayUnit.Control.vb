@@ -194,16 +194,16 @@ Partial Public Class DelayUnit
     ''' and the web.
     ''' </summary>
     Private Sub SetDelayState(ByVal state As DelayState.State)
-        _delayState.aff = state
+        _delayState.CurrentState = state
         PingPongDelayBuffer.DelayState = state
         Dim msg As String = "DelayUnit_" & playerid & " Delay State - " & state.ToString & " - |size:" & DelaySize
         SendStatus(Sub()
                        logger.Info(msg)
                        For Each s In {AxiaStatus.Status.build, AxiaStatus.Status.[exit], AxiaStatus.Status.idle, AxiaStatus.Status.indelay, AxiaStatus.Status.delayempty}
                            Dim active As Boolean = IsStateStatus(s, state)
-                           GetAxiaMessage(StatusPorts, s, active)
-                           GetWSMessage(WSStatusPorts, s, active)
-                           GetEmberMessage(s, active)
+                           SendAxiaStatus(StatusPorts, s, active)
+                           SendWSStatus(WSStatusPorts, s, active)
+                           SendEmberStatus(s, active)
                        Next
                        Dim jArr As New JArray
                        jArr.Add(New JObject(New JProperty("msg", "{""guid"":""" & DelayUnitGuid.ToString & """, ""status"":""" & state.ToString.ToLower & """}")))
@@ -225,9 +225,9 @@ Partial Public Class DelayUnit
         _Delaysafe = value
         _delayState.DelaySafe = value
         SendStatus(Sub()
-                       GetAxiaMessage(StatusPorts, AxiaStatus.Status.delayfull, value)
-                       GetWSMessage(WSStatusPorts, AxiaStatus.Status.delayfull, value)
-                       GetEmberMessage(AxiaStatus.Status.delayfull, value)
+                       SendAxiaStatus(StatusPorts, AxiaStatus.Status.delayfull, value)
+                       SendWSStatus(WSStatusPorts, AxiaStatus.Status.delayfull, value)
+                       SendEmberStatus(AxiaStatus.Status.delayfull, value)
                    End Sub)
     End Sub
 
@@ -261,7 +261,7 @@ Partial Public Class DelayUnit
         Try
             reader = New AudioFileReader(file)
             fillControl = New VarispeedSampleProvider(FitFormat(reader, _mixer.WaveFormat), If(WaveOutMode = WaveOutputMode.ASIO, 10, 100), New SoundTouchProfile(True, False), "fill", False)
-            fillControl.PlaybackRate2 = 1
+            fillControl.PlaybackRate = 1
             _fillInput = New ccMixerInput(fillControl, "fill", False) With {.ChannelActive = True}
             _mixer.AddMixerInput(_fillInput)
             previousDelayFillAsset = file

@@ -1,7 +1,7 @@
 Partial Public Class DelayUnit
 
     ''' <summary>Tells the Ember+ provider that a status of this unit changed.</summary>
-    Public Sub GetEmberMessage(status As AxiaStatus.Status, value As Boolean)
+    Public Sub SendEmberStatus(status As AxiaStatus.Status, value As Boolean)
         RaiseEvent UpdateEmber(playerid, status, value)
     End Sub
 

@@ -84,7 +84,7 @@ Partial Public Class DelayUnit
     ''' Sends "GPO port pins" for every status port (and snake-mode control port) with a pin
     ''' showing the status that changed.
     ''' </summary>
-    Public Sub GetAxiaMessage(ports As List(Of AxiaStatus), status As AxiaStatus.Status, value As Boolean)
+    Public Sub SendAxiaStatus(ports As List(Of AxiaStatus), status As AxiaStatus.Status, value As Boolean)
         If ports IsNot Nothing Then
             For Each port As AxiaStatus In ports.ToArray
                 Dim pins = StatusPins(port)
@@ -106,7 +106,7 @@ Partial Public Class DelayUnit
     ''' <summary>
     ''' Sends the SLIO level of every Wheatstone status port showing the status to its blade.
     ''' </summary>
-    Public Sub GetWSMessage(ports As List(Of WSStatus), status As AxiaStatus.Status, value As Boolean)
+    Public Sub SendWSStatus(ports As List(Of WSStatus), status As AxiaStatus.Status, value As Boolean)
         If ports Is Nothing Then Exit Sub
         For Each port As WSStatus In ports.ToArray
             If port.StatusObj = status Then

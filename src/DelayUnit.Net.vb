@@ -71,7 +71,7 @@ Partial Public Class DelayUnit
             End If
             If changed Or state = DelayState.State.BUILDING Or state = DelayState.State.EXITING Then
                 PushSubscription("subtoDelayTime", "DELAYTIME", CStr(totalSamples), changed)
-                PushSubscription("subtoDelayTimeSeconds", "DELAYTIMESECONDS", CStr(Math.Round((CInt(totalSamples) / 1000))), changed)
+                PushSubscription("subtoDelayTimeSeconds", "DELAYTIMESECONDS", CStr(Math.Round((totalSamples / 1000))), changed)
                 PushSubscription("subTimeToBuild", "TIMETOBUILD", CStr(TimeToBuild), changed)
                 PushSubscription("subTimeToExit", "TIMETOEXIT", CStr(TimeToExit), changed)
             End If

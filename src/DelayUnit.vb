@@ -292,7 +292,7 @@ Partial Public Class DelayUnit
     ''' <summary>
     ''' With no buffer, this returns the default value of BufferType.
     ''' </summary>
-    Public Property GetPingPongDelayBuffer As PingPongDelayBuffer.BufferType
+    Public Property ActiveBufferType As PingPongDelayBuffer.BufferType
         Get
             Dim buffer As PingPongDelayBuffer.BufferType
             If Not PingPongDelayBuffer Is Nothing Then
@@ -387,15 +387,15 @@ Partial Public Class DelayUnit
         End Get
         Set(value As Boolean)
             If value = True Then
-                GetAxiaMessage(StatusPorts, AxiaStatus.Status.postcensor, True)
-                GetEmberMessage(AxiaStatus.Status.postcensor, True)
-                GetWSMessage(WSStatusPorts, AxiaStatus.Status.postcensor, True)
+                SendAxiaStatus(StatusPorts, AxiaStatus.Status.postcensor, True)
+                SendEmberStatus(AxiaStatus.Status.postcensor, True)
+                SendWSStatus(WSStatusPorts, AxiaStatus.Status.postcensor, True)
                 logger.Info("DelayUnit" & playerid & " Post Censor Button ON" & " - |size:" & DelaySize & "|time:" & DelayTime)
             Else
-                GetAxiaMessage(StatusPorts, AxiaStatus.Status.postcensor, False)
+                SendAxiaStatus(StatusPorts, AxiaStatus.Status.postcensor, False)
 
-                GetWSMessage(WSStatusPorts, AxiaStatus.Status.postcensor, False)
-                GetEmberMessage(AxiaStatus.Status.postcensor, False)
+                SendWSStatus(WSStatusPorts, AxiaStatus.Status.postcensor, False)
+                SendEmberStatus(AxiaStatus.Status.postcensor, False)
                 logger.Info("DelayUnit_" & playerid & " Post Censor Button OFF" & " - |size:" & DelaySize & "|time:" & DelayTime)
             End If
             If Not poststreamingprovider Is Nothing Then poststreamingprovider.Censor = value
@@ -420,18 +420,18 @@ Partial Public Class DelayUnit
             ' messages does not shift the scheduled change.
             Dim curtime As DateTime = DateTime.Now
             If value = True Then
-                GetAxiaMessage(StatusPorts, AxiaStatus.Status.precensor, True)
+                SendAxiaStatus(StatusPorts, AxiaStatus.Status.precensor, True)
 
-                GetWSMessage(WSStatusPorts, AxiaStatus.Status.precensor, True)
-                GetEmberMessage(AxiaStatus.Status.precensor, True)
+                SendWSStatus(WSStatusPorts, AxiaStatus.Status.precensor, True)
+                SendEmberStatus(AxiaStatus.Status.precensor, True)
                 ' Switching on uses the negated underfill and switching off uses the overfill. For
                 ' example, an underfill of 200 passes -200 and an overfill of 150 passes 150.
                 DelayCensorCommand(PingPongDelayBuffer, NameOf(PingPongDelayBuffer.Censor), value, _precensorunderfill * -1, curtime)
             Else
-                GetAxiaMessage(StatusPorts, AxiaStatus.Status.precensor, False)
+                SendAxiaStatus(StatusPorts, AxiaStatus.Status.precensor, False)
 
-                GetWSMessage(WSStatusPorts, AxiaStatus.Status.precensor, False)
-                GetEmberMessage(AxiaStatus.Status.precensor, False)
+                SendWSStatus(WSStatusPorts, AxiaStatus.Status.precensor, False)
+                SendEmberStatus(AxiaStatus.Status.precensor, False)
                 DelayCensorCommand(PingPongDelayBuffer, NameOf(PingPongDelayBuffer.Censor), value, _precensoroverfill, curtime)
             End If
 
@@ -448,17 +448,17 @@ Partial Public Class DelayUnit
         Set(value As Boolean)
             _cough = value
             If value = True Then
-                GetAxiaMessage(StatusPorts, AxiaStatus.Status.cough, True)
+                SendAxiaStatus(StatusPorts, AxiaStatus.Status.cough, True)
 
-                GetWSMessage(WSStatusPorts, AxiaStatus.Status.cough, True)
-                GetEmberMessage(AxiaStatus.Status.cough, True)
+                SendWSStatus(WSStatusPorts, AxiaStatus.Status.cough, True)
+                SendEmberStatus(AxiaStatus.Status.cough, True)
                 logger.Info("DelayUnit_" & playerid & " Cough ON" & " - |size:" & DelaySize & "|time:" & DelayTime)
                 _stopinputRecording = True
                 If Not PingPongDelayBuffer Is Nothing Then PingPongDelayBuffer.StopInputRecording = True
             Else
-                GetAxiaMessage(StatusPorts, AxiaStatus.Status.cough, False)
-                GetWSMessage(WSStatusPorts, AxiaStatus.Status.cough, False)
-                GetEmberMessage(AxiaStatus.Status.cough, False)
+                SendAxiaStatus(StatusPorts, AxiaStatus.Status.cough, False)
+                SendWSStatus(WSStatusPorts, AxiaStatus.Status.cough, False)
+                SendEmberStatus(AxiaStatus.Status.cough, False)
                 logger.Info("DelayUnit_" & playerid & " Cough OFF" & " - |size:" & DelaySize & "|time:" & DelayTime)
 
 
@@ -475,14 +475,14 @@ Partial Public Class DelayUnit
         End Get
         Set(value As Boolean)
             If value = True Then
-                GetAxiaMessage(StatusPorts, AxiaStatus.Status.postcough, True)
-                GetWSMessage(WSStatusPorts, AxiaStatus.Status.postcough, True)
-                GetEmberMessage(AxiaStatus.Status.postcough, True)
+                SendAxiaStatus(StatusPorts, AxiaStatus.Status.postcough, True)
+                SendWSStatus(WSStatusPorts, AxiaStatus.Status.postcough, True)
+                SendEmberStatus(AxiaStatus.Status.postcough, True)
                 logger.Info("DelayUnit_" & playerid & " Post Cough ON" & " - |size:" & DelaySize & "|time:" & DelayTime)
             Else
-                GetAxiaMessage(StatusPorts, AxiaStatus.Status.postcough, False)
-                GetWSMessage(WSStatusPorts, AxiaStatus.Status.postcough, False)
-                GetEmberMessage(AxiaStatus.Status.postcough, False)
+                SendAxiaStatus(StatusPorts, AxiaStatus.Status.postcough, False)
+                SendWSStatus(WSStatusPorts, AxiaStatus.Status.postcough, False)
+                SendEmberStatus(AxiaStatus.Status.postcough, False)
                 logger.Info("DelayUnit_" & playerid & " Post Cough OFF" & " - |size:" & DelaySize & "|time:" & DelayTime)
             End If
 
@@ -546,7 +546,7 @@ Partial Public Class DelayUnit
 
     Public advancedwaveOutLatency As Integer
     Public advancedwaveOutBuffers As Integer
-    Public websocket As Integer
+    Public webPort As Integer
     Public WSControlPorts As List(Of WSControl)
     Public WSStatusPorts As List(Of WSStatus)
     Public ControlPorts As List(Of AxiaControl)

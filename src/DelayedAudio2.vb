@@ -46,9 +46,9 @@ Public Class DelayBuffer2
                     Me._msoffset = value
                     Exit Property
                 End If
-                Dim addmore As Integer = Me._msoffset - value
-                addmore = CInt(Me.waveFormat.AverageBytesPerSecond / 1000 * addmore)
-                Me.circularBuffer.AdvanceRead(addmore - addmore Mod Me.waveFormat.BlockAlign)
+                Dim dropBytes As Integer = Me._msoffset - value
+                dropBytes = CInt(Me.waveFormat.AverageBytesPerSecond / 1000 * dropBytes)
+                Me.circularBuffer.AdvanceRead(dropBytes - dropBytes Mod Me.waveFormat.BlockAlign)
                 Me._msoffset = value
             Else
                 Me._msoffset = value

@@ -49,10 +49,10 @@ Public Class PingPongDelayBuffer
     Public _DelayNotFull As Boolean = False
     Public _DelayEmpty As Boolean = False
     Public _DelayNotEmpty As Boolean = False
-    Private _flag As Boolean = False
-    Private _flag2 As Boolean = False
-    Private _flag3 As Boolean = False
-    Private _flag4 As Boolean = False
+    Private _fullRaised As Boolean = False
+    Private _notFullRaised As Boolean = False
+    Private _emptyRaised As Boolean = False
+    Private _notEmptyRaised As Boolean = False
     Public logger As ILog
     ''' <summary>
     ''' Hands the log call to LogDispatcher when one is set, otherwise logs inline.
@@ -88,7 +88,7 @@ Public Class PingPongDelayBuffer
             ' The outgoing buffer is given rate 0 before it and rollout are cleared. Its mixer
             ' channel is switched off with readwhenoff left True.
             If value = BufferType.ping Then
-                pongspeedcontroller.PlaybackRate2 = 0
+                pongspeedcontroller.PlaybackRate = 0
                 pong.ClearBuffer()
                 rollout.ClearBuffer()
                 ponginput.ChannelActive = False
@@ -99,7 +99,7 @@ Public Class PingPongDelayBuffer
                 _activebuffer = BufferType.ping
 
             ElseIf value = BufferType.pong Then
-                pingspeedcontroller.PlaybackRate2 = 0
+                pingspeedcontroller.PlaybackRate = 0
                 ping.ClearBuffer()
                 rollout.ClearBuffer()
                 pinginput.ChannelActive = False
@@ -393,9 +393,9 @@ Public Class PingPongDelayBuffer
     ''' </summary>
     Public Sub setInactivePlaybackSpeed(ByVal value As Double)
         If isPingActive() Then
-            pongspeedcontroller.PlaybackRate2 = value
+            pongspeedcontroller.PlaybackRate = value
         Else
-            pingspeedcontroller.PlaybackRate2 = value
+            pingspeedcontroller.PlaybackRate = value
         End If
 
     End Sub
@@ -406,9 +406,9 @@ Public Class PingPongDelayBuffer
         Get
 
             If isPingActive() Then
-                Return pingspeedcontroller.PlaybackRate2
+                Return pingspeedcontroller.PlaybackRate
             Else
-                Return pongspeedcontroller.PlaybackRate2
+                Return pongspeedcontroller.PlaybackRate
             End If
         End Get
         Set(value As Double)
@@ -417,14 +417,14 @@ Public Class PingPongDelayBuffer
             _PlayBackSpeed = value
 
             If isPingActive() Then
-                rolloutspeedcontroller.PlaybackRate2 = value
-                pingspeedcontroller.PlaybackRate2 = value
-                pongspeedcontroller.PlaybackRate2 = 0
+                rolloutspeedcontroller.PlaybackRate = value
+                pingspeedcontroller.PlaybackRate = value
+                pongspeedcontroller.PlaybackRate = 0
 
             Else
-                rolloutspeedcontroller.PlaybackRate2 = value
-                pongspeedcontroller.PlaybackRate2 = value
-                pingspeedcontroller.PlaybackRate2 = 0
+                rolloutspeedcontroller.PlaybackRate = value
+                pongspeedcontroller.PlaybackRate = value
+                pingspeedcontroller.PlaybackRate = 0
 
             End If
         End Set
@@ -591,11 +591,11 @@ Public Class PingPongDelayBuffer
     ''' </summary>
     Public Sub CheckCurrentBufferState(ByVal delaybuffer As DelayBuffer)
         If delaybuffer.BufferedDuration.TotalMilliseconds >= DesiredBuffer - 300 Then
-            ' _flag/_flag2 and _flag3/_flag4 make each event fire once per crossing, not on every
-            ' AddSamples call.
-            If _flag = False Then
-                _flag = True
-                _flag2 = False
+            ' The four Raised flags make each event fire once per crossing, not on every AddSamples
+            ' call.
+            If _fullRaised = False Then
+                _fullRaised = True
+                _notFullRaised = False
                 _DelayFull = True
                 _DelayNotFull = False
                 _DelayEmpty = False
@@ -603,22 +603,22 @@ Public Class PingPongDelayBuffer
                 RaiseEvent DelayFull(Me, New EventArgs)
             End If
         ElseIf delaybuffer.BufferedDuration.TotalMilliseconds < DesiredBuffer - 500 Then
-            If _flag2 = False Then
+            If _notFullRaised = False Then
                 _DelayFull = False
                 _DelayNotFull = True
                 _DelayEmpty = False
                 _DelayNotEmpty = True
                 RaiseEvent DelayNotFull(Me, New EventArgs)
-                _flag = False
-                _flag2 = True
+                _fullRaised = False
+                _notFullRaised = True
             End If
         End If
 
         ' Empty fires at 400 ms or less, NotEmpty above it, with no gap between the two.
         If delaybuffer.BufferedDuration.TotalMilliseconds <= 400 Then
-            If _flag3 = False Then
-                _flag3 = True
-                _flag4 = False
+            If _emptyRaised = False Then
+                _emptyRaised = True
+                _notEmptyRaised = False
                 _DelayFull = False
                 _DelayNotFull = True
                 _DelayEmpty = True
@@ -627,14 +627,14 @@ Public Class PingPongDelayBuffer
 
             End If
         Else
-            If _flag4 = False Then
+            If _notEmptyRaised = False Then
                 _DelayFull = False
                 _DelayNotFull = True
                 _DelayEmpty = False
                 _DelayNotEmpty = True
                 RaiseEvent DelayNotEmpty(Me, New EventArgs)
-                _flag3 = False
-                _flag4 = True
+                _emptyRaised = False
+                _notEmptyRaised = True
 
             End If
         End If
@@ -654,18 +654,18 @@ Public Class PingPongDelayBuffer
     ''' The delayed audio keeps advancing under the tone and is discarded.
     ''' </summary>
     Public Function Read(buffer() As Single, offset As Integer, count As Integer) As Integer Implements ISampleProvider.Read
-        Dim red As Integer = 0
+        Dim samplesRead As Integer = 0
         If _censor Then
             Dim pingpongmixerbuffer(count) As Single
 
             ' The count returned while censoring is the tone's, not the mixer's.
-            red = sinewaveprovider.Read(buffer, offset, count)
+            samplesRead = sinewaveprovider.Read(buffer, offset, count)
             pingpongmixer.Read(pingpongmixerbuffer, 0, count)
         Else
-            red = pingpongmixer.Read(buffer, offset, count)
+            samplesRead = pingpongmixer.Read(buffer, offset, count)
         End If
 
-        Return red
+        Return samplesRead
     End Function
     ''' <summary>
     ''' Also silences rollout. readwhenoff defaults to False here, while the other switching paths

@@ -44,13 +44,13 @@ Public Class PostStreamingProvider
     End Property
 
     Public Function Read(buffer() As Single, offset As Integer, count As Integer) As Integer Implements ISampleProvider.Read
-        Dim red As Integer = source.Read(buffer, offset, count)
+        Dim samplesRead As Integer = source.Read(buffer, offset, count)
         If Censor Then
-            red = sinewaveprovider.Read(buffer, offset, count)
+            samplesRead = sinewaveprovider.Read(buffer, offset, count)
         ElseIf PostCough Then
             Array.Clear(buffer, offset, count)
-            red = count
+            samplesRead = count
         End If
-        Return red
+        Return samplesRead
     End Function
 End Class

@@ -159,7 +159,7 @@ Partial Public Class ProfanityDelay
         newDelay.DefaultCensorFile = Nodes(i).SelectSingleNode("Settings/defaultDumpCensorFile").InnerText
         ' WebPort must already be set when this runs, because its current value is copied into the
         ' unit.
-        newDelay.websocket = WebPort
+        newDelay.webPort = WebPort
         newDelay.EmailGroup = Nodes(i).SelectSingleNode("Settings/emailGroup").InnerText
 
         Dim scheduleNodes As XmlNodeList = Nodes(i).SelectNodes("FillScheduler/schedule")

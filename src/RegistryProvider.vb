@@ -14,7 +14,7 @@ Public Class RegistryProvider
     Public Shared ReadOnly Parameters As String() = {"censor", "postcensor", "cough", "postcough", "delaystate"}
 
     ''' <summary>
-    ''' The parameter number for an AxiaStatus.Status that DelayUnit.GetEmberMessage sends, 0 for none;
+    ''' The parameter number for an AxiaStatus.Status that DelayUnit.SendEmberStatus sends, 0 for none;
     ''' the four delay states are the delay state parameter.
     ''' </summary>
     Public Shared Function ParameterNumber(control As Integer) As Integer

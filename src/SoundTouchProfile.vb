@@ -16,7 +16,7 @@ Public Class SoundTouchProfile
     End Sub
 End Class
 Public Class SoundTouchSettings
-    Public Enum ey
+    Public Enum SettingId
 
         UseAaFilter = 0
         AaFilterLength = 1

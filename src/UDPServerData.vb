@@ -143,9 +143,9 @@ Public Class UDPServerData
                 Dim scheduleTime As Integer = 0
                 ' While the delay is still building and playback speed is 0, the full target
                 ' DelaySize is used as the hold time.
-                If Me.DelayUnit._delayState.aff = DelayState.State.BUILDING AndAlso Me.DelayUnit.PingPongDelayBuffer.PlayBackSpeed = 0 Then
+                If Me.DelayUnit._delayState.CurrentState = DelayState.State.BUILDING AndAlso Me.DelayUnit.PingPongDelayBuffer.PlayBackSpeed = 0 Then
                     scheduleTime = Me.DelayUnit.DelaySize
-                ElseIf Me.DelayUnit._delayState.aff = DelayState.State.EXITING And Me.DelayUnit.ExitMode.ExitMode = ExitModeType.DELAYEXITMODE.ROLLOUT Then
+                ElseIf Me.DelayUnit._delayState.CurrentState = DelayState.State.EXITING And Me.DelayUnit.ExitMode.ExitMode = ExitModeType.DELAYEXITMODE.ROLLOUT Then
                     If (Me.DelayUnit.PingPongDelayBuffer.rolloutactive = True) Then
                         deliver = True
                         scheduleTime = Me.DelayUnit.PingPongDelayBuffer.totalSamples

@@ -1,7 +1,7 @@
 Imports NAudio.Wave
 
 ''' <summary>
-''' Plays its source at PlaybackRate2. Rate 0 gives silence and leaves the source unread, rate 1
+''' Plays its source at PlaybackRate. Rate 0 gives silence and leaves the source unread, rate 1
 ''' passes the source through, any other rate resamples it by linear interpolation (the pitch
 ''' moves with the speed). Read always returns the full count. The frames read from the source
 ''' and not yet played are reported by unprocessedSamples and GetLatency.
@@ -37,7 +37,7 @@ Public Class VarispeedSampleProvider
         End Get
     End Property
 
-    Public Property PlaybackRate2 As Double
+    Public Property PlaybackRate As Double
         Get
             Return _rate
         End Get

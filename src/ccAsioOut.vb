@@ -159,7 +159,7 @@ Public Class ccAsioOut
                 If stopWatch.IsRunning = False Then
                     stopWatch.Start()
                 Else
-                    If globalcounter >= 48000 Then
+                    If globalcounter >= _defaultsamplerate Then
                         stopWatch.Stop()
                         globalcounter = 0
                         stopWatch.Reset()
@@ -197,16 +197,16 @@ Public Class ccAsioOut
                 ' the delay units, so the silence overrides their output on those channels.
                 For i As Integer = 0 To AsioClear.Count - 1
                     ' One channel's buffer, written as 32-bit floats.
-                    Dim temp(e.SamplesPerBuffer - 1) As Single
-                    Dim awcobject As AsioClearObject = AsioClear.Peek
+                    Dim silence(e.SamplesPerBuffer - 1) As Single
+                    Dim clearRequest As AsioClearObject = AsioClear.Peek
                     System.Runtime.InteropServices.Marshal.Copy(
-                            temp, 0, e.OutputBuffers(awcobject.index), temp.Length)
+                            silence, 0, e.OutputBuffers(clearRequest.index), silence.Length)
                     System.Runtime.InteropServices.Marshal.Copy(
-                        temp, 0, e.OutputBuffers(awcobject.index + 1), temp.Length)
-                    If awcobject.expired = True Then
+                        silence, 0, e.OutputBuffers(clearRequest.index + 1), silence.Length)
+                    If clearRequest.expired = True Then
                         AsioClear.Dequeue()
                     Else
-                        awcobject.IncrementCount()
+                        clearRequest.IncrementCount()
                     End If
 
                 Next

@@ -22,14 +22,14 @@ Public Class ccsSampleToWaveProvider
     End Sub
 
     Private Function IWaveProvider_Read(buffer() As Byte, offset As Integer, count As Integer) As Integer Implements IWaveProvider.Read
-        ' count and iSamplesRead are byte counts. The source reads into a Single array of its own:
+        ' count and bytesRead are byte counts. The source reads into a Single array of its own:
         ' NAudio's SampleToWaveProvider hands it the byte array seen as Singles, and Array.Clear or
         ' Array.Copy on that view covers only a quarter of it under Mono.
         Dim samples(count \ 4 - 1) As Single
-        Dim iSamplesRead As Integer = source.Read(samples, 0, samples.Length) * 4
-        System.Buffer.BlockCopy(samples, 0, buffer, offset, iSamplesRead)
-        If postcensorbuffer IsNot Nothing Then postcensorbuffer.AddSamples(buffer, offset, iSamplesRead)
-        Return iSamplesRead
+        Dim bytesRead As Integer = source.Read(samples, 0, samples.Length) * 4
+        System.Buffer.BlockCopy(samples, 0, buffer, offset, bytesRead)
+        If postcensorbuffer IsNot Nothing Then postcensorbuffer.AddSamples(buffer, offset, bytesRead)
+        Return bytesRead
     End Function
 
     Private ReadOnly Property WaveFormat() As WaveFormat Implements IWaveProvider.WaveFormat

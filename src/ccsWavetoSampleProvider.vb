@@ -5,7 +5,7 @@ Imports NAudio.Utils
 
 
 ''' <summary>
-''' Wraps one named source for the mixer. Reads always go through rtmpMeter so the meter sees the
+''' Wraps one named source for the mixer. Reads always go through meter so the meter sees the
 ''' audio; source itself is only used for WaveFormat.
 ''' </summary>
 Public Class ccMixerInput
@@ -20,7 +20,7 @@ Public Class ccMixerInput
     Public MaxDb As Double = 0.0
     Public outLeftDB As Integer = 0
     Public outRightDB As Integer = 0
-    Public rtmpMeter As SampleProviders.SampleChannel
+    Public meter As SampleProviders.SampleChannel
     Public friendlyname As String = "fader"
 
     Public Sub New(source As ISampleProvider, friendlyname As String, readwhenoff As Boolean)
@@ -30,9 +30,9 @@ Public Class ccMixerInput
         channels = 2
         ' The meter sits on the float source itself, so audio read through this input keeps its
         ' full resolution.
-        rtmpMeter = New SampleProviders.SampleChannel(New ccsSampleToWaveProvider(source, Nothing))
+        meter = New SampleProviders.SampleChannel(New ccsSampleToWaveProvider(source, Nothing))
         ' PreVolumeMeter reports per-channel peaks before the SampleChannel volume is applied.
-        AddHandler rtmpMeter.PreVolumeMeter, AddressOf PostDelayMeter
+        AddHandler meter.PreVolumeMeter, AddressOf InputMeter
     End Sub
 
     Public Sub New(source As IWaveProvider, friendlyname As String, readwhenoff As Boolean)
@@ -41,20 +41,20 @@ Public Class ccMixerInput
         Me.source = source.ToSampleProvider
         channels = 2
         ' This overload meters the wave provider directly, with no 16-bit step.
-        rtmpMeter = New SampleProviders.SampleChannel(source)
-        AddHandler rtmpMeter.PreVolumeMeter, AddressOf PostDelayMeter
+        meter = New SampleProviders.SampleChannel(source)
+        AddHandler meter.PreVolumeMeter, AddressOf InputMeter
     End Sub
 
     ''' <summary>
     ''' Converts peaks to meter values in the MinDb..MaxDb range. When the left peak is NaN, both
     ''' sides keep their last values.
     ''' </summary>
-    Private Sub PostDelayMeter(sender As Object, e As StreamVolumeEventArgs)
+    Private Sub InputMeter(sender As Object, e As StreamVolumeEventArgs)
         If e.MaxSampleValues IsNot Nothing Then
             If Not Double.IsNaN(e.MaxSampleValues(0)) Then
-                ' MinDb and MaxDb are truncated to Integer here, so -50.7 would act as -50.
-                outLeftDB = CInt(Helpers.GetMeterValue(e.MaxSampleValues(0), CInt(MinDb), CInt(MaxDb)))
-                outRightDB = CInt(Helpers.GetMeterValue(e.MaxSampleValues(e.MaxSampleValues.Length - 1), CInt(MinDb), CInt(MaxDb)))
+                ' MinDb and MaxDb are rounded to Integer here, so -50.7 would act as -51.
+                outLeftDB = Helpers.GetMeterValue(e.MaxSampleValues(0), CInt(MinDb), CInt(MaxDb))
+                outRightDB = Helpers.GetMeterValue(e.MaxSampleValues(e.MaxSampleValues.Length - 1), CInt(MinDb), CInt(MaxDb))
             End If
         End If
     End Sub
@@ -79,7 +79,7 @@ Public Class ccMixerInput
         ' always pass audio, and the mixer does their muting.
         If friendlyname = "rollout" Then
             If ChannelActive Then
-                Return rtmpMeter.Read(buffer, offset, sampleCount)
+                Return meter.Read(buffer, offset, sampleCount)
 
             Else
                 ' A muted rollout returns a full count of zeros, so the mixer never treats it as
@@ -88,7 +88,7 @@ Public Class ccMixerInput
                 Return sampleCount
             End If
         Else
-            Return rtmpMeter.Read(buffer, offset, sampleCount)
+            Return meter.Read(buffer, offset, sampleCount)
         End If
     End Function
 

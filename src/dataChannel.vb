@@ -165,9 +165,9 @@ Public Class dataChannel
 
                 ' While the buffer is building with playback speed 0, nothing plays out yet, so
                 ' the full target DelaySize is used.
-                If delayunit._delayState.aff = DelayState.State.BUILDING AndAlso delayunit.PingPongDelayBuffer.PlayBackSpeed = 0 Then
+                If delayunit._delayState.CurrentState = DelayState.State.BUILDING AndAlso delayunit.PingPongDelayBuffer.PlayBackSpeed = 0 Then
                     scheduletime = delayunit.DelaySize
-                ElseIf delayunit._delayState.aff = DelayState.State.EXITING And delayunit.ExitMode.ExitMode = ExitModeType.DELAYEXITMODE.ROLLOUT Then
+                ElseIf delayunit._delayState.CurrentState = DelayState.State.EXITING And delayunit.ExitMode.ExitMode = ExitModeType.DELAYEXITMODE.ROLLOUT Then
                     If delayunit.PingPongDelayBuffer.rolloutactive = True Then
                         deliver = True
                         ' During an active rollout the data waits for what the buffer still holds.

@@ -508,10 +508,10 @@ Public Class tcpControlData
 
             End If
             Dim delays As Integer = 0
-            If Me.DelayUnit._delayState.aff = DelayState.State.BUILDING AndAlso Me.DelayUnit.PingPongDelayBuffer.PlayBackSpeed = 0 Then
+            If Me.DelayUnit._delayState.CurrentState = DelayState.State.BUILDING AndAlso Me.DelayUnit.PingPongDelayBuffer.PlayBackSpeed = 0 Then
                 'during build delay is delaysize
                 delays = Me.DelayUnit.DelaySize
-            ElseIf Me.DelayUnit._delayState.aff = DelayState.State.EXITING And Me.DelayUnit.ExitMode.ExitMode = ExitModeType.DELAYEXITMODE.ROLLOUT Then
+            ElseIf Me.DelayUnit._delayState.CurrentState = DelayState.State.EXITING And Me.DelayUnit.ExitMode.ExitMode = ExitModeType.DELAYEXITMODE.ROLLOUT Then
                 If Me.DelayUnit.PingPongDelayBuffer.totalSamples <= Me.DelayUnit.exitoverlaptimeMS + 20 Then 'then last flush
                     delays = Me.DelayUnit.PingPongDelayBuffer.BufferedDurationInActiveBuffer.TotalMilliseconds
                 Else

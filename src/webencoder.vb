@@ -139,8 +139,8 @@ Public Class webencoder
         _lame.SetPreset(quality)
     End Sub
 
-    Public Sub UpdateEncoderBitrate(quality As Integer)
-        _lame.BitRate = quality
+    Public Sub UpdateEncoderBitrate(bitrate As Integer)
+        _lame.BitRate = bitrate
         _lame.InitParams()
     End Sub
 

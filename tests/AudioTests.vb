@@ -344,25 +344,25 @@ Public Class AudioTests
         Dim src As New Ramp
         Dim v As New VarispeedSampleProvider(src, 10, New SoundTouchProfile(True, False), "input", False)
         Dim buf(199) As Single
-        v.PlaybackRate2 = 0
+        v.PlaybackRate = 0
         buf(5) = 9
         Assert.Equal(200, v.Read(buf, 0, 200))
         Assert.True(buf.All(Function(s) s = 0))
         Assert.Equal(0, src.framesRead)
-        v.PlaybackRate2 = 1
+        v.PlaybackRate = 1
         Assert.Equal(200, v.Read(buf, 0, 200))
         Assert.Equal(100, src.framesRead)
         Assert.Equal(99.0F, buf(198))
         Assert.Equal(-99.0F, buf(199))
         ' half speed: 100 frames out take about 50 in, halfway values interpolated
-        v.PlaybackRate2 = 0.5
+        v.PlaybackRate = 0.5
         Assert.Equal(200, v.Read(buf, 0, 200))
         Assert.InRange(src.framesRead, 150, 152)
         Assert.Equal(100.5F, buf(2))
         Assert.Equal(-101.0F, buf(5))
         Assert.InRange(v.unprocessedSamples, 1, 2)
         ' double speed skips every other frame
-        v.PlaybackRate2 = 2
+        v.PlaybackRate = 2
         Assert.Equal(200, v.Read(buf, 0, 200))
         Assert.Equal(buf(0) + 2, buf(2))
         Assert.InRange(src.framesRead, 349, 352)
