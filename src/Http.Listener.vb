@@ -35,8 +35,8 @@ Partial Public Class Http
     Private Shared serverCertificate As X509Certificate2 = Nothing
     Private httpsv As WebSocketSharp.Server.HttpServer = Nothing
     Public cssTheme As bootstrapTheme = bootstrapTheme.light
-    Public Sub New(ByVal DelayUnit As List(Of DelayUnit), ByVal logger As log4net.ILog, ByVal port As Integer, ByRef lamelist As List(Of PlayerLameClass), ByRef email As EmailSettings, ByRef service As ProfanityDelay, ByRef axiagpio As AxiaGPIO, ByVal useSSL As Boolean, Optional ByVal cert As X509Certificate2 = Nothing)
-        Me.DelayUnit = DelayUnit
+    Public Sub New(ByVal delayUnits As List(Of DelayUnit), ByVal logger As log4net.ILog, ByVal port As Integer, ByRef lamelist As List(Of PlayerLameClass), ByRef email As EmailSettings, ByRef service As ProfanityDelay, ByRef axiagpio As AxiaGPIO, ByVal useSSL As Boolean, Optional ByVal cert As X509Certificate2 = Nothing)
+        Me.DelayUnits = delayUnits
         Me.isLicenced = True
         Me.port = port
         Me.logger = logger
@@ -73,7 +73,7 @@ Partial Public Class Http
         ' the same DelayUnit list.
         httpsv.AddWebSocketService(Of bdssocket)(
                    "/",
-                   Function() New bdssocket(DelayUnit))
+                   Function() New bdssocket(DelayUnits))
         ' enable get requests
         httpsv.Start()
 

@@ -12,7 +12,7 @@ Imports WebSocketSharp.Net
 Imports WebSocketSharp.Server
 
 Partial Public Class Http
-    Public DelayUnit As List(Of DelayUnit)
+    Public DelayUnits As List(Of DelayUnit)
     Public isLicenced As Boolean
     Public debug As String
 
@@ -69,18 +69,18 @@ Partial Public Class Http
 
     Private Function buildJsonArray_delaytime() As String
         Dim json_array As JArray = New JArray()
-        For i = 0 To Me.DelayUnit.Count - 1
+        For i = 0 To Me.DelayUnits.Count - 1
             ' Offset and both delay times are sent as strings, while state, safety and levels keep
             ' their own types.
             json_array.Add(New JObject(
-        New JProperty("offset", Me.DelayUnit(i).InternalDelayOffsetMS.ToString()),
-        New JProperty("currentdelaytime", Me.DelayUnit(i).GetDelayTime().ToString()),
-        New JProperty("delaytime", Me.DelayUnit(i).DelaySize.ToString()),
-        New JProperty("guid", Me.DelayUnit(i).DelayUnitGuid.ToString()),
-        New JProperty("state", Me.DelayUnit(i).DelayStatus),
-        New JProperty("delaysafe", Me.DelayUnit(i).DelaySafe),
-        New JProperty("leftdb", Me.DelayUnit(i).outLeftDB),
-        New JProperty("rightdb", Me.DelayUnit(i).outRightDB)
+        New JProperty("offset", Me.DelayUnits(i).InternalDelayOffsetMS.ToString()),
+        New JProperty("currentdelaytime", Me.DelayUnits(i).GetDelayTime().ToString()),
+        New JProperty("delaytime", Me.DelayUnits(i).DelaySize.ToString()),
+        New JProperty("guid", Me.DelayUnits(i).DelayUnitGuid.ToString()),
+        New JProperty("state", Me.DelayUnits(i).DelayStatus),
+        New JProperty("delaysafe", Me.DelayUnits(i).DelaySafe),
+        New JProperty("leftdb", Me.DelayUnits(i).outLeftDB),
+        New JProperty("rightdb", Me.DelayUnits(i).outRightDB)
         ))
         Next
         Return New JObject(

@@ -47,7 +47,7 @@ Partial Public Class Http
                     SendText(e.Response, 200, buildJsonArray_licence(), "application/json")
                 Case "/api/fillschedules", "/api/censorschedules"
                     Dim guid As String = e.Request.QueryString("guid")
-                    Dim du As DelayUnit = DelayUnit.Find(Function(x) x.DelayUnitGuid.ToString = guid)
+                    Dim du As DelayUnit = DelayUnits.Find(Function(x) x.DelayUnitGuid.ToString = guid)
                     If du Is Nothing Then
                         SendText(e.Response, 404, "Error: no delay unit " & guid)
                     ElseIf path = "/api/fillschedules" Then
@@ -96,16 +96,16 @@ Partial Public Class Http
                 Case "/settings/save"
                     SaveSettingsForm(e, form)
                 Case "/players/add"
-                    Dim before As Integer = DelayUnit.Count
+                    Dim before As Integer = DelayUnits.Count
                     RaiseEvent AddNewPlayer()
-                    If DelayUnit.Count > before Then
+                    If DelayUnits.Count > before Then
                         SendText(e.Response, 200, "Player added")
                     Else
                         SendText(e.Response, 403, "The new player was written to Settings.xml but not loaded: the licence allows " & EPLicence.PlayerCount & " player(s)")
                     End If
                 Case "/players/delete"
                     Dim guid As String = form("guid")
-                    If DelayUnit.Find(Function(x) x.DelayUnitGuid.ToString = guid) Is Nothing Then
+                    If DelayUnits.Find(Function(x) x.DelayUnitGuid.ToString = guid) Is Nothing Then
                         SendText(e.Response, 404, "Error: no delay unit " & guid)
                     Else
                         RaiseEvent DeletePlayer(guid)
@@ -189,7 +189,7 @@ Partial Public Class Http
         Dim pd As ProfanityDelay = service
         Dim du As DelayUnit = Nothing
         If form("guid") IsNot Nothing Then
-            du = DelayUnit.Find(Function(x) x.DelayUnitGuid.ToString = form("guid"))
+            du = DelayUnits.Find(Function(x) x.DelayUnitGuid.ToString = form("guid"))
             If du Is Nothing Then
                 SendText(e.Response, 404, "Error: no delay unit " & form("guid"))
                 Return

@@ -56,7 +56,7 @@ Partial Public Class Http
             Dim ins = Nothing
             Dim outs = Nothing
 
-            If service.waveMode = Global.ProfanityDelayService.DelayUnit.WaveOutputMode.ASIO Then
+            If service.waveMode = DelayUnit.WaveOutputMode.ASIO Then
                 If service._asioout IsNot Nothing Then
                     ins = service._asioout.GetInputs()
                     outs = service._asioout.GetOutputs()
@@ -117,7 +117,7 @@ Partial Public Class Http
                              )
             Next
 
-            For i2 = 0 To DelayUnit.Count - 1
+            For i2 = 0 To DelayUnits.Count - 1
                 Dim unitJson As New JArray
                 Dim tcpcontrolports As New JArray
                 Dim tcpdataports As New JArray
@@ -126,34 +126,34 @@ Partial Public Class Http
 
                 ' Add fill schedule entries to the JSON array
                 Dim fillscheduleJSON As New JArray
-                For i3 = 0 To DelayUnit(i2).FillSchedule.Count - 1
+                For i3 = 0 To DelayUnits(i2).FillSchedule.Count - 1
                     fillscheduleJSON.Add(New JObject(
                                          New JProperty("ID", i3),
-                                         New JProperty("Name", DelayUnit(i2).FillSchedule(i3).name),
-                                         New JProperty("Filename", DelayUnit(i2).FillSchedule(i3).filename),
-                                         New JProperty("DaysOfWeek", DelayUnit(i2).FillSchedule(i3).DaysofWeek),
-                                         New JProperty("StartTime", DelayUnit(i2).FillSchedule(i3).starttime),
-                                         New JProperty("EndTime", DelayUnit(i2).FillSchedule(i3).endtime),
-                                         New JProperty("guid", DelayUnit(i2).FillSchedule(i3).guid)
+                                         New JProperty("Name", DelayUnits(i2).FillSchedule(i3).name),
+                                         New JProperty("Filename", DelayUnits(i2).FillSchedule(i3).filename),
+                                         New JProperty("DaysOfWeek", DelayUnits(i2).FillSchedule(i3).DaysofWeek),
+                                         New JProperty("StartTime", DelayUnits(i2).FillSchedule(i3).starttime),
+                                         New JProperty("EndTime", DelayUnits(i2).FillSchedule(i3).endtime),
+                                         New JProperty("guid", DelayUnits(i2).FillSchedule(i3).guid)
                                         ))
                 Next
 
                 ' Add censor schedule entries to the JSON array
                 Dim censorscheduleJSON As New JArray
-                For i4 = 0 To DelayUnit(i2).CensorSchedule.Count - 1
+                For i4 = 0 To DelayUnits(i2).CensorSchedule.Count - 1
                     censorscheduleJSON.Add(New JObject(
                                            New JProperty("ID", i4),
-                                           New JProperty("Name", DelayUnit(i2).CensorSchedule(i4).name),
-                                           New JProperty("Filename", DelayUnit(i2).CensorSchedule(i4).filename),
-                                           New JProperty("DaysOfWeek", DelayUnit(i2).CensorSchedule(i4).DaysofWeek),
-                                           New JProperty("StartTime", DelayUnit(i2).CensorSchedule(i4).starttime),
-                                           New JProperty("EndTime", DelayUnit(i2).CensorSchedule(i4).endtime),
-                                           New JProperty("guid", DelayUnit(i2).CensorSchedule(i4).guid)
+                                           New JProperty("Name", DelayUnits(i2).CensorSchedule(i4).name),
+                                           New JProperty("Filename", DelayUnits(i2).CensorSchedule(i4).filename),
+                                           New JProperty("DaysOfWeek", DelayUnits(i2).CensorSchedule(i4).DaysofWeek),
+                                           New JProperty("StartTime", DelayUnits(i2).CensorSchedule(i4).starttime),
+                                           New JProperty("EndTime", DelayUnits(i2).CensorSchedule(i4).endtime),
+                                           New JProperty("guid", DelayUnits(i2).CensorSchedule(i4).guid)
                                           ))
                 Next
 
 
-                Dim TcpListeningPorts = DelayUnit(i2).GetTcpDataPorts()
+                Dim TcpListeningPorts = DelayUnits(i2).GetTcpDataPorts()
 
                 For i3 = 0 To TcpListeningPorts.Count - 1
                     ' Add the port settings to the JSON array
@@ -164,96 +164,96 @@ Partial Public Class Http
                 Next
 
 
-                DelayUnit(i2).dataPortList.Sort(
+                DelayUnits(i2).dataPortList.Sort(
                 Function(z, y)
                     Return z.controlid.CompareTo(y.controlid)
                 End Function)
 
 
-                For i7 = 0 To DelayUnit(i2).dataPortList.Count - 1
+                For i7 = 0 To DelayUnits(i2).dataPortList.Count - 1
                     Dim senderNames As String = ""
-                    For i3 = 0 To DelayUnit(i2).dataPortList(i7).senders.Count - 1
-                        If DelayUnit(i2).dataPortList(i7).senders(i3).enabled Then
+                    For i3 = 0 To DelayUnits(i2).dataPortList(i7).senders.Count - 1
+                        If DelayUnits(i2).dataPortList(i7).senders(i3).enabled Then
                             If senderNames <> "" Then senderNames += ", "
-                            senderNames += DelayUnit(i2).dataPortList(i7).senders(i3).name
+                            senderNames += DelayUnits(i2).dataPortList(i7).senders(i3).name
                         End If
                     Next
 
                     customdataports.Add(New JObject(
-                                      New JProperty("id", DelayUnit(i2).dataPortList(i7).id),
-                                      New JProperty("controlid", DelayUnit(i2).dataPortList(i7).controlid),
-                                      New JProperty("enable", DelayUnit(i2).dataPortList(i7).enabled),
-                                      New JProperty("name", DelayUnit(i2).dataPortList(i7).name),
-                                      New JProperty("port", DelayUnit(i2).dataPortList(i7).port),
-                                      New JProperty("datatype", DelayUnit(i2).dataPortList(i7).dataTypeString),
-                                      New JProperty("loggingEnabled", DelayUnit(i2).dataPortList(i7).loggingEnabled),
+                                      New JProperty("id", DelayUnits(i2).dataPortList(i7).id),
+                                      New JProperty("controlid", DelayUnits(i2).dataPortList(i7).controlid),
+                                      New JProperty("enable", DelayUnits(i2).dataPortList(i7).enabled),
+                                      New JProperty("name", DelayUnits(i2).dataPortList(i7).name),
+                                      New JProperty("port", DelayUnits(i2).dataPortList(i7).port),
+                                      New JProperty("datatype", DelayUnits(i2).dataPortList(i7).dataTypeString),
+                                      New JProperty("loggingEnabled", DelayUnits(i2).dataPortList(i7).loggingEnabled),
                                       New JProperty("address", senderNames)))
                 Next
 
 
 
-                DelayUnit(i2).WSControlPorts.Sort(
+                DelayUnits(i2).WSControlPorts.Sort(
                 Function(z, y)
                     Return z.Port.CompareTo(y.Port)
                 End Function)
 
-                DelayUnit(i2).WSStatusPorts.Sort(
+                DelayUnits(i2).WSStatusPorts.Sort(
                 Function(z, y)
                     Return z.Port.CompareTo(y.Port)
                 End Function)
 
-                DelayUnit(i2).ControlPorts.Sort(
+                DelayUnits(i2).ControlPorts.Sort(
                 Function(z, y)
                     Return z.Port.CompareTo(y.Port)
                 End Function)
 
-                DelayUnit(i2).StatusPorts.Sort(
+                DelayUnits(i2).StatusPorts.Sort(
                 Function(z, y)
                     Return z.Port.CompareTo(y.Port)
                 End Function)
 
                 unitJson.Add(New JObject(
-                       New JProperty("waveinselected", DelayUnit(i2)._waveinDeviceString),
-                       New JProperty("waveoutselected", DelayUnit(i2)._waveoutDeviceString),
-                       New JProperty("waveinexternal", DelayUnit(i2)._ExtwaveinDeviceString),
-                       New JProperty("buildmode", DelayUnit(i2).BuildMode.BuildMode.ToString),
-                       New JProperty("filldelayfill", DelayUnit(i2).BuildMode.FillDelayFillAudio),
-                       New JProperty("insertmode", DelayUnit(i2).BuildMode.BuildInsertMode.ToString),
-                       New JProperty("exitmode", DelayUnit(i2).ExitMode.ExitMode.ToString),
-                       New JProperty("dumpmode", DelayUnit(i2).DumpMode.DumpMode.ToString),
-                       New JProperty("buildafterdumpmode", DelayUnit(i2).BuildAfterDumpNode.BuildAfterDumpMode.ToString),
-                       New JProperty("delaysize", DelayUnit(i2).DelaySize),
-                       New JProperty("dumpsize", DelayUnit(i2).DumpSize),
-                       New JProperty("usecensoroffset", DelayUnit(i2).UsePostCensorOffset),
-                       New JProperty("userolloutdevice", DelayUnit(i2).rolloutwaveout),
-                       New JProperty("censoramplitude", DelayUnit(i2)._censorAmplitude),
-                       New JProperty("postcensoroffsettimems", DelayUnit(i2).postcensordelayoffset),
-                       New JProperty("censorwaveoutdevice", DelayUnit(i2)._censorwaveoutDeviceString),
-                       New JProperty("rolloutwaveoutdevice", DelayUnit(i2)._rolloutwaveoutDeviceString),
-                       New JProperty("precensoroffsettimems", DelayUnit(i2)._precensorOffSet),
-                       New JProperty("buildafterdump", DelayUnit(i2)._buildAfterDump),
-                       New JProperty("buildrate", DelayUnit(i2).BuildRate),
-                       New JProperty("exitrate", DelayUnit(i2).ExitRate),
-                       New JProperty("playerid", DelayUnit(i2).playerid),
+                       New JProperty("waveinselected", DelayUnits(i2)._waveinDeviceString),
+                       New JProperty("waveoutselected", DelayUnits(i2)._waveoutDeviceString),
+                       New JProperty("waveinexternal", DelayUnits(i2)._ExtwaveinDeviceString),
+                       New JProperty("buildmode", DelayUnits(i2).BuildMode.BuildMode.ToString),
+                       New JProperty("filldelayfill", DelayUnits(i2).BuildMode.FillDelayFillAudio),
+                       New JProperty("insertmode", DelayUnits(i2).BuildMode.BuildInsertMode.ToString),
+                       New JProperty("exitmode", DelayUnits(i2).ExitMode.ExitMode.ToString),
+                       New JProperty("dumpmode", DelayUnits(i2).DumpMode.DumpMode.ToString),
+                       New JProperty("buildafterdumpmode", DelayUnits(i2).BuildAfterDumpNode.BuildAfterDumpMode.ToString),
+                       New JProperty("delaysize", DelayUnits(i2).DelaySize),
+                       New JProperty("dumpsize", DelayUnits(i2).DumpSize),
+                       New JProperty("usecensoroffset", DelayUnits(i2).UsePostCensorOffset),
+                       New JProperty("userolloutdevice", DelayUnits(i2).rolloutwaveout),
+                       New JProperty("censoramplitude", DelayUnits(i2)._censorAmplitude),
+                       New JProperty("postcensoroffsettimems", DelayUnits(i2).postcensordelayoffset),
+                       New JProperty("censorwaveoutdevice", DelayUnits(i2)._censorwaveoutDeviceString),
+                       New JProperty("rolloutwaveoutdevice", DelayUnits(i2)._rolloutwaveoutDeviceString),
+                       New JProperty("precensoroffsettimems", DelayUnits(i2)._precensorOffSet),
+                       New JProperty("buildafterdump", DelayUnits(i2)._buildAfterDump),
+                       New JProperty("buildrate", DelayUnits(i2).BuildRate),
+                       New JProperty("exitrate", DelayUnits(i2).ExitRate),
+                       New JProperty("playerid", DelayUnits(i2).playerid),
                        New JProperty("tcpcontrolports", tcpcontrolports),
                        New JProperty("tcpdataports", tcpdataports),
                        New JProperty("tcpclientdataports", customdataports),
-                       New JProperty("delayunitname", DelayUnit(i2).DelayUnitName),
-                       New JProperty("guid", DelayUnit(i2).DelayUnitGuid.ToString),
+                       New JProperty("delayunitname", DelayUnits(i2).DelayUnitName),
+                       New JProperty("guid", DelayUnits(i2).DelayUnitGuid.ToString),
                        New JProperty("fillschedule", fillscheduleJSON),
                        New JProperty("censorschedule", censorscheduleJSON),
                        New JProperty("FillFiles", fillfiles),
-                       New JProperty("emailGroup", DelayUnit(i2).EmailGroup),
-                       New JProperty("DefaultFillFile", DelayUnit(i2)._defaultfillfile),
-                       New JProperty("axiaControlPorts", JsonConvert.SerializeObject(DelayUnit(i2).ControlPorts)),
-                       New JProperty("axiaStatusPorts", JsonConvert.SerializeObject(DelayUnit(i2).StatusPorts)),
-                       New JProperty("wsControlPorts", JsonConvert.SerializeObject(DelayUnit(i2).WSControlPorts)),
-                       New JProperty("wsStatusPorts", JsonConvert.SerializeObject(DelayUnit(i2).WSStatusPorts)),
-                       New JProperty("rolloutoffset", DelayUnit(i2).exitoverlaptimeMS),
-                       New JProperty("censorfrequency", DelayUnit(i2).censorFrequency),
-                       New JProperty("DefaultCensorFile", Global.ProfanityDelayService.DelayUnit._defaultcensorfile),
-                       New JProperty("censorunderfill", DelayUnit(i2)._precensorunderfill),
-                       New JProperty("censoroverfill", DelayUnit(i2)._precensoroverfill)
+                       New JProperty("emailGroup", DelayUnits(i2).EmailGroup),
+                       New JProperty("DefaultFillFile", DelayUnits(i2)._defaultfillfile),
+                       New JProperty("axiaControlPorts", JsonConvert.SerializeObject(DelayUnits(i2).ControlPorts)),
+                       New JProperty("axiaStatusPorts", JsonConvert.SerializeObject(DelayUnits(i2).StatusPorts)),
+                       New JProperty("wsControlPorts", JsonConvert.SerializeObject(DelayUnits(i2).WSControlPorts)),
+                       New JProperty("wsStatusPorts", JsonConvert.SerializeObject(DelayUnits(i2).WSStatusPorts)),
+                       New JProperty("rolloutoffset", DelayUnits(i2).exitoverlaptimeMS),
+                       New JProperty("censorfrequency", DelayUnits(i2).censorFrequency),
+                       New JProperty("DefaultCensorFile", DelayUnit._defaultcensorfile),
+                       New JProperty("censorunderfill", DelayUnits(i2)._precensorunderfill),
+                       New JProperty("censoroverfill", DelayUnits(i2)._precensoroverfill)
                        ))
 
                 root.Add(New JObject(
