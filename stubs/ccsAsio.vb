@@ -194,7 +194,7 @@ Namespace ccsAsio
             Dim sw As Stopwatch = Stopwatch.StartNew()
             Dim buffers As Long = 0
             Dim msPerBuffer As Double = SamplesPerBuffer * 1000.0 / _sampleRate
-            Dim frame(OutputChannels * SamplesPerBuffer - 1) As Single
+            Dim interleaved(OutputChannels * SamplesPerBuffer - 1) As Single
             Dim channel(SamplesPerBuffer - 1) As Single
             While gen = Volatile.Read(_generation) AndAlso Not _disposed
                 ReadInput()
@@ -208,10 +208,10 @@ Namespace ccsAsio
                     For c As Integer = 0 To OutputChannels - 1
                         Marshal.Copy(_outputBuffers(c), channel, 0, SamplesPerBuffer)
                         For f As Integer = 0 To SamplesPerBuffer - 1
-                            frame(f * OutputChannels + c) = channel(f)
+                            interleaved(f * OutputChannels + c) = channel(f)
                         Next
                     Next
-                    _writer.WriteSamples(frame, 0, frame.Length)
+                    _writer.WriteSamples(interleaved, 0, interleaved.Length)
                     buffers += 1
                     If buffers Mod 10 = 0 Then _writer.Flush()
                 End SyncLock

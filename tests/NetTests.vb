@@ -37,8 +37,8 @@ Public Class NetFixture
         t.Start()
         Dim unit1 As XmlElement = AddUnit(doc, 1)
         unit1.SelectSingleNode("dataPorts").InnerXml =
-            DataPort(1, udpRx, 1, CType(udpPeer.Client.LocalEndPoint, IPEndPoint).Port, "") &
-            DataPort(0, tcpRx, 2, CType(tcpPeer.LocalEndpoint, IPEndPoint).Port, "hi\r\n")
+            DataPort(dataType.udp, udpRx, 1, CType(udpPeer.Client.LocalEndPoint, IPEndPoint).Port, "") &
+            DataPort(dataType.tcp, tcpRx, 2, CType(tcpPeer.LocalEndpoint, IPEndPoint).Port, "hi\r\n")
         unit1.SelectSingleNode("TcpDataControlPort").InnerXml = "<port>" & relayPort & "</port>"
         AddUnit(doc, 12)
         svc = Start(doc)
