@@ -300,11 +300,11 @@ Partial Public Class Http
              ))
 
             root.Add(New JObject(
-                     New JProperty("ControlTypes", JsonConvert.SerializeObject([Enum].GetNames(GetType(AxiaControl.ControlType))).ToString)
+                     New JProperty("ControlTypes", JsonConvert.SerializeObject([Enum].GetNames(GetType(AxiaControl.ControlType))))
                  ))
 
             root.Add(New JObject(
-                     New JProperty("StatusTypes", JsonConvert.SerializeObject([Enum].GetNames(GetType(AxiaStatus.Status))).ToString)
+                     New JProperty("StatusTypes", JsonConvert.SerializeObject([Enum].GetNames(GetType(AxiaStatus.Status))))
                  ))
 
             root.Add(New JObject(

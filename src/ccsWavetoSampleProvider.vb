@@ -203,31 +203,31 @@ Public Class ccMixingSampleProvider
     End Sub
 
     Public Sub ChangeMixerInputSourceProvider(name As String, sampleprovider As ISampleProvider)
-        Dim temp As ccMixerInput = sources.Find(Function(x As ccMixerInput) x.friendlyname = name)
+        Dim input As ccMixerInput = sources.Find(Function(x As ccMixerInput) x.friendlyname = name)
     End Sub
 
     Public Sub RemoveInputByName(name As String)
         ' Find returns the first match. Names are not required to be unique, so only the first
         ' input with this name is affected. The same holds for the turn-on and turn-off methods.
         SyncLock sources
-            Dim temp As ccMixerInput = sources.Find(Function(x As ccMixerInput) x.friendlyname = name)
-            If temp IsNot Nothing Then
-                sources.Remove(temp)
+            Dim input As ccMixerInput = sources.Find(Function(x As ccMixerInput) x.friendlyname = name)
+            If input IsNot Nothing Then
+                sources.Remove(input)
             End If
         End SyncLock
     End Sub
 
     Public Sub TurnOnMixerInput(name As String)
-        Dim temp As ccMixerInput = sources.Find(Function(x As ccMixerInput) x.friendlyname = name)
-        If temp IsNot Nothing Then
-            temp.ChannelActive = True
+        Dim input As ccMixerInput = sources.Find(Function(x As ccMixerInput) x.friendlyname = name)
+        If input IsNot Nothing Then
+            input.ChannelActive = True
         End If
     End Sub
 
     Public Sub TurnOffMixerInput(name As String)
-        Dim temp As ccMixerInput = sources.Find(Function(x As ccMixerInput) x.friendlyname = name)
-        If temp IsNot Nothing Then
-            temp.ChannelActive = False
+        Dim input As ccMixerInput = sources.Find(Function(x As ccMixerInput) x.friendlyname = name)
+        If input IsNot Nothing Then
+            input.ChannelActive = False
         End If
     End Sub
 
