@@ -12,7 +12,8 @@ Public Class DelayState
     Private __state As State = State.IDLE
     Private _delaysafe As Boolean = False
     ''' <summary>
-    ''' Sets the state without raising any event; use CurrentState when listeners must hear about the change.
+    ''' Sets the state without raising any event; use CurrentState when listeners must hear about the
+    ''' change.
     ''' </summary>
     Property _state As State
         Get
