@@ -280,22 +280,22 @@ Partial Public Class ProfanityDelay
             ' Messages from the control server reach web clients only once http is set; before
             ' that they are dropped.
             AddHandler controlServer.WebsocketSend, New tcpServer.WebsocketSendEventHandler(Sub(str)
-                                                                                             If Not http Is Nothing Then
-                                                                                                 http.BroadcastMessage(str)
-                                                                                             End If
+                                                                                                If Not http Is Nothing Then
+                                                                                                    http.BroadcastMessage(str)
+                                                                                                End If
 
-                                                                                         End Sub)
+                                                                                            End Sub)
             ' Each restart request adds to tcpControlFail, and a restart happens only while it is
             ' below 6. That allows five restarts unless the counter is reset; from the sixth
             ' request on, no restart is made.
             AddHandler controlServer.RestartService, New tcpServer.RestartServiceEventHandler(Sub()
-                                                                                               tcpControlFail += 1
-                                                                                               If tcpControlFail < 6 Then
-                                                                                                   StopBdsControlServer()
+                                                                                                  tcpControlFail += 1
+                                                                                                  If tcpControlFail < 6 Then
+                                                                                                      StopBdsControlServer()
 
-                                                                                                   LoadTcpControlPorts()
-                                                                                               End If
-                                                                                           End Sub)
+                                                                                                      LoadTcpControlPorts()
+                                                                                                  End If
+                                                                                              End Sub)
             controlServer.Listen()
 
 

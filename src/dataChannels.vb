@@ -133,16 +133,16 @@ Public Class tcpDataReceive
             Do
                 Dim client As New tcpClientServer(listener.AcceptTcpClient(), port)
                 AddHandler client.dataReceived, Sub(data As Byte(), length As Integer)
-                                                RaiseEvent dataReceived(data, length)
-                                            End Sub
+                                                    RaiseEvent dataReceived(data, length)
+                                                End Sub
                 AddHandler client.Disconnected, Sub(c As tcpClientServer)
-                                                _connectedclientsMutex.WaitOne()
-                                                Try
-                                                    connectedclients.Remove(c)
-                                                Finally
-                                                    _connectedclientsMutex.ReleaseMutex()
-                                                End Try
-                                            End Sub
+                                                    _connectedclientsMutex.WaitOne()
+                                                    Try
+                                                        connectedclients.Remove(c)
+                                                    Finally
+                                                        _connectedclientsMutex.ReleaseMutex()
+                                                    End Try
+                                                End Sub
 
                 _connectedclientsMutex.WaitOne()
                 Try
