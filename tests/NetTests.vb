@@ -104,6 +104,19 @@ Public Class NetTests
         Return sb.ToString
     End Function
 
+    ''' <summary>What the first of the connections to receive untilText within ms has received.</summary>
+    Private Shared Function ReceiveAny(cs As TcpClient(), ms As Integer, untilText As String) As String
+        Dim texts(cs.Length - 1) As String
+        Dim endAt As Date = Date.Now.AddMilliseconds(ms)
+        Do
+            For i As Integer = 0 To cs.Length - 1
+                texts(i) &= Receive(cs(i), 10)
+                If texts(i).Contains(untilText) Then Return texts(i)
+            Next
+        Loop While Date.Now < endAt
+        Return String.Concat(texts)
+    End Function
+
     Private Shared Sub WaitFor(cond As Func(Of Boolean), ms As Integer)
         Dim endAt As Date = Date.Now.AddMilliseconds(ms)
         While Not cond() AndAlso Date.Now < endAt
@@ -242,12 +255,13 @@ Public Class NetTests
                 Dim udpMs As Double = (Date.Now - started).TotalMilliseconds
                 Assert.InRange(udpMs, delay - 300, delay + 1500)
                 Assert.Equal("relay-late", Receive(relayB, 3000, "relay-late"))
-                Dim peer As TcpClient
+                Dim peers As TcpClient()
                 SyncLock f.peerConnections
-                    peer = f.peerConnections.Last
+                    peers = f.peerConnections.ToArray
                 End SyncLock
-                ' The sender's init message went out when it connected.
-                Assert.Equal("hi" & vbCrLf & "tcp-late", Receive(peer, 3000, "tcp-late"))
+                ' The sender's init message went out when it connected. It connects twice, each time
+                ' on its own thread, so the connection it keeps need not be the last one accepted.
+                Assert.Equal("hi" & vbCrLf & "tcp-late", ReceiveAny(peers, 3000, "tcp-late"))
                 Dim tcpMs As Double = (Date.Now - started).TotalMilliseconds
                 Assert.InRange(tcpMs, delay - 300, delay + 1500)
                 Assert.Equal("", Receive(relayA, 300))
